@@ -1,0 +1,3 @@
+Partial Public Class SecurityQuestion
+    Inherits System.Web.UI.Page
+End Class

@@ -1,0 +1,16 @@
+Public Class udpUserIDGet_Result
+#Disable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
+    Public Property RetID As Integer?
+    Public Property RetStsValue As Integer?
+    Public Property RetEmailAddl As String
+    Public Property RetEmailMain As String
+    Public Property RetUserName As String
+    Public Property RetDomID As Integer?
+    ''' <summary>
+    ''' Spelled RetLockoutTimerReset here, while sibling results use RetLockoutTimeReset; mapping
+    ''' code must use each name as it stands.
+    ''' </summary>
+    Public Property RetLockoutTimerReset As Date?
+    Public Property RetLockoutTimeSetup As Date?
+#Enable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
+End Class
