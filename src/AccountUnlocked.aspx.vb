@@ -1,13 +1,27 @@
 Imports System.Web.UI
+Imports System.IO
 
 Public Class AccountUnlocked
     Inherits System.Web.UI.Page
 
-    ''' <summary>
-    ''' Nothing runs on load, so the page shows only the controls declared for it.
-    ''' </summary>
-    Protected Async Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+#Region " Page Events "
 
+    Private Async Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
+        Gbl.NoBrowserCaching(Request, Response)
+        Session("SessionState") = Gbl.SessionStates.AccountUnlocked
+
+        Dim strMotdFilePath = "Message_Account-Unlocked_secured.html"
+
+        Dim strMotdExt As String = AppConfig.MotdAU
+        If Not String.IsNullOrWhiteSpace(strMotdExt) Then
+            strMotdFilePath = Path.ChangeExtension(strMotdFilePath, Path.GetExtension(strMotdExt))
+        End If
+
+        Await Gbl.GetMotdAsync(Server.MapPath("~/" & strMotdFilePath), pnlMotd, AppConfig.MotdAUMd5, AppConfig.MotdAUHeight, AppConfig.MotdAUScroll, ifrmMotd, strMotdFilePath, Request)
+
+        Await Gbl.GetStdHdrFtrImgs(Master.Master, Server, Request)
     End Sub
+
+#End Region
 
 End Class

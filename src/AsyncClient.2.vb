@@ -3,17 +3,17 @@ Imports System.Net.Sockets
 Imports System.Text
 Imports System.Threading
 
-Imports mLog4
+Imports SSPR.mLog4
 
 Partial Public Class AsyncClient
     Implements IDisposable
 
     ''' <summary>
-    ''' An Async Sub returns nothing to await, so callers see the outcome only through sbResults,
-    ''' RemoteEndPoint and the connection fields.
+    ''' Callers await it and see the outcome only through sbResults, RemoteEndPoint and the
+    ''' connection fields.
     ''' </summary>
     <Obsolete("Not thread safe")>
-    Public Async Sub AsyncCSConnect()
+    Public Async Function AsyncCSConnect() As Task
 
         Dim MemberName As String = TraceHelper.GetMemberName
 
@@ -50,7 +50,7 @@ Partial Public Class AsyncClient
                 Dim ErrMsg As String = String.Format("{0}: unable to connect to ServerName={1} port={2}", MemberName, AppConfig.CentralServer, AppConfig.CentralServerPort)
                 mLog4.Log4.Fatal(ErrMsg)
                 sbResults.Insert(0, "Error: ")      'result begins with "Error: " if unsuccessful because otherwise StatusType Enum defaults initialized to a value of 0
-                Exit Sub
+                Exit Function
             End If
 
             Dim cSock As Socket = Me.tcpc.Client
@@ -82,15 +82,15 @@ Partial Public Class AsyncClient
 
         Log4.Debug(String.Format("{0}: returning={1}", MemberName, sbResults.ToString))
 
-    End Sub
+    End Function
 
 #Region "SendAsync"
 
     ''' <summary> Sends data. </summary>
     ''' <param name="DataLen"> Length of the data. </param>
-    Private Async Function SendAsync(ByVal DataLen As Integer, ByVal CancelToken As CancellationToken) As Task
+    Public Async Function SendAsync(ByVal DataLen As Integer, ByVal CancelToken As CancellationToken) As Task
 
-        Dim TI As TraceHelper.TraceInfoType = TraceHelper.GetTraceInfo
+        Dim TI As TraceHelper.TraceInfo = TraceHelper.GetTraceInfo
 
         Dim cSock As Socket = Me.tcpc.Client
         ' A send on a closed socket returns without an exception, so callers cannot tell it was
@@ -122,7 +122,7 @@ Partial Public Class AsyncClient
 
 #Region "ReceiveAsync"
 
-    Private Async Function ReceiveAsync(ByVal CancelToken As CancellationToken) As Task
+    Public Async Function ReceiveAsync(ByVal CancelToken As CancellationToken) As Task
 
         Try
             Do

@@ -6,7 +6,7 @@ Imports System.Text
 Imports System.Security.Cryptography.X509Certificates
 Imports System.Threading
 
-Public Class AsyncClient
+Partial Public Class AsyncClient
     Implements IDisposable
     ''' <summary>
     ''' Every message fills one fixed buffer of this size. iobuf is allocated to it, and each read
@@ -313,6 +313,32 @@ Public Class AsyncClient
 
     End Enum
 
+    ''' <summary>
+    ''' Byte offsets of the header fields checked on receive; Size is read at 0.
+    ''' </summary>
+    Public Enum PacketHeaderLayout
+        SenderCheck = 4
+        Padding = 8
+        MessageCode = 12
+        Reserved = 16
+    End Enum
+
+    ''' <summary>
+    ''' Status of a WsEstab reply: 0 is failure, any other value success.
+    ''' </summary>
+    Public Enum CommandStatus As UInteger
+        Failure = 0
+        Success = 1
+    End Enum
+
+    <Flags()>
+    Public Enum CommandFlags As UInteger
+        None = SessionFlags.FLAG_NONE
+        FLAG_BASIC_SECURITY = SessionFlags.FLAG_BASIC_SECURITY
+        FLAG_TLS = SessionFlags.FLAG_TLS
+        FLAG_AES_256_BREAKOUT = 4
+    End Enum
+
 #End Region
 
 
@@ -343,48 +369,6 @@ Public Class AsyncClient
     Private SeqNumInteger As Integer = 0
     Private Property RemoteEndPoint As IPEndPoint
     Private Property localPort As Integer
-
-    ''' <summary>
-    ''' RemoteEndPoint must be set first, or this throws a NullReferenceException.
-    ''' </summary>
-    Public Async Function AsyncCSConnect() As Task
-        Await tcpc.ConnectAsync(RemoteEndPoint.Address, RemoteEndPoint.Port)
-    End Function
-
-    ''' <summary>
-    ''' Writes the first len bytes of iobuf. Once UsingSSL is set, traffic goes through SSLStream
-    ''' instead of the raw stream.
-    ''' </summary>
-    Public Async Function SendAsync(ByVal len As Integer,
-                                    ct As CancellationToken) As Task
-        Dim ns As IO.Stream
-        If UsingSSL Then
-            ns = SSLStream
-        Else
-            ns = tcpc.GetStream
-        End If
-
-        Await ns.WriteAsync(iobuf, 0, len, ct)
-
-    End Function
-
-    Public Async Function ReceiveAsync(ByVal ct As CancellationToken) As Task
-        Dim ns As IO.Stream
-        If UsingSSL Then
-            ns = SSLStream
-        Else
-            ns = tcpc.GetStream
-        End If
-
-        ' Resetting first makes the read land at offset 0, overwriting the previous packet.
-        BytesReceived = 0
-
-        ' A single read may return less than a full packet, and zero means the peer closed. The
-        ' token only abandons the wait: the read itself is not given it and can still complete
-        ' into iobuf.
-        BytesReceived = Await ns.ReadAsync(iobuf, BytesReceived, PacketLength - BytesReceived).WithCancellation(ct)
-
-    End Function
 
     Private Function cbCertVal(sender As Object, cert As X509Certificate, chain As X509Chain, PEs As SslPolicyErrors) As Boolean
 

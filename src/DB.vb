@@ -134,4 +134,13 @@ Public Class DB
 
     End Class
 
+    ''' <summary>
+    ''' Activity codes for RecordUserActivity after the central service has done its work, numbered
+    ''' apart from the ActCode values.
+    ''' </summary>
+    Public Enum eActivity As Integer
+        UnlockAccountOK = 300
+        SetPasswordOK = 301
+    End Enum
+
 End Class

@@ -14,7 +14,7 @@ Partial Public Class Email
     ''' <param name="sCcAddr">Cc address(es)</param>
     ''' <param name="sBccAddr">Bcc address(es)</param>
     ''' <returns>Result of queueing the message</returns>
-    Public Overloads Shared Async Function SendAlertEmailv3(sSubj As String, sDom As String, sADAcct As String, sADAttr As String, sMsg As String, sMailTo As String, sCcAddr As String, sBccAddr As String, blnIsHtml As Boolean, blnHighPriority As Boolean) As Task(Of Email.SentAlertResult)
+    Public Overloads Shared Async Function SendAlertEmailv3(sSubj As String, sDom As String, sADAcct As String, sADAttr As String, sMsg As String, sMailTo As String, sCcAddr As String, sBccAddr As String, ct1 As Threading.CancellationToken, ct2 As Threading.CancellationToken) As Task(Of Email.SentAlertResult)
         ' This value is returned unchanged when To, Cc and Bcc are all blank, so nothing is queued
         ' or logged.
         Dim esrRslt As SentAlertResult = SentAlertResult.No_Destination     ' Assume we have no Destination until proven otherwise
@@ -31,7 +31,7 @@ Partial Public Class Email
                 End If
             End If
             ' Now send Mail
-            esrRslt = Await SendAlertEmailv3(sSubj, sDom, sADAcct, sMsg, sMailTo, sCcAddr, sBccAddr, blnIsHtml, blnHighPriority)
+            esrRslt = Await SendAlertEmailv3(sSubj, sDom, sADAcct, sMsg, sMailTo, sCcAddr, sBccAddr, ct1, ct2)
             ' A non-success result is logged and returned, not thrown.
             If esrRslt <> SentAlertResult.Success Then mLog4.Log4.Fatal(String.Format("Error sending {4}{0}{0}Result: {1} for User {2} on Domain {3}",
                                                                                vbCrLf, esrRslt.ToString, sADAcct, sDom, sADAttr))
@@ -55,7 +55,7 @@ Partial Public Class Email
     ''' <param name="sCcAddr">Cc address(es)</param>
     ''' <param name="sBccAddr">Bcc address(es)</param>
     ''' <returns>Result of queueing the message</returns>
-    Public Overloads Shared Async Function SendAlertEmailv3(sSubj As String, sDom As String, sADAcct As String, sMsg As String, sMailTo As String, sCcAddr As String, sBccAddr As String, blnIsHtml As Boolean, blnHighPriority As Boolean) As Task(Of Email.SentAlertResult)
+    Public Overloads Shared Async Function SendAlertEmailv3(sSubj As String, sDom As String, sADAcct As String, sMsg As String, sMailTo As String, sCcAddr As String, sBccAddr As String, ct1 As Threading.CancellationToken, ct2 As Threading.CancellationToken) As Task(Of Email.SentAlertResult)
         Dim esrRslt As SentAlertResult = SentAlertResult.No_Destination
 
         ' Begin with To addresses
@@ -79,7 +79,7 @@ Partial Public Class Email
 
         Try
             Dim oQEmail As New QueueCSEmail()
-            Await oQEmail.QueueCSMail(sMailTo, sSubj, sMsg, sCcAddr, sBccAddr, blnIsHtml, blnHighPriority)
+            Await oQEmail.QueueCSMail(sMailTo, sSubj, sMsg, sCcAddr, sBccAddr, ct1, ct2)
             ' Success is logged only after queueing completes; on failure the same text is logged
             ' as Fatal.
             mLog4.Log4.Debug(sLogMsg)

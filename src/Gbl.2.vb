@@ -72,7 +72,7 @@ Partial Public Class Gbl
     Public Shared Async Function CheckCIFsAsync(ByVal srv As HttpServerUtility,
                                                 ByVal ct As CancellationToken) As Task
         Dim myName As String = TraceHelper.GetMemberName("CheckCIFsAsync")
-        Dim cif As CIFInfo
+        Dim cif As MPImgInfo
 
         ' Non-blocking try-lock. The first request to swap 0 for 1 runs the pass, and concurrent
         ' requests skip it rather than wait. The shared SsprStopWatch is only touched while the
@@ -107,7 +107,7 @@ Partial Public Class Gbl
     ''' <summary>
     ''' Validates the secured copies of one custom include file, renaming extraneous ones
     ''' </summary>
-    Private Shared Async Function CheckCIFAsync(ByVal cif As CIFInfo,
+    Private Shared Async Function CheckCIFAsync(ByVal cif As MPImgInfo,
                                                 ByVal srv As HttpServerUtility,
                                                 ByVal ct As CancellationToken) As Task
         Dim myName As String = TraceHelper.GetMemberName("CheckCIFAsync")
@@ -142,10 +142,10 @@ Partial Public Class Gbl
                             cifData.DbMd5Str = customMd5
                             Try
                                 ' Linked to the request timeout so the check stops with the
-                                ' request; bl is called with cifData when that token fires.
+                                ' request; cbCancellationToken is called with cifData when that token fires.
                                 Dim cts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(ct)
                                 Dim ctsToken As CancellationToken = cts.Token
-                                ctsToken.Register(AddressOf bl, cifData)
+                                ctsToken.Register(AddressOf cbCancellationToken, cifData)
                                 Log4.Debug(myName & " about to Await tskCheckFileAsyncCT")
                                 Await tskCheckFileAsyncCT(cifData, cts.Token)
                                 Dim doneMsg As String = myName & " awaited async task"
@@ -319,10 +319,10 @@ Partial Public Class Gbl
         motd.newpage = newpage
         motd.req = req
         Try
-            ' Linked to the request timeout; bm is called with motd when it fires.
+            ' Linked to the request timeout; cbCancellationToken is called with motd when it fires.
             Dim cts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(req.TimedOutToken)
             Dim ctsToken As CancellationToken = cts.Token
-            ctsToken.Register(AddressOf bm, motd)
+            ctsToken.Register(AddressOf cbCancellationToken, motd)
             Log4.Debug(myName & " about to Await tskReadFileAsyncCT")
             Await tskReadMotdFileAsyncCT(motd, cts.Token)
             Dim doneMsg As String = myName & " awaited tskReadFileAsyncCT"

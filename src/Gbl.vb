@@ -14,7 +14,7 @@ Imports log4net
 Imports SSPR.DB
 Imports SSPR.Resources
 
-Public Class Gbl
+Partial Public Class Gbl
 
     Public Const DBShareName As String =    "JalremexSSPRDB$"
     Public Const dfltDBFileName As String = "JalremexSSPR.mdf"
@@ -42,7 +42,6 @@ Public Class Gbl
     Public Shared rand As New Random
     Public Shared iCounter As Long    'added this to handle multiple moves to save with different file names
 
-    Protected Friend Shared mpImgLkObj As New Object
     Public Shared ReadOnly Log4 As ILog = LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType)
     <Flags>
     Protected Friend Enum SSPR_Instr2_Flags
@@ -214,6 +213,14 @@ Public Class Gbl
         End Try
         Return rtn
     End Function
+
+    ''' <summary>
+    ''' count the users that are not disabled into AppConfig.LicDBCnt
+    ''' </summary>
+    Protected Friend Shared Sub GetDBEnabledUsers(ByVal DB1Ents As Database1Entities)
+        AppConfig.LicDBCnt = DB1Ents.Users.Count(Function(u As User) Not u.Disabled)
+        Log4.Debug("GetDBEnabledUsers LicDBCnt=" & AppConfig.LicDBCnt.ToString)
+    End Sub
 
     Protected Friend Shared Function UserRecUpdateName(UID As Integer, UNam As String, ADEmail As String, SessID As String) As UserRec
         Log4.Debug(String.Format("At UserRecUpdateName with:{0}UID {1} UNam {2}{0}SessID {3}", vbCrLf, UID, UNam, SessID))
@@ -609,7 +616,7 @@ Public Class Gbl
     ''' </summary>
     ''' <param name="UID">User Identifier</param>
     ''' <returns>(UserRec) - if UID was bad, returns nothing</returns>
-    Protected Friend Shared Function UserRecGetByID(ByVal UID As String, ByVal SessID As String, ByRef fromCache As Boolean) As UserRec
+    Protected Friend Shared Function UserRecGetByID(ByVal UID As String, ByVal SessID As String, Optional ByRef fromCache As Boolean = False) As UserRec
         fromCache = False
         Dim Mname As String = TraceHelper.GetMemberName
 
@@ -1882,6 +1889,25 @@ Public Class Gbl
                              vbCrLf, sStateEnum.ToString, Request.Path, AccessedBy(Request))
     End Function
 
+    ''' <summary>
+    ''' log an exception of a page and redirect to ErrorPage.aspx
+    ''' </summary>
+    Protected Friend Shared Sub ErrorPage(pg As Page, ex As Exception)
+        Log4.Error("ErrorPage for " & pg.Request.Path, ex)
+        Dim url As String = MakeURLSecure("ErrorPage.aspx", pg.Request.Url)
+        pg.Response.Redirect(url, False)
+        Log4.Debug("Did Redirect to " & url & " so now CompleteRequest")
+        HttpContext.Current.ApplicationInstance.CompleteRequest()
+    End Sub
+
+    ''' <summary>
+    ''' queue an alert e-mail to the user without waiting for it (see Email.QueueUserAlertEmail)
+    ''' </summary>
+    Protected Friend Shared Sub SendUserAlertEmail(emTo As String, emCc As String, emBcc As String, subj As String, dName As String, uName As String, msgBody As String, log4msgIdStr As String)
+        Log4.Debug("SendUserAlertEmail " & log4msgIdStr)
+        Email.QueueUserAlertEmail(emTo, emCc, emBcc, subj, dName, uName, msgBody, log4msgIdStr, CancellationToken.None, CancellationToken.None)
+    End Sub
+
     Protected Friend Shared Function MinPositiveInteger(i1 As Integer, i2 As Integer) As Integer
         Dim rtn As Integer = Math.Min(i1, i2)
         If rtn <= 0 Then
@@ -1941,186 +1967,11 @@ Public Class Gbl
         End Try
     End Sub
 
-    ''' <summary>
-    ''' ends up setting the source of the images on the page based on the query string
-    ''' </summary>
-    Protected Friend Shared Async Function GetStdHdrFtrImgs(mstr As SSPR.MasterPage, _
-                                                            srvr As HttpServerUtility, _
-                                                            rqst As HttpRequest) As Task
-        Dim qryStr As String = rqst.QueryString("bgi")
-        Dim qryInt As Integer = -1
-        If qryStr IsNot Nothing Then
-            Integer.TryParse(qryStr, qryInt)
-
-            If qryInt < 0 OrElse qryInt >= SSPR_MPFtrs.Length Then qryInt = -1
-        End If
-        Await mstr.GetStdHdrFtrImgs(srvr, qryInt)
-    End Function
-
-    ''' <summary>
-    ''' gets both logo images and opens their files as memory
-    ''' </summary>
-    ''' <param name="svr"></param>
-    Protected Friend Shared Async Function CheckCIFsAsync(svr As HttpServerUtility, ct As CancellationToken) As Task
+    Private Shared Sub cbCancellationToken(state As Object)
         Dim Mname As String = TraceHelper.GetMemberName
-
-        If Interlocked.Increment(CIFsLockTaken) = 1 Then
-            If SSPR_MPFtrs Is Nothing OrElse SSPR_MPFtrs.Length = 0 Then
-                Throw New ApplicationException("SSPR_MPFtrs is improperly defined")
-            End If
-            If SSPR_MPHdrs Is Nothing OrElse SSPR_MPHdrs.Length = 0 Then
-                Throw New ApplicationException("SSPR_MPHdrs is improperly defined")
-            End If
-            ' header
-            For i As Integer = 0 To SSPR_MPHdrs.Length - 1
-                Dim imd As MPImgInfo = SSPR_MPHdrs(i)
-                Dim f1 As String() = imd.CustomFilename.Split(SepChrs)
-                If f1.Length <> 1 AndAlso f1.Length <> 2 Then
-                    Throw New ApplicationException("CustomHeaderSeparator must be either one or two filenames separated by """ & CustomHeaderSeparator & """")
-                End If
-                For Each fnam1 As String In f1
-                    Dim slFname As String = Regex.Replace(fnam1.Trim, "(\.[^.]+)$", ImgSfx & "$1")
-                    imd.SecuredFilename = (assetsPhysPath & AppConfig.MPImgLkup & slFname)
-                Next
-                SSPR_MPHdrs(i) = imd
-            Next
-            ' footer
-            For i As Integer = 0 To SSPR_MPFtrs.Length - 1
-                Dim imd As MPImgInfo = SSPR_MPFtrs(i)
-                Dim f1 As String() = imd.CustomFilename.Split(SepChrs)
-                If f1.Length <> 1 AndAlso f1.Length <> 2 Then
-                    Throw New ApplicationException("CustomHeaderSeparator must be either one or two filenames separated by """ & CustomHeaderSeparator & """")
-                End If
-                For Each fnam1 As String In f1
-                    imd.SecuredFilename = (assetsPhysPath & AppConfig.MPImgLkup & fnam1)
-                Next
-                SSPR_MPFtrs(i) = imd
-            Next
-            Dim rslt1 As Task() = {CheckCIFAsync(SSPR_MPFtrs(0), svr, ct),
-                                   CheckCIFAsync(SSPR_MPFtrs(1), svr, ct),
-                                   CheckCIFAsync(SSPR_MPFtrs(2), svr, ct),
-                                   CheckCIFAsync(SSPR_MPFtrs(3), svr, ct),
-                                   CheckCIFAsync(SSPR_MPFtrs(4), svr, ct),
-                                   CheckCIFAsync(SSPR_MPFtrs(5), svr, ct),
-                                   CheckCIFAsync(SSPR_MPFtrs(6), svr, ct),
-                                   CheckCIFAsync(SSPR_MPFtrs(7), svr, ct),
-                                   CheckCIFAsync(SSPR_MPFtrs(8), svr, ct),
-                                   CheckCIFAsync(SSPR_MPFtrs(9), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(0), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(1), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(2), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(3), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(4), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(5), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(6), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(7), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(8), svr, ct),
-                                   CheckCIFAsync(SSPR_MPHdrs(9), svr, ct)}
-            Task.WaitAll(rslt1)
-        End If
-    End Function
-
-    ''' <summary>
-    ''' async routine to check that 1 logo image exists
-    ''' </summary>
-    ''' <returns></returns>
-    Private Shared Async Function CheckCIFAsync(iinfo As MPImgInfo, svr As HttpServerUtility, _
-                                                ct As CancellationToken) As Task
-        Dim Mname As String = TraceHelper.GetMemberName
-
-        Try
-            Dim fnam1 As String = iinfo.SecuredFilename
-            '    check that it exists as a plain image
-            Dim f1info As New FileInfo(fnam1)
-            If Not f1info.Exists Then
-                SyncLock (mpImgLkObj)
-                    Log4.Error(String.Format("{2} - File {0} does not exist for folder {1}", fnam1, svr.MapPath("."), Mname))
-                    Throw New ApplicationException(String.Format("{0} - File {1} does not exist", Mname, fnam1))
-                End SyncLock
-            End If
-        Catch ex As Exception
-            Log4.Error(String.Format("{0}: Error processing secured images", Mname), ex)
-        End Try
-    End Function
-
-    ''' <summary>
-    ''' async routine to read new news message into pnl
-    ''' </summary>
-    ''' <returns></returns>
-    Private Shared Async Function tskCheckFileAsyncCT(md As MotdData, _
-                                                      ct As CancellationToken) As Task
-        Dim f1info As New FileInfo(md.filpath)
-
-        If f1info.Exists Then
-            Log4.Debug(String.Format("File {0} exists", md.filpath))
-            If String.IsNullOrWhiteSpace(AppConfig.MotdMd5) Then
-                md.filtxt = File.ReadAllText(md.filpath)
-                tskReadMotdFileAsyncCT(md, ct)    ' start up the UpdatePnl task
-                Return
-            End If
-
-            md.filtxt = File.ReadAllText(md.filpath)
-
-            tskReadMotdFileAsyncCT(md, ct)    ' start up the UpdatePnl task
-        Else
-            Log4.Debug(String.Format("File {0} was not found", md.filpath))
-        End If
-    End Function
-
-    Private Shared Sub cbCancellationToken(md As MotdData)
-        Dim Mname As String = TraceHelper.GetMemberName
+        Dim md As MotdData = DirectCast(state, MotdData)
         Log4.Debug(Mname & ": Timeout for " & md.filpath)
     End Sub
-
-
-    ''' <summary>
-    ''' async routine to read new news message into pnl
-    ''' </summary>
-    ''' <returns></returns>
-    Private Shared Async Function tskReadMotdFileAsyncCT(md As MotdData, _
-                                                         ct As CancellationToken) As Task
-        Dim ifrmRead As String = System.Security.Cryptography.SHA256.Create().ComputeHash(Encoding.Unicode.GetBytes(md.filtxt)).ToHexString
-        Dim ifrmSrc As String = AppConfig.IFrameImgLkup & AppConfig.ImgPrefix & ifrmRead & "_secured.aspx?h=" & md.ifrmht.ToString
-
-        If Not String.IsNullOrWhiteSpace(md.ifrmscrl) Then
-            ifrmSrc &= "&s=" & md.ifrmscrl
-        End If
-        md.ifrm.Attributes.Item("src") = ifrmSrc
-
-        Dim file2 As String = assetsPhysPath & AppConfig.IFImgLkup & AppConfig.ImgPrefix & ifrmRead & "_secured.aspx"
-        Dim f2info As New FileInfo(file2)
-        If Not f2info.Exists Then
-            If Not Directory.Exists(f2info.DirectoryName) Then
-                Directory.CreateDirectory(f2info.DirectoryName)
-            End If
-            'use synclock here to prevent multiple threads from writing the same file
-            SyncLock (mpImgLkObj)
-                Dim strm1 As New StreamWriter(file2)
-                Dim pnlhead1 As String = File.ReadAllText(assetsPhysPath & "Setup.aspx.html") '    get the pnlhead html
-                Log4.Debug(String.Format("PnlHeadi=" & String.Format("File {0} exists", file2)))
-                strm1.Write(pnlhead1)
-                strm1.Write(md.filtxt)
-                strm1.Close()
-            End SyncLock
-        End If
-    End Function
-
-    ''' <summary>
-    ''' may be called directly or async to both ensure CIFs are set up
-    ''' get async stream
-    ''' insert html text for the news message
-    ''' get async stream
-    ''' async routine to set src of iframe
-    ''' </summary>
-    Protected Friend Shared Async Function GetMotdAsync(filpath As String, pnl As Panel, _
-                                                        DbMd5Str As String, ifrmHt As Integer, ifrmScrl As String, ifrm As HtmlIframe, _
-                                                        newpage As String, req As HttpRequest) As Task
-        Dim mdat1 As New MotdData() With {.filpath = filpath, .pnl = pnl, .ifrm = ifrm, .ifrmht = ifrmHt, .ifrmscrl = ifrmScrl, _
-                                          .DbMd5Str = DbMd5Str, .filtxt = Nothing, .newpage = newpage, .req = req}
-        Dim ctsk1 As CancellationTokenSource = New CancellationTokenSource
-        ctsk1.CancelAfter(2000)
-        Await tskCheckFileAsyncCT(mdat1, ctsk1.Token)
-    End Function
 
     Public Shared Sub DumpSession(ssn As HttpSessionState)
         Log4.Debug("DumpSession item count: " & ssn.Keys.Count.ToString)

@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 Option Infer Off
 
-Imports SSPR.AppCode
 Imports System.IO
 Imports System.Text
 Imports System.Web

@@ -1,4 +1,5 @@
 Imports log4net
+Imports System.Security.Cryptography
 Imports System.Net.Sockets
 Imports System.Threading
 Imports System.Text
@@ -48,18 +49,138 @@ Partial Public Class NewPassword
     End Property
 
 
-    Protected Async Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
-        ' This runs on every load, postbacks included, so UID is set before any handler or the UR
-        ' property reads it.
-        UID = Helper.GetValidatedSessionUID(Request, Session)   ' make sure session is still alive
+    ''' <summary>
+    ''' Only a session in the SecurityQuestionsPassed state gets the form; any other state goes to
+    ''' ImproperSequence.aspx, and a missing UR goes to ErrorPage.aspx.
+    ''' </summary>
+    Private Async Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim methodName As String = TraceHelper.GetMemberName(NameOf(Page_Load))
+        ' Counts as a post only when ASP.NET reports a postback and the HTTP method is POST, in
+        ' any letter case.
+        Dim isPost As Boolean = IsPostBack AndAlso
+            String.Equals(Request.HttpMethod, "POST", StringComparison.OrdinalIgnoreCase)
 
-        If Not IsPostBack Then
-            ' Localized text is applied only on the first load. On postback the control properties
-            ' come back from view state.
-            SetupLocalResources()
+        Gbl.NoBrowserCaching(Request, Response) ' because no recent callcentralserver response
 
-            Log4.Debug("NewPwd First load")
+        ' do most page setup first, before any code needed to determine visibility of controls
+        ' (server doesn't send visible cue in Postback)
+        SetupLocalResources()
+
+        ' Both error divs start hidden on every load and become visible only where later code sets
+        ' display to block.
+        pnlError.Style.Item("display") = "none" ' a <div> not a server control
+        pnlNewPwdError.Style.Item("display") = "none" ' another div
+
+        mLog4.Log4.Debug($"{methodName}: Set pnlError.Style.Item(""display"")={pnlError.Style.Item("display")}")
+
+        Dim SessState As Integer
+        ' A missing or non-numeric session value leaves SessState at 0, which fails the state
+        ' check below.
+        Integer.TryParse(CType(Session("SessionState"), String), SessState)
+        If SessState <> Gbl.SessionStates.SecurityQuestionsPassed Then
+            ' bad state param - check where page came from 
+            '   should be DefOrSpecCreds.aspx so could have come back 
+            '   from any page further along in process
+            ' do not redirect if Credential Provider messed with the page flow 
+            mLog4.Log4.Error(Gbl.ImpropSeq(SessState, Request))
+
+            Dim newUrlStrImproper As String = Gbl.MakeURLSecure("ImproperSequence.aspx", Request.Url)
+            ' Redirect with False does not end the response, so CompleteRequest skips the
+            ' remaining pipeline events and Return stops the rest of Page_Load.
+            Response.Redirect(newUrlStrImproper, False)
+            mLog4.Log4.Debug("Did Redirect to " & newUrlStrImproper & " so now CompleteRequest")
+            HttpContext.Current.ApplicationInstance.CompleteRequest()
+            Return
         End If
+
+        ' A missing UID is only logged and does not stop the load; UID is then left unchanged.
+        Dim thisUIDO = Session("UID")
+        If thisUIDO IsNot Nothing Then
+            Dim thisUID = CType(thisUIDO, Integer)
+            mLog4.Log4.Info($"In NewPwd Page_Load pulling UID {thisUID.ToString} from SID {Session.SessionID}")
+            ' Zero and negative values both throw here, and Page_Load does not catch it.
+            If thisUID <= 0 Then Throw New ApplicationException("In NewPwd Page_Load UID was 0")
+            UID = CType(thisUIDO, Integer)
+        Else
+            mLog4.Log4.Error($"In NewPwd Page_Load no UID in SID {Session.SessionID}")
+        End If
+
+        If IsNothing(UR) Then
+            mLog4.Log4.Error($"In NewPwd Page_Load but no UR")
+            Dim newUrlStrErr As String = Gbl.MakeURLSecure("ErrorPage.aspx", Request.Url)
+            Response.Redirect(newUrlStrErr, False)
+            mLog4.Log4.Debug("Did Redirect to " & newUrlStrErr & " so now CompleteRequest")
+            HttpContext.Current.ApplicationInstance.CompleteRequest()
+            Return
+        End If
+
+        DName = UR.Domain
+        UName = UR.Name
+        emAddl = UR.EmailAddl
+        ADEmail = UR.EmailMain
+        ' Only the first separator character is used, e.g. domain CORP, name jdoe and a first
+        ' separator of "\" give CORP\jdoe.
+        domUser = DName & CStr(AppConfig.DomSepChrs(0)) & UName
+
+        Session.Timeout = AppConfig.SessionTimeoutMins ' do each time Page Loads
+        Dim href As String = Request.Url.AbsoluteUri
+        ' String.Replace is case-sensitive, so a URL with other casing is left unchanged and the
+        ' refresh below reloads this page.
+        Dim SessExpPage As String = href.Replace("NewPassword.aspx", "SessionExpired.aspx")
+        ' The browser moves to SessionExpired.aspx two seconds after the timeout, e.g. 20 minutes
+        ' gives "1202;URL=...".
+        Response.AppendHeader("Refresh", Convert.ToString(AppConfig.SessionTimeoutMins * 60 + 2) & ";URL=" & SessExpPage)
+        ' The expiry label, message of the day and header/footer are built on the first request
+        ' only.
+        If Not isPost Then
+            Dim SessExpTime As String = CStr(DateTime.Now.AddMinutes(AppConfig.SessionTimeoutMins))
+            Dim LocRes = GetLocalResourceObject("lblSessionExpiresResource1.Text").ToString()
+            ' The resource string takes {0} as the expiry time in server local time and current
+            ' culture, and {1} as the minutes.
+            lblSessionExpires.Text = String.Format(LocRes, SessExpTime, AppConfig.SessionTimeoutMins)
+
+            ' Display MOTD
+            Dim motdpath As String = "Message_New-Password_secured.html" ' will be different file each time
+            ' also see file in Default_aspx_vb where motd path is defined, could make it a system variable
+            ' md5 will be reset any time the file changes
+
+            Dim motdpage As String = AppConfig.MotdNP
+            If Not String.IsNullOrWhiteSpace(motdpage) Then
+                ' Only the extension is taken from the configured page, e.g. a .htm setting gives
+                ' Message_New-Password_secured.htm.
+                motdpath = IO.Path.ChangeExtension(motdpath, IO.Path.GetExtension(motdpage))
+            End If
+            Await Gbl.GetMotdAsync(Server.MapPath($"~/{motdpath}"), Me.pnlMotd,
+                                   AppConfig.MotdNPMd5, AppConfig.MotdNPHeight, AppConfig.MotdNPScroll, ifrmMotd, motdpath, Request)
+
+            ' if not post back then Session is untouched - exipre time only computed once at beg of session
+            ' but we want to display it each time page is loaded
+            ' NOTE if any code behind accesses a session variable that will restart the expire time even if Timeout property is not changed
+            ' so any action even if no actual postback will refresh the session
+            ' to actually test if a page was loaded via postback must use Request.
+
+            ' get standard Header and Footer
+            Await Gbl.GetStdHdrFtrImgs(Me.Master.Master, Server, Request)
+        End If
+
+        ' These two types of page (SecQ Valid and NewPassword) have password text boxes which must be linked to show/hide button
+        ' to set focus:
+        ' for FireFox: set PasswordInput.focus() then select(length, length)
+        ' for Safari (desktop or iOS):  PasswordInput.focus(); ==> but does NOT put cursor at the end of present text!
+        ' for Opera and Chrome (desktop and mobile and iOS-Chrome):  PasswordInput.focus(); PasswordInput.select();
+        ' so for CHrome and Opera and Safari set focus with selection for Fx use SetSelAllOnFocus
+        ' for IE does not matter, and Edge (IE11/10 use old way, ver 12 standard way)
+
+        ' we must use Javascript method rather than the more general Page.SetFocus(mycontrol.ClientId) to set ctrl focus
+        ' before load or after asynchronous postback so focus is set after a subsequent postback - as from the ShowPwd button
+        ' ==> best to send ScriptManager.RegisterStartupScript since SetFocus does not survive postbacks at all (without UpdatePanel/SetFocusOnError)
+        Dim txtInput = tbPassword
+        ' Runs on postbacks too, so focus is restored after the show/hide password button posts
+        ' back.
+        Gbl.SetFocusAndPosition(Me, Request.Path, txtInput.ClientID, btnUpdatePwd.ClientID)
+
+        mLog4.Log4.Debug("End of " & methodName)
+
     End Sub
 
     Private Sub SetupLocalResources()
@@ -138,6 +259,7 @@ Partial Public Class NewPassword
         ' All four flags are reset so PreRenderComplete acts only on this click's outcome.
         csError = Nothing : csUnlockFlag = False : csPwdStatus = False : csPwdRetry = False
         Log4.Debug("Start btnUpdatePwd_Click with UID=" & UID.ToString)
+        Await ConverseWithCentServAsync()
         pwd = tbPassword.Text
         ' Clearing the box keeps the entered password from being written back into the response.
         tbPassword.Text = ""
@@ -148,7 +270,25 @@ Partial Public Class NewPassword
         ' csUnlockFlag True sends PreRenderComplete down the unlock branch, giving an
         ' UnlockAccountOK record and the AccountUnlocked page.
         csError = Nothing : csUnlockFlag = True : csPwdStatus = False : csPwdRetry = False
+        Await ConverseWithCentServAsync()
     End Sub
+
+    ''' <summary>
+    ''' One exchange with the central service for either button; asyncWebsiteTimeoutMillisecs ends it
+    ''' by closing the connection through cbCancellationToken. A failure is already shown by
+    ''' tskWsConverseWithCentServAsync and leaves csPwdStatus False, so the page renders again.
+    ''' </summary>
+    Private Async Function ConverseWithCentServAsync() As Task
+        Using asc As New AsyncClient(), cts As New CancellationTokenSource(asyncWebsiteTimeoutMillisecs)
+            Using cts.Token.Register(Sub() cbCancellationToken(asc))
+                Try
+                    Await tskWsConverseWithCentServAsync(asc, cts.Token)
+                Catch ex As Exception
+                    Log4.Error("NewPwd exchange with the central service failed", ex)
+                End Try
+            End Using
+        End Using
+    End Function
 
     Private Sub NewPassword_PreRenderComplete(sender As Object, e As EventArgs) Handles Me.PreRenderComplete
         Dim ipaddress, TargetUrl As String
@@ -176,44 +316,322 @@ Partial Public Class NewPassword
         End If
     End Sub
 
+    ''' <summary>
+    ''' One session with the central server: connect, the establish exchange, then one encrypted and
+    ''' MACed password message and its verified reply. The result is left in csPwdStatus, csPwdRetry
+    ''' and csError; failures show lblError and throw.
+    ''' </summary>
     Private Async Function tskWsConverseWithCentServAsync(ByVal asc As AsyncClient, ct As CancellationToken) As Task
-        Dim rcsb As StringBuilder = Nothing
+        Dim methodName As String = TraceHelper.GetMemberName(NameOf(tskWsConverseWithCentServAsync))
+        Try
+            If csBusy Then
+                mLog4.Log4.Debug($"{methodName}: Just returning because busy") : Return
+            End If
+            ' csPwdStatus is cleared first so that only a reply that passes the MAC check can set
+            ' it.
+            csBusy = True : csPwdStatus = False
+            mLog4.Log4.Debug($"{methodName}: about to Await asc.AsyncCSConnect()")
 
-        Dim ReadBuffer(255) As Byte
-        Dim sMsg1 As String, sMsg2 As String
-        Dim TimeoutSeconds As Integer
-        Dim reqLen, resLen As Integer
-        Dim u1, u2, u3, u4 As UInt32
-        Dim nr As Integer
-        Dim seForm As Integer
-        Dim szse As Integer = 0
+            Await asc.AsyncCSConnect() ' will do init and then connect
 
-        asc.bytesReceived = 0
+            Dim errReturn = asc.sbResults.ToString()
+            mLog4.Log4.Debug($"{methodName}: did Await asc.AsyncCSConnect() result: {errReturn}")
 
-        Log4.Debug("Connect to CentralServices at " & asc.ClientServer.Socket.RemoteEndPoint.ToString)
+            ' A connect failure leaves text in sbResults; it goes to csError without a throw.
+            If Not String.IsNullOrWhiteSpace(errReturn) Then
+                csError = errReturn : Return ' message already logged
+            End If
 
-        ' With a 1000 ms receive timeout, a silent server makes the Receive below throw a
-        ' SocketException after about one second instead of blocking.
-        asc.ClientServer.Socket.ReceiveTimeout = 1000
+            ' first exchange EstabReq EstabResp
+            ' check state first
+            ' set initial state for this message type
+            If asc.CurrentState <> 0 Then
+                ' The establish request is only sent from state 0.
+                Dim errmsg4 = "A protocol error has occurred - code 1"
+                Dim ex6 As New ApplicationException(errmsg4)
+                mLog4.Log4.Fatal(ex6)
+                lblError.Text = GetLocalResourceObject("lblErrorText3").ToString()
+                pnlError.Style.Item("display") = "block"
 
-        Dim EstablishSessionFlags As AsyncClient.SessionFlags = AsyncClient.SessionFlags.NONE
-        Dim establish As New AsyncClient.ClientServer.MessageHeader.EstablishSession.Request(False)
-        ComposeEstablishSessionMsg(asc, EstablishSessionFlags)
-        asc.ClientServer.Socket.Send(asc.iobuf, asc.wLen, SocketFlags.None)
-        Log4.Debug("Establish header sent")
+                Dim msgalert As String = $"alert('{lblError.Text}')"
+                ScriptManager.RegisterStartupScript(Me, [GetType](), "Info", msgalert, True)
+                ' This throw is caught by the outer Catch below, which sets lblError to
+                ' lblErrorText4 and throws a new ApplicationException.
+                Throw ex6 ' caught and displayed/Response.Redirect in calling routine
+            End If
+            asc.CurrentState = &H20002UI
+            Dim establish As AsyncClient.SessionFlags = AsyncClient.SessionFlags.FLAG_BASIC_SECURITY
 
-        ' bytesReceived is the count from this single Receive call, which can be fewer bytes than
-        ' iobuf holds.
-        asc.bytesReceived = asc.ClientServer.Socket.Receive(asc.iobuf, asc.iobuf.Length, SocketFlags.None)
-        Log4.Debug("Establish response received")
+            Dim emsg As Integer = ComposeEstablishSessionMsg(asc, establish) ' NOTE asc is passed ByRef so is updated
 
-        asc.HeaderReceive()
-        ' A timeout of 0 means no timeout on any later Receive.
-        asc.ClientServer.Socket.ReceiveTimeout = 0
-        asc.ClientServer.Socket.Shutdown(SocketShutdown.Receive)
+            asc.MessageCode = asc.CurrentState
+            mLog4.Log4.Debug($"{methodName}: doing await asc.SendAsync")
+            Await asc.SendAsync(emsg, ct)
 
-        Log4.Debug("At tsk.DoContinue = " & asc.ev.Header.Command.DoContinue.ToString)
+            mLog4.Log4.Debug($"{methodName}: completed await asc.SendAsync")
+            asc.HeaderReceived = False : asc.BytesReceived = 0 ' prepare to get back EstabResp
+            asc.BytesExpected = 20 ' header only
+            ' Reads the 20-byte reply header first: Bytes2Go = 20 - 0 = 20.
+            asc.Bytes2Go = CInt(asc.BytesExpected - asc.BytesReceived)
+            mLog4.Log4.Debug($"{methodName}: doing await asc.ReceiveAsync for Estab")
+            asc.ErrorText = String.Empty
+            Await asc.ReceiveAsync(ct).ConfigureAwait(True)
 
+            Dim isConnected As Boolean = asc.tcpc.Client.Connected
+            mLog4.Log4.Debug($"{methodName}: completed await asc.ReceiveAsync for Estab - connected={isConnected}")
+
+            If Not isConnected Then
+                Dim errmsg3 = "Lost network connection. Code 1"
+                Dim ex5 As New ApplicationException(errmsg3)
+                mLog4.Log4.Error(ex5)
+                lblError.Text = GetLocalResourceObject("lblErrorText4").ToString()
+                pnlError.Style.Item("display") = "block"
+                Dim msgalert As String = $"alert('{lblError.Text}')"
+                ScriptManager.RegisterStartupScript(Me, [GetType](), "Info", msgalert, True)
+                Throw ex5 ' caught and displayed/Response.Redirect in calling routine
+            End If
+
+            Dim encIV As Byte() = New Byte(15) {}
+
+            Dim encdat As Byte() = Nothing
+            Dim cipherBytes As Byte() = Nothing
+            ' 32 bytes is an AES-256 key; HMkey holds Wkey followed by 32 bytes of asc.Key.
+            Dim Wkey As Byte() = New Byte(31) {}
+            Dim HMkey As Byte() = New Byte(63) {}
+
+            ' pwd is encrypted and sent
+            ' cannot change pwd simply by resending old one as current pwd so alg always complains
+            ' send random if never set, otherwise last unlocked pwd (or default if just unlocked)
+
+            Dim temp64 As Byte() = New Byte(52) {}
+
+            ' temp64 is split up: bytes 0-3 and 4-7 go to the record, 8-23 become the IV, and 24
+            ' onward is the unlock password.
+            AsyncClient.GetNonZeroBytes(temp64, 0, temp64.Length)
+            Array.Copy(temp64, 8, encIV, 0, 16)
+
+            ' Random.Next excludes its upper bound, and 24 + pwdLen must stay within the 53 bytes
+            ' of temp64. The user-password branch replaces this array.
+            Dim pwdLen As Integer = CInt(Gbl.rand.Next(pwdMinBytes, pwdMaxBytes)) ' random length for password field
+            ' not sure why it should need to be random length - can be fixed length since still pad to alg multiple
+            Dim PlainBytes(pwdLen - 1) As Byte
+
+            If csUnlockFlag Then
+                Array.Copy(temp64, 24, PlainBytes, 0, pwdLen)
+            Else
+                PlainBytes = System.Text.Encoding.UTF8.GetBytes(tbPassword.Text.Trim()) ' with the BOM filtered out
+            End If
+
+            Dim PlainLen As Integer = CInt(PlainBytes.Length) ' for 16 byte password this will be 16
+
+            Dim msglen As Integer
+            ' iobuf is shared with asc and holds both send and reply. It must fit 89 + PlainLen
+            ' bytes plus padding.
+            Dim iobuf As Byte() = asc.iobuf ' use static buffer rather than allocating new one
+
+            ' DO encryption and Send
+            Dim HMbytes As Byte() = Nothing
+
+            Try ' around the using of sha256, encr
+
+                Crypto.GetWebsiteKey(Wkey, asc.Key, 6, 50)
+                ' Record at offset 72: unlock flag (1 byte), random (73-76), UID (77-80), random
+                ' (81-84), PlainLen (85-88), password from 89; 17 + PlainLen bytes in all.
+                Array.Copy(BitConverter.GetBytes(csUnlockFlag), 0, iobuf, 72, 1)
+                Array.Copy(temp64, 0, iobuf, 73, 4)
+                Array.Copy(BitConverter.GetBytes(UID), 0, iobuf, 77, 4)
+                Array.Copy(temp64, 4, iobuf, 81, 4)
+                Array.Copy(BitConverter.GetBytes(PlainLen), 0, iobuf, 85, 4)
+                Array.Copy(PlainBytes, 0, iobuf, 89, PlainLen) ' copies over Reserved area as well
+
+                Array.Copy(Wkey, HMkey, Wkey.Length)
+                Array.Copy(asc.Key, 6, HMkey, Wkey.Length, 32)
+
+                Using sha256 As New HMACSHA256(HMkey) ' hash function
+
+                    Dim hmaclen As Integer = CInt(PlainLen + 17) ' msglen we pass is length of records to encrypt + 1 + 16
+                    Dim plain As Integer = 72
+                    ' The 32-byte MAC fills 40-71, just before the record, so MAC plus record is
+                    ' PlainLen + 49 bytes. For example, PlainLen 16 gives 65 bytes to encrypt.
+                    HMbytes = sha256.ComputeHash(iobuf, plain, hmaclen)
+                    Array.Copy(HMbytes, 0, iobuf, 40, 32) ' Hash goes at beginning of his part - overwrites first char of password
+
+                    Dim AESDesProv As AesCryptoServiceProvider = Nothing
+                    Try
+
+                        ' DirectCast throws InvalidCastException if Aes.Create returns any other
+                        ' Aes class.
+                        AESDesProv = DirectCast(Aes.Create(), AesCryptoServiceProvider)
+
+                        Dim sizes = AESDesProv.LegalKeySizes
+                        Dim keymax = sizes(0).MaxSize ' size in bits
+                        ' The largest legal AES key size is 256 bits, matching the 32-byte Wkey.
+                        AESDesProv.KeySize = keymax
+
+                        keymax \= 8 ' convert to bytes
+                        AESDesProv.Key = Wkey
+
+                        AESDesProv.IV = encIV
+
+                        Crypto.doencryption(AESDesProv, False, iobuf, 40, PlainLen + 49, encdat)
+
+                        Dim cipherLen As Integer = encdat.Length
+
+                        msglen = CInt(cipherLen + 40)
+
+                        asc.MessageSize = CUInt(msglen) : asc.MessageCode = &H20000UI
+                        asc.CurrentState = asc.MessageCode
+
+                        ' Header: total length at 0-3 and message code at 12-15. The IV goes at
+                        ' offset pwdMinBytes, the cipher length at 36-39 and the ciphertext from
+                        ' 40, e.g. cipherLen 80 gives msglen 120.
+                        Array.Copy(BitConverter.GetBytes(msglen), 0, iobuf, 0, 4)
+                        Array.Copy(BitConverter.GetBytes(&H20000), 0, iobuf, 12, 4)
+
+                        ' pwdMinBytes also serves as the IV offset here and on receive; the IV
+                        ' must end before offset 36.
+                        Array.Copy(encIV, 0, iobuf, pwdMinBytes, 16)
+                        Array.Copy(BitConverter.GetBytes(cipherLen), 0, iobuf, 36, 4)
+                        Array.Copy(encdat, 0, iobuf, 40, cipherLen)
+
+                        mLog4.Log4.Debug($"{methodName}: doing await asc.SendAsync len={asc.MessageSize}")
+                        Await asc.SendAsync(CInt(asc.MessageSize), ct).ConfigureAwait(True)
+
+                        mLog4.Log4.Debug($"{methodName}: await done for asc.SendAsync len={asc.MessageSize}")
+                        asc.HeaderReceived = False : asc.BytesReceived = 0 ' prepare to get back Status
+                        asc.BytesExpected = 20 ' header only
+                        asc.Bytes2Go = CInt(asc.BytesExpected - asc.BytesReceived)
+                        mLog4.Log4.Debug($"{methodName}: doing await asc.ReceiveAsync for Website MessageCode={asc.MessageCode.ToString("x")} CurrentState={asc.CurrentState.ToString("x")}")
+                        Await asc.ReceiveAsync(ct).ConfigureAwait(True)
+
+                        isConnected = asc.tcpc.Client.Connected
+                        mLog4.Log4.Debug($"{methodName}: completed await asc.ReceiveAsync for Website - connected={isConnected} BytesReceived={asc.BytesReceived}")
+
+                        Array.Copy(iobuf, pwdMinBytes, encIV, 0, 16) ' returned IV is put into 2nd 16 bytes
+                        AESDesProv.IV = encIV ' don't need to copy since body begins 2 blocks after preamble
+
+                        ' get count of bytes in body - will be response + padding - ENCRYPTED
+                        Dim cipherLen2 As Integer = CInt(asc.MessageSize - 40)
+                        ' cipherLen2 uses asc.MessageSize as it stands after ReceiveAsync.
+                        Crypto.doencryption(AESDesProv, True, iobuf, 40, cipherLen2, cipherBytes)
+
+                        ' copy response overtop of current output
+                        Dim outlen As Integer = CInt(cipherBytes.Length)
+
+                        Array.Copy(cipherBytes, 0, iobuf, 40, outlen)
+                        ' The decrypted reply has the same shape as the request: MAC at 40-71,
+                        ' then the record from 72, which the MAC covers.
+                        HMbytes = sha256.ComputeHash(iobuf, 72, outlen - 32)
+
+                        Dim pass As Boolean = True
+                        ' No reply field is read until all 32 MAC bytes match.
+                        For ix As Integer = 0 To CInt(HMbytes.Length - 1)
+                            Dim jx As Integer = ix + 40
+                            If HMbytes(ix) <> iobuf(jx) Then pass = False : Exit For
+                        Next
+
+                        If Not pass Then
+                            Dim ex17 As New ApplicationException("Crypto Error 12") : mLog4.Log4.Fatal(ex17) : Throw ex17
+                        End If
+
+                        msglen = CInt(outlen + 40)
+
+                        Dim respStatus As String = String.Empty
+                        ' Reply record: status at 72, retry at 77, error text length at 82-85 and
+                        ' UTF-8 error text from 86. Any non-zero byte reads as True.
+                        Dim respStat As Boolean = BitConverter.ToBoolean(iobuf, 72)
+                        Dim Retry As Boolean = BitConverter.ToBoolean(iobuf, 77)
+                        Dim coff As UInteger = BitConverter.ToUInt32(iobuf, 82)
+
+                        mLog4.Log4.Debug($"{methodName}: received Website Response - sts={respStat} rtry={Retry} errlen={coff.ToString}")
+
+                        ' trust these values now
+                        If (CLng(coff) > msglen) OrElse (CLng(coff) < 0) Then
+                            ' coff is unsigned, so only an error length larger than the whole
+                            ' message is rejected before GetString reads it.
+                            Dim ex11 As New ApplicationException("Crypto Error 13") : mLog4.Log4.Fatal(ex11) : Throw ex11
+                        End If
+
+                        ' bug trap
+                        If respStat AndAlso Retry Then ' generate log message for testing
+                            ' These checks only log; a true status still counts as success.
+                            mLog4.Log4.Fatal("Website response inconsistency sts and rtry both true")
+                        End If
+
+                        If respStat AndAlso coff > 0 Then
+                            mLog4.Log4.Fatal("Website response inconsistency sts true but errlen non-zero")
+                        End If
+
+                        If coff > 0 Then
+                            respStatus = System.Text.Encoding.UTF8.GetString(iobuf, 86, CInt(coff))
+                            mLog4.Log4.Error($"{methodName}: received Website Response - errtxt={respStatus}")
+                        End If
+
+                        ' On success csPwdRetry and csError are left as they were; on failure
+                        ' csError is empty when no error text came back.
+                        If respStat Then ' no error only retry or error text
+                            mLog4.Log4.Debug($"{methodName}: Setting pwdUpdateStatus True")
+                            csPwdStatus = True
+                        Else
+                            csPwdRetry = Retry ' got from message not set above
+                            csError = respStatus
+                            mLog4.Log4.Debug($"{methodName}: Set Me.CSError")
+                        End If
+
+                    Catch ex9 As Exception
+                        ' Every failure in this block, including Crypto Error 12, is rethrown with
+                        ' the message Crypto Error 13.
+                        Dim ex15 As New ApplicationException("Crypto Error 13", ex9)
+                        mLog4.Log4.Fatal(ex15)
+                        Throw ex15 ' this is thrown from deep in the stack and only the uppermost level CatchHandler call will actually throw the exception
+                        ' no lower level CatchHandlers so the uppermost one must also have a Finally clause to do the needed cleanup
+                    Finally
+                        ' Clear releases the provider's key and IV.
+                        AESDesProv.Clear() : AESDesProv = Nothing
+                    End Try
+
+                End Using
+
+            Catch ex4 As Exception
+                mLog4.Log4.Fatal($"{methodName} encryption error", ex4)
+                Throw ex4
+            Finally
+                ' Key, MAC and plaintext buffers are zeroed on every exit from the crypto block.
+                If cipherBytes IsNot Nothing Then
+                    Array.Clear(cipherBytes, 0, cipherBytes.Length) : cipherBytes = Nothing
+                End If
+                If encdat IsNot Nothing Then
+                    Array.Clear(encdat, 0, encdat.Length) : encdat = Nothing
+                End If
+                If Wkey IsNot Nothing Then
+                    Array.Clear(Wkey, 0, Wkey.Length) : Wkey = Nothing
+                End If
+                If HMkey IsNot Nothing Then
+                    Array.Clear(HMkey, 0, HMkey.Length) : HMkey = Nothing
+                End If
+                If HMbytes IsNot Nothing Then
+                    Array.Clear(HMbytes, 0, HMbytes.Length) : HMbytes = Nothing
+                End If
+                If PlainBytes IsNot Nothing Then
+                    Array.Clear(PlainBytes, 0, PlainBytes.Length) : PlainBytes = Nothing
+                End If
+            End Try
+
+        Catch ex3 As Exception
+            ' Every failure ends here as "Lost network connection 3", and the earlier exception's
+            ' full text replaces csError.
+            csError = $"{methodName}: encountered exception: {ex3.ToString}" : mLog4.Log4.Fatal(csError) : Dim ex2 As New ApplicationException("Lost network connection 3")
+            mLog4.Log4.Fatal(ex2)
+            lblError.Text = GetLocalResourceObject("lblErrorText4").ToString()
+            pnlError.Style.Item("display") = "block"
+
+            Dim msgalert As String = $"alert('{lblError.Text}')"
+            ScriptManager.RegisterStartupScript(Me, [GetType](), "Info", msgalert, True)
+            Throw ex2 ' caught and displayed/Response.Redirect in calling routine
+        Finally
+            ' csBusy is cleared on every exit, including the early Returns.
+            csBusy = False
+        End Try
     End Function
 
     Friend Shared Function ComposeEstablishSessionMsg(ByRef asc As AsyncClient, ByVal flags As AsyncClient.SessionFlags) As Integer

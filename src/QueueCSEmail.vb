@@ -34,6 +34,16 @@ Public Class QueueCSEmail
         If Web.HttpContext.Current Is Nothing Then Exit Function
         If Not Web.HttpContext.Current.User.Identity.IsAuthenticated Then Exit Function
 
+        _mTo = mTo : _mSub = mSub : _mBod = mBod : _mCc = mCc : _mBcc = mBcc
+        ' The request's tokens and asyncWsEmailTimeoutMillisecs end the exchange by closing the
+        ' connection through cbCancellationToken.
+        Using asc As New AsyncClient(), cts = Threading.CancellationTokenSource.CreateLinkedTokenSource(timedOutToken, clientDisconnectedToken)
+            cts.CancelAfter(asyncWsEmailTimeoutMillisecs)
+            Using cts.Token.Register(Sub() cbCancellationToken(asc))
+                Await tskEMConverseWithCentServAsync(asc, cts.Token)
+            End Using
+        End Using
+        If csResult <> Email.SentAlertResult.Success Then Throw New ApplicationException(csError)
 
     End Function
 
@@ -46,8 +56,309 @@ Public Class QueueCSEmail
 
     Private Async Function tskEMConverseWithCentServAsync(ByVal asc As AsyncClient,
                                                           ByVal ct As Threading.CancellationToken) As Task
+        Dim methodName As String = TraceHelper.GetMemberName("tskEMConverseWithCentServAsync")
+        ' A call made while another is in progress returns at once and leaves csResult and csError
+        ' as they are.
+        If csBusy Then
+            Log4.Debug(String.Format("{0}: Just returning because busy", methodName))
+            Return
+        End If
+        Try
+            csBusy = True
+            ' Failure is recorded up front. Any early return or exception leaves Send_Error, and
+            ' only a Success reply changes it.
+            csResult = Email.SentAlertResult.Send_Error
 
+            Log4.Debug(String.Format("{0}: about to Await asc.AsyncCSConnect()", methodName))
+            Await asc.AsyncCSConnect()
 
+            Dim Result As String = asc.sbResults.ToString()
+            Log4.Debug(String.Format("{0}: did Await asc.AsyncCSConnect() result: {1}", methodName, Result))
+            ' Non-empty connect results mean the connection failed. The text goes to csError and
+            ' the method returns without throwing.
+            If Not String.IsNullOrWhiteSpace(Result) Then
+                csError = Result
+                Return
+            End If
+
+            ' The connection must leave CurrentState at 0; any other value aborts before anything
+            ' is sent.
+            If Not asc.CurrentState = 0 Then
+                Dim msg2 As String = "A protocol error has occurred - code 1"
+                Dim exp2 As New ApplicationException(msg2)
+                Log4.Fatal(exp2)
+                Throw exp2
+            End If
+
+            asc.CurrentState = 131074UI
+
+            Dim fct As AsyncClient.SessionFlags = AsyncClient.SessionFlags.FLAG_BASIC_SECURITY
+            Dim eblks As Integer = NewPassword.ComposeEstablishSessionMsg(asc, fct)
+            asc.MessageCode = asc.CurrentState
+
+            Log4.Debug(String.Format("{0}: doing await asc.SendAsync", methodName))
+            Await asc.SendAsync(eblks, ct)
+            Log4.Debug(String.Format("{0}: completed await asc.SendAsync", methodName))
+
+            ' Reset the receive counters so the next read starts on a fresh 20-byte header:
+            ' Bytes2Go = 20 - 0 = 20.
+            asc.HeaderReceived = False
+            asc.BytesReceived = 0
+            asc.BytesExpected = 20 ' size of msg sovhd
+            asc.Bytes2Go = CInt(asc.BytesExpected - asc.BytesReceived)
+
+            Log4.Debug(String.Format("{0}: doing await asc.ReceiveAsync for Estab", methodName))
+            asc.ErrorText = String.Empty
+            Await asc.ReceiveAsync(ct).ConfigureAwait(True)
+
+            Dim sock As Net.Sockets.Socket = asc.tcpc.Client
+            Dim connected As Boolean = sock.Connected
+            Log4.Debug(String.Format("{0}: completed await asc.ReceiveAsync for Estab - connected={1}", methodName, connected))
+            ' A socket closed after the establish reply is treated as a lost connection, not a
+            ' protocol error.
+            If Not connected Then
+                Dim msg2 As String = "Lost network connection. Code 1"
+                Dim exp2 As New ApplicationException(msg2)
+                Log4.Error(exp2)
+                Throw exp2
+            End If
+
+            Dim IVdata(15) As Byte
+            Dim plainblock As Byte() = Nothing
+            Dim encblock As Byte() = Nothing
+            Dim Key(31) As Byte
+            Dim mkey(63) As Byte
+            Dim doneiv(24) As Byte
+
+            ' Bytes 8..23 become the IV. Bytes 0..3 and 4..7 are also written into the payload
+            ' header at 72 and 80.
+            AsyncClient.GetNonZeroBytes(doneiv, 0, doneiv.Length)
+            Array.Copy(doneiv, 8, IVdata, 0, 16)
+
+            ' UTF-16 gives 2 bytes per character, so all lengths below are byte counts: "abc" is
+            ' 6.
+            Dim toBytes As Byte() = Text.Encoding.Unicode.GetBytes(_mTo)
+            Dim subBytes As Byte() = Text.Encoding.Unicode.GetBytes(_mSub)
+            Dim bodBytes As Byte() = Text.Encoding.Unicode.GetBytes(_mBod)
+            Dim ccBytes As Byte() = Text.Encoding.Unicode.GetBytes(_mCc)
+            Dim bccBytes As Byte() = Text.Encoding.Unicode.GetBytes(_mBcc)
+            Dim buf As Byte() = asc.iobuf
+            Dim csbuf() As Byte = Nothing
+
+            Try
+                Crypto.GetWebsiteKey(Key, asc.Key, 6, 50)
+
+                ' CUShort throws on more than 65535 bytes, so a field over 32767 characters ends
+                ' the send with an exception.
+                Dim toLen As UShort = CUShort(toBytes.Length)
+                Dim subOff As Integer = toLen
+                Dim subLen As UShort = CUShort(subBytes.Length)
+                ' Fields are packed back to back from byte 90. With To of 20 bytes and Subject of
+                ' 10, Body starts at offset 30.
+                Dim bodOff As Integer = subOff + subLen
+                Dim bodLen As UShort = CUShort(bodBytes.Length)
+                Dim ccOff As Integer = bodOff + bodLen
+                Dim ccLen As UShort = CUShort(ccBytes.Length)
+                Dim bccOff As Integer = ccOff + ccLen
+                Dim bccLen As UShort = CUShort(bccBytes.Length)
+                Dim payloadLen As Integer = bccOff + bccLen
+
+                ' Payload header from 72 to 89 (18 bytes): 4 IV bytes, To and Subject lengths, 4
+                ' IV bytes, then Body, Cc and Bcc lengths.
+                Array.Copy(doneiv, 0, buf, 72, 4)
+                Array.Copy(BitConverter.GetBytes(toLen), 0, buf, 76, 2)
+                Array.Copy(BitConverter.GetBytes(subLen), 0, buf, 78, 2)
+                Array.Copy(doneiv, 4, buf, 80, 4)
+                Array.Copy(BitConverter.GetBytes(bodLen), 0, buf, 84, 2)
+                Array.Copy(BitConverter.GetBytes(ccLen), 0, buf, 86, 2)
+                Array.Copy(BitConverter.GetBytes(bccLen), 0, buf, 88, 2)
+                Array.Copy(toBytes, 0, buf, 90, toLen)
+                Array.Copy(subBytes, 0, buf, 90 + subOff, subLen)
+                Array.Copy(bodBytes, 0, buf, 90 + bodOff, bodLen)
+                Array.Copy(ccBytes, 0, buf, 90 + ccOff, ccLen)
+                Array.Copy(bccBytes, 0, buf, 90 + bccOff, bccLen)
+
+                ' The MAC key is the 32-byte derived key followed by 32 bytes of asc.Key from
+                ' offset 6.
+                Array.Copy(Key, mkey, Key.Length)
+                Array.Copy(asc.Key, 6, mkey, Key.Length, 32)
+
+                Using msgAuthCode As New Security.Cryptography.HMACSHA256(mkey) ' Init a MAC for this data payload
+                    ' The MAC covers the 18-byte header plus all text fields, i.e. payloadLen + 18
+                    ' bytes from 72.
+                    Dim csLen As Integer = bccOff + bccLen + 18
+                    Dim csuboff As Integer = 72 ' start at end of sov hdr
+                    Log4.Debug(String.Format("{0} computing MAC strt={1} len={2}", methodName, csuboff, csLen))
+                    csbuf = msgAuthCode.ComputeHash(buf, csuboff, csLen)
+                    csuboff = 40
+                    Log4.Debug(String.Format("{0} copying MAC to buf at strt={1}", methodName, csuboff))
+                    ' The 32-byte SHA-256 MAC exactly fills 40..71, ending where the payload
+                    ' header begins.
+                    Array.Copy(csbuf, 0, buf, 40, 32)
+
+                    Dim AesCSP As Security.Cryptography.AesCryptoServiceProvider = Nothing
+                    Try
+                        AesCSP = DirectCast(Security.Cryptography.Aes.Create(), Security.Cryptography.AesCryptoServiceProvider)
+                        Dim s() As Security.Cryptography.KeySizes = AesCSP.LegalKeySizes
+
+                        ' Uses the largest legal AES key size, 256 bits, which matches the 32-byte
+                        ' Key.
+                        Dim KeyMax As Integer = s(0).MaxSize
+                        AesCSP.KeySize = KeyMax
+                        KeyMax = KeyMax \ 8 ' in bytes
+
+                        AesCSP.Key = Key
+                        AesCSP.IV = IVdata
+
+                        ' Processes MAC, header and fields together: 32 + 18 + payloadLen bytes
+                        ' from offset 40.
+                        Crypto.doencryption(AesCSP, False, buf, 40, payloadLen + 50, plainblock)
+                        Dim plainblockLen As Integer = plainblock.Length
+                        Dim msg As Integer = plainblockLen + 40
+                        asc.MessageSize = CUInt(msg)
+                        asc.MessageCode = 131073UI
+                        asc.CurrentState = asc.MessageCode
+
+                        ' Outer 40-byte header: total size at 0, message code at 12, IV at 20..35,
+                        ' processed length at 36.
+                        Array.Copy(BitConverter.GetBytes(msg), 0, buf, 0, 4)
+                        Array.Copy(BitConverter.GetBytes(131073), 0, buf, 12, 4)
+                        Array.Copy(IVdata, 0, buf, 20, 16) ' IV Copy
+                        Array.Copy(BitConverter.GetBytes(plainblockLen), 0, buf, 36, 4)
+                        Array.Copy(plainblock, 0, buf, 40, plainblockLen)
+
+                        Log4.Debug(String.Format("{0}: doing await asc.SendAsync len={1}", methodName, asc.MessageSize))
+                        Await asc.SendAsync(CInt(asc.MessageSize), ct).ConfigureAwait(True)
+
+                        Log4.Debug(String.Format("{0}: await done for asc.SendAsync len={1}", methodName, asc.MessageSize))
+
+                        asc.HeaderReceived = False
+                        asc.BytesReceived = 0
+                        asc.BytesExpected = 20 ' size of msg sovhd
+                        asc.Bytes2Go = CInt(asc.BytesExpected - asc.BytesReceived)
+
+                        Log4.Debug(String.Format("{0}: doing await asc.ReceiveAsync for WsEmail MessageCode={1} CurrentState={2}", methodName, asc.MessageCode.ToString("x"), asc.CurrentState.ToString("x")))
+                        Await asc.ReceiveAsync(ct).ConfigureAwait(True)
+
+                        connected = asc.tcpc.Client.Connected
+                        Log4.Debug(String.Format("{0}: completed await asc.ReceiveAsync for WsEmail - connected={1} BytesReceived={2}", methodName, connected, asc.BytesReceived))
+
+                        ' The reply carries its own IV at 20..35, and it replaces the outgoing one
+                        ' before the body is processed.
+                        Array.Copy(buf, 20, IVdata, 0, 16)
+                        Dim xxx As String = BitConverter.ToString(IVdata, 0, 16)
+                        Log4.Debug("IV: " & xxx)
+
+                        AesCSP.IV = IVdata
+
+                        Dim dlen As Integer = CInt(asc.MessageSize - 40)
+                        Log4.Debug(String.Format("ilen={0} asc.MessageSize={1}", dlen.ToString(), asc.MessageSize.ToString()))
+                        Crypto.doencryption(AesCSP, True, buf, 40, dlen, encblock)
+
+                        Dim encblocklen As Integer = encblock.Length
+                        Log4.Debug(String.Format("dclen={0}", encblocklen.ToString()))
+                        Array.Copy(encblock, 0, buf, 40, encblocklen)
+                        ' Recompute the MAC over the reply from 72, leaving out its own 32 bytes
+                        ' at 40..71, then compare byte by byte.
+                        csbuf = msgAuthCode.ComputeHash(buf, 72, encblocklen - 32)
+                        Dim isgood As Boolean = True
+
+                        For i As Integer = 0 To csbuf.Length - 1
+                            Dim ix As Integer = i + 40
+                            If Not (csbuf(i) = buf(ix)) Then
+                                isgood = False
+                                Log4.Debug(String.Format("idx={0} idx2={3} mac={1} buf={2}", i.ToString(), csbuf(i).ToString(), buf(ix).ToString(), ix.ToString()))
+                                Exit For
+                            End If
+                        Next
+                        If Not isgood Then
+                            Dim exp2 As New ApplicationException("Crypto Error 12")
+                            Log4.Fatal(exp2)
+                            Throw exp2
+                        End If
+
+                        msg = encblocklen + 40 ' new message size value.
+
+                        Dim sbresult As String = String.Empty
+                        ' Reply layout: status Int16 at 76, error-text length at 84, UTF-8 error
+                        ' text from 88.
+                        Dim stsCode As Short = BitConverter.ToInt16(buf, 76)
+                        Dim sts As Email.SentAlertResult = CType(stsCode, Email.SentAlertResult)
+                        Dim errlen As UInt32 = BitConverter.ToUInt32(buf, 84)
+
+                        Log4.Debug(String.Format("{0}: received WsEmail Response - sts={1} errlen={2}", methodName, sts.ToString(), errlen.ToString()))
+                        ' An error length larger than the reply is rejected before it is used to
+                        ' read the buffer.
+                        If errlen > msg OrElse errlen < 0 Then
+                            Dim exp2 As New ApplicationException("Crypto Error 13")
+                            Log4.Fatal(exp2)
+                            Throw exp2
+                        End If
+                        ' A Success status with error text is logged but still counts as success.
+                        If sts = Email.SentAlertResult.Success AndAlso errlen > 0 Then
+                            Log4.Fatal("WsEmail response inconsistency sts Success but errlen non-zero")
+                        End If
+                        If errlen > 0 Then
+                            sbresult = Text.Encoding.UTF8.GetString(buf, 88, CInt(errlen))
+                            Log4.Error(String.Format("{0}: received WsEmail Response - errtxt={1}", methodName, sbresult))
+                        End If
+
+                        If sts = Email.SentAlertResult.Success Then
+                            Log4.Debug(String.Format("{0}: Setting  Me.csResult Success", methodName))
+                            csResult = Email.SentAlertResult.Success
+                        Else
+                            csResult = Email.SentAlertResult.Send_Error
+                            csError = sbresult
+                            Log4.Debug(String.Format("{0}: Set Me.CSError", methodName))
+                        End If
+                    Catch cryptEx As Exception
+                        Dim exp As New ApplicationException("Crypto Error 13", cryptEx)
+                        Log4.Fatal(exp)
+                        Throw exp
+                    Finally
+                        AesCSP.Clear()
+                        AesCSP = Nothing
+                    End Try
+                End Using 'msgAuthCode
+            Catch encEx As Exception
+                Log4.Fatal(String.Format("{0} encryption error", methodName), encEx)
+                Throw encEx
+            Finally
+                ' Key material and working buffers are zeroed whether the exchange succeeded or
+                ' failed.
+                If encblock IsNot Nothing Then
+                    Array.Clear(encblock, 0, encblock.Length)
+                    encblock = Nothing
+                End If
+                If plainblock IsNot Nothing Then
+                    Array.Clear(plainblock, 0, plainblock.Length)
+                    plainblock = Nothing
+                End If
+                If Key IsNot Nothing Then
+                    Array.Clear(Key, 0, Key.Length)
+                    Key = Nothing
+                End If
+                If mkey IsNot Nothing Then
+                    Array.Clear(mkey, 0, mkey.Length)
+                    mkey = Nothing
+                End If
+                If csbuf IsNot Nothing Then
+                    Array.Clear(csbuf, 0, csbuf.Length)
+                    csbuf = Nothing
+                End If
+            End Try
+        Catch ex As Exception
+            ' Callers only see "Lost network connection 3". The full exception text is kept in
+            ' csError.
+            csError = String.Format("{0}: encountered exception: {1}", methodName, ex.ToString)
+            Log4.Fatal(csError)
+            Dim exp2 As New ApplicationException("Lost network connection 3")
+            Log4.Fatal(exp2)
+            Throw exp2
+        Finally
+            ' Released in Finally so one failed call does not block every later call.
+            csBusy = False
+        End Try
     End Function
 
     Private Function ComposeEstablishSessionMsg(ByRef asc As AsyncClient,

@@ -171,7 +171,7 @@ Partial Public Class ResetPassword
           '****************************************************************
           ' Populate the Domains radio button list
           '****************************************************************
-          For Each itm As DomItem In AppConfig.DomListActive
+          For Each itm As Domain In AppConfig.DomListActive
             ' The domain ID is kept as the item value, and the click handler reads it back with
             ' CInt.
             .Items.Add(New ListItem(itm.DomainName, CStr(itm.ID)))

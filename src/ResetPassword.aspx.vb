@@ -47,51 +47,6 @@ Partial Public Class ResetPassword
     End Property
 
     ''' <summary>
-    ''' ASP.NET accepts Async Sub page handlers only when the page is marked Async.
-    ''' </summary>
-    Protected Async Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Log4.DebugLo("Reset Password Page.Load")
-
-        If Not Page.IsPostBack Then
-            Log4.Debug("Default.aspx Page_Load fresh connect")
-            ' A fresh, non-postback load clears any failures recorded in this session.
-            SessFailedLoginCount = 0
-
-            Log4.Debug("Default.aspx Page_Load before fill rblDomains")
-            ' Filled only on the first load. On postback the items come back from view state.
-            Await Gbl.FillDomainListsNewAsync(rblDomains, Session)
-            SetupLocalResources()
-        Else
-            Select Case CStr(Request.Params.Get("__EVENTTARGET"))
-                Case = ResetButton.ClientID
-                    Log4.Debug("=====ResetButton postback from :" & sender.ClientId & vbCrLf & "Cmd Name: " & sender.CommandName)
-                    'do nothing
-                Case Else
-                    Log4.Debug("=====OtherButton postback from :" & sender.ClientId)
-            End Select
-        End If
-        ' Runs on every load. The click handler runs after Load and can still replace this text.
-        litFailureText.Text = Gbl.sRFLcf 'reset from session
-
-    End Sub
-
-    Protected Async Sub ResetButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ResetButton.Click
-
-        Dim DID As Integer = Gbl.getSelectedDomID(rblDomains) 'Get selected radio button ID
-        Log4.Info(String.Format("Reset Password button click for user {0} with domain {1}", tbUserName.Text, DID))
-
-        Dim cts As New CancellationTokenSource()
-        ' The user name is lowercased but not trimmed. The token is never cancelled in this
-        ' method.
-        Dim task = DoUserStuffAsync(tbUserName.Text.ToLower, DID, cts.Token)
-        Log4.Debug("Reset button after DoUserStuffAsync")
-        Await task
-        Log4.Debug("Reset button after DoUserStuffAsync await")
-        If task.Exception IsNot Nothing Then Log4.Debug("Reset button task.Exception: " & task.Exception.ToString)
-
-    End Sub
-
-    ''' <summary>
     ''' A control ID or resource key that does not match the markup or the page's local resources
     ''' makes FindControl or GetLocalResourceObject return Nothing, and the next line throws.
     ''' </summary>

@@ -7,7 +7,7 @@ Imports Gbl
 ''' <summary>
 ''' This is the page that users are redirected to when they forget their passwords.
 ''' </summary>
-Public Class SecurityQuestion
+Partial Public Class SecurityQuestion
     Inherits Page
 
     Public Sub New()
@@ -103,6 +103,9 @@ Public Class SecurityQuestion
     Private ADEmail As String = String.Empty
 
     Private emAddl As String = String.Empty
+
+    Private ADQnA As String
+    Private ADHash As String
 
     Private _UQs As List(Of UQ) = Nothing
 
@@ -266,19 +269,6 @@ Public Class SecurityQuestion
     End Function
 
     ''' <summary>
-    ''' Shows the current security question.
-    ''' </summary>
-    ''' <param name="isPostBackVrfd">True if the PostBack has been verified before starting the async</param>
-    ''' <returns>True</returns>
-    Private Async Function SetupQuestion(ByVal isPostBackVrfd As Boolean) As Task(Of Boolean)
-
-        lblQ.Text = curUQ.Q
-
-        Return True
-
-    End Function
-
-    ''' <summary>
     ''' Moves on to the next question.
     ''' </summary>
     ''' <param name="sender">Automatic parameter</param>
@@ -337,33 +327,6 @@ Public Class SecurityQuestion
 
         End If
 
-    End Sub
-
-    ''' <summary>
-    ''' Handles the comparison of the answer to the question.
-    ''' </summary>
-    ''' <param name="Source">Automatic parameter</param>
-    ''' <param name="EventArgs">Automatic parameter</param>
-    Protected Async Sub ValAns_ServerValidate(ByVal source As Object, ByVal eventargs As ServerValidateEventArgs) Handles ValSQAns.ServerValidate
-
-        Dim UQ As UQ
-
-        UQ = curUQ
-
-
-        UQ.UsersAnswer = tbAnswer.Text
-
-        Dim isa = UQ.IsAnswerValid()
-
-
-        If Not isa AndAlso Not String.Equals(curUQ.A, tbAnswer.Text, StringComparison.OrdinalIgnoreCase) Then
-            Log4.Info($"Answer didn't match UQ Answer saved in database for question {curQidx}")
-            eventargs.IsValid = False
-            Return
-
-        End If
-
-        ' User is OK
     End Sub
 
     ''' <summary>

@@ -21,4 +21,22 @@ Partial Public Class SessionExpired
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents hdnSideChan As Global.System.Web.UI.HtmlControls.HtmlInputHidden
+
+    '''<summary>
+    '''ifrmMotd control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ifrmMotd As Global.System.Web.UI.HtmlControls.HtmlIframe
+
+    '''<summary>
+    '''pnlMotd control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents pnlMotd As Global.System.Web.UI.WebControls.Panel
 End Class

@@ -4,6 +4,12 @@ Imports System.IO, System.Net, System.Net.Mail, System.Security.Cryptography, Sy
 Partial Public Class SecuredPages_Setup
     Inherits System.Web.UI.Page
 
+    Private UID As Integer
+    Private DName As String
+    Private UName As String
+    Private domUser As String
+    Private emAddl As String
+
     Private Async Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim ub As CustomPrincipal
         ' A request counts as a postback only when it is both a postback and a POST, so a GET
@@ -203,6 +209,29 @@ Partial Public Class SecuredPages_Setup
 
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Puts the local-resource text on the first Label of the page's UpdateProgress template.
+    ''' </summary>
+    Private Sub SetupLocalResources()
+        Dim lbl As Label = CType(Gbl.FindFirstControlRecursive("System.Web.UI.WebControls.Label", Me.PageUpdateProgress), Label)
+        If lbl IsNot Nothing Then
+            lbl.Text = Me.GetLocalResourceObject("LabelResource1.Text").ToString
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Lists the user's questions (UserRec.UQs) in rblQuestions, each item's value the question's
+    ''' QID.
+    ''' </summary>
+    Private Sub GetQuestions()
+        Me.rblQuestions.Items.Clear()
+        Dim ur = Gbl.UserRecGetByID(Me.UID, Me.Session.SessionID)
+        If ur Is Nothing Then Return
+        For Each q As UQ In ur.UQs
+            Me.rblQuestions.Items.Add(New ListItem(q.QText, q.QID.ToString))
+        Next
     End Sub
 
 End Class

@@ -6,6 +6,43 @@ Imports System.DirectoryServices.AccountManagement
 Partial Public Class SetupLogin1
     Inherits System.Web.UI.Page
 
+    Private _lastSessFailedSetupCountVal As Integer
+
+    ''' <summary>
+    ''' Failed setup logins live in Session("SFLTims") as a string of timestamps, and the count is
+    ''' the number of times Gbl.GetSessFailedTimes returns. Each read writes that list back, so the
+    ''' stored string matches the count just returned.
+    ''' </summary>
+    Private Property SessFailedSetupCount() As Integer
+        Get
+            Dim CountInSess = Gbl.GetSessFailedTimes("SFLTims", Session)
+            Dim Count As Integer = CountInSess.Count
+            Dim s = Gbl.Times2String(CountInSess)
+            Session("SFLTims") = s
+            mLog4.Log4.Debug("SetupLogin1.aspx Get set SFLTims to: " & Count.ToString & vbCrLf & s)
+            _lastSessFailedSetupCountVal = Count
+            Return Count
+        End Get
+        Set(value As Integer)
+            ' Zero removes the key rather than storing an empty list.
+            If value = 0 Then
+                mLog4.Log4.Debug("SetupLogin1.aspx removing SFLTims")
+                Session.Remove("SFLTims")
+                _lastSessFailedSetupCountVal = 0
+            Else
+                Dim CountInSess = Gbl.GetSessFailedTimes("SFLTims", Session)
+                Dim cs As Integer = CountInSess.Count
+                ' Only one failure may be added per set, as in SessFailedSetupCount += 1.
+                If value <> cs + 1 Then Throw New ArgumentException(String.Format("Bad value for SFLTims old: {0} new: {1} - check code", cs, value))
+                CountInSess.Add(Date.Now)
+                Dim s = Gbl.Times2String(CountInSess)
+                Session("SFLTims") = s
+                _lastSessFailedSetupCountVal = CountInSess.Count
+                mLog4.Log4.Debug("SetupLogin1.aspx set updated SFLTims to: " & CountInSess.Count.ToString & vbCrLf & s)
+            End If
+        End Set
+    End Property
+
     Protected Async Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
 
         ' HTTPS is checked first, so none of the session or lockout work below runs over a plain
@@ -116,6 +153,7 @@ Partial Public Class SetupLogin1
             Dim datLockoutTime As DateTime = datCurrTime.AddMinutes(AppConfig.LkoutSetupUserDuration)
             mLog4.Log4.Info(String.Format("Set new Session Setup Lockout time until {0} because setup attempts remaining= {1}",
                                    datLockoutTime.ToString(), intNumAttemptsRemaing))
+            Session("LSSTim") = CStr(datLockoutTime)
             Gbl.SessionClear(Session)
             Dim strLockedoutSessSetupPg As String = MakeURLSecure("LockedOutSessSetup.aspx", Request.Url)
             Response.Redirect(strLockedoutSessSetupPg, False)
@@ -132,7 +170,7 @@ Partial Public Class SetupLogin1
 
         Dim rblDomains As RadioButtonList = Me.rblDomains
         rblDomains.Items.Clear()
-        For Each domItem As DomInfo In AppConfig.DomListActive
+        For Each domItem As Domain In AppConfig.DomListActive
             ' The item value is the domain ID that LoginButton_Click reads back with CInt.
             rblDomains.Items.Add(New ListItem(domItem.DomainName, domItem.ID))
         Next
@@ -186,9 +224,9 @@ Partial Public Class SetupLogin1
         Session("DomId") = intDomainId
 
         Dim strValidatedUserName As String = String.Empty
-        Dim myUserADPrincipal As UserPrincipal = Nothing
-        Dim myUserDBPrincipal As DBPrincipal = Nothing
-        Dim myADUserRecord As UserInfo = Nothing
+        Dim myUserADPrincipal As String = Nothing
+        Dim myUserDBPrincipal As String = Nothing
+        Dim myADUserRecord As UserRec = Nothing
 
         Dim blnUserIDExists As Boolean
         blnUserIDExists = CheckUserExists(intDomainId, strUserName, strValidatedUserName, myUserADPrincipal)
@@ -197,10 +235,10 @@ Partial Public Class SetupLogin1
         strIPAddr = GetIPAddr(Request)
 
         'See if the UserRecord already exists in the database- if it does then the user is already setup
-        Dim strUserRecErrMsg As String = Nothing
+        Dim blnFromCache As Boolean
         ' A non-null record means the user is already enrolled. That record decides below whether
         ' the license check runs and whether an alert is sent.
-        myADUserRecord = UserRecGetByName(strDomainName, strUserName, Session.SessionID, strUserRecErrMsg)
+        myADUserRecord = UserRecGetByName(strDomainName, strUserName, Session.SessionID, blnFromCache)
 
         If blnUserIDExists Then
             Session("ValidatedUserName") = strValidatedUserName

@@ -327,5 +327,14 @@ Namespace Resources
                 Return ResourceManager.GetString("Gbl033f", resourceCulture)
             End Get
         End Property
+        
+        '''<summary>
+        '''Looks up a localized string similar to {1}\{0}.
+        '''</summary>
+        Friend Shared ReadOnly Property FieldsAre() As String
+            Get
+                Return ResourceManager.GetString("FieldsAre", resourceCulture)
+            End Get
+        End Property
     End Class
 End Namespace

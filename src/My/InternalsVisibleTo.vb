@@ -1,0 +1,4 @@
+Imports System.Runtime.CompilerServices
+
+' The unit tests in tests/ call the Friend members of this assembly.
+<Assembly: InternalsVisibleTo("SSPR.Tests")>

@@ -1,3 +1,0 @@
-Partial Public Class SecurityQuestion
-    Inherits System.Web.UI.Page
-End Class

@@ -1,0 +1,14 @@
+<%@ Page Language="C#" Async="true" AutoEventWireup="false" Inherits="SSPR.UserDisabled" MasterPageFile="~/MasterLink2Both.master" Title="User Disabled" %>
+<%@ Register TagPrefix="sspr" Namespace="System.Web.UI.HtmlControls" Assembly="SSPR" %>
+<%@ Register TagPrefix="uc" TagName="ucDomUser" Src="~/ucDomUser.ascx" %>
+<asp:Content ID="Content1" ContentPlaceHolderID="cph2BForm" runat="server">
+    <uc:ucDomUser ID="ucDomUser1" runat="server" />
+    <asp:Panel ID="pnlMotd" runat="server">
+        <asp:Label ID="lblWelcome1" runat="server" Text="This account is disabled." />
+        <br />
+        <asp:Label ID="Label1" runat="server" Text="Its password cannot be reset here." />
+        <br />
+        <asp:Label ID="lblWelcome2" runat="server" Text="Please contact your help desk." />
+    </asp:Panel>
+    <sspr:HtmlIframe ID="ifrmMotd" runat="server" Visible="false" frameborder="0" width="100%" />
+</asp:Content>
