@@ -1414,7 +1414,7 @@ Partial Public Class Gbl
         Return Not String.IsNullOrWhiteSpace(uservalid)
     End Function
 
-    Private Enum dlDom
+    Protected Friend Enum dlDom
         ContextType                     '   integer
         ContextOpt                      '   integer
         LenServer                       '   integer

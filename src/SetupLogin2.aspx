@@ -1,4 +1,4 @@
-<%@ Page Language="C#" Async="true" AutoEventWireup="false" Inherits="SSPR.SetupLogin2" MasterPageFile="~/MasterLink2Setup.master" %>
+<%@ Page Language="C#" Async="true" AutoEventWireup="false" Inherits="SSPR.SetupLogin2" MasterPageFile="~/MasterLink2Setup.master" Title="Setup Login" %>
 <%@ Register TagPrefix="sspr" Namespace="System.Web.UI.HtmlControls" Assembly="SSPR" %>
 <asp:Content ID="Content1" ContentPlaceHolderID="cph2SForm" runat="server">
     <asp:Panel ID="pnlMotd" runat="server">

@@ -1,4 +1,4 @@
-<%@ Page Language="C#" Async="true" AutoEventWireup="false" Inherits="SSPR._SetupLogout" MasterPageFile="~/MasterLink2Both.master" %>
+<%@ Page Language="C#" Async="true" AutoEventWireup="false" Inherits="SSPR._SetupLogout" MasterPageFile="~/MasterLink2Both.master" Title="Logged Out" %>
 <%@ Register TagPrefix="sspr" Namespace="System.Web.UI.HtmlControls" Assembly="SSPR" %>
 <asp:Content ID="Content1" ContentPlaceHolderID="cph2BForm" runat="server">
     <asp:Panel ID="pnlMotd" runat="server">
