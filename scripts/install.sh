@@ -3,7 +3,7 @@
 # The .NET SDK (dotnet) that builds the projects is not a Debian package and must already be there.
 set -euo pipefail
 
-pkgs=(mono-complete mono-devel mariadb-server nginx-light mono-fastcgi-server4 python3-aiosmtpd openssl)
+pkgs=(mono-complete mono-devel mariadb-server nginx-light mono-fastcgi-server4 python3-aiosmtpd openssl libjs-jquery)
 
 missing=()
 for p in "${pkgs[@]}"; do

@@ -1,3 +1,5 @@
+Imports SSPR.ConfigIDs
+
 ''' <summary>
 ''' Site settings, held in Shared fields and read everywhere as AppConfig.X.
 ''' Each setting has a ConfigIDs.ConfigID member of the same name (rows of table Config).
@@ -198,6 +200,210 @@ Public Class AppConfig
         LicTo = lic.LicensedTo
         LicTerm = If(lic.Termination, Date.MaxValue)
         LicUsers = lic.Users
+    End Sub
+
+    ''' <summary>
+    ''' Loads every setting from the Config rows, the enabled domains (connection data decoded from BData as
+    ''' Gbl.dlDom lays it out), the enabled canned questions, the e-mail strings, the enabled-user count and the
+    ''' header/footer image table. No licence is configured, so the licence is the expired trial licence.
+    ''' </summary>
+    Public Shared Sub LoadFromDatabase(db As Database1Entities)
+        Dim cfgs As List(Of Config) = db.Configs.ToList
+        Dim cv = Function(id As ConfigID) CfgCvtStr(id, cfgs)
+
+        LicUserWarnThreshold = CInt(cv(ConfigID.LicUserWarnThreshold))
+        LicMPMD5 = cv(ConfigID.LicMPMD5)
+        LicMPMD5c = cv(ConfigID.LicMPMD5c)
+        LicRel = cv(ConfigID.LicRel)
+
+        LkoutResetSQFail = CInt(cv(ConfigID.LkoutResetSQFail))
+        LkoutResetUnFail = CInt(cv(ConfigID.LkoutResetUnFail))
+        LkoutResetSessDuration = CInt(cv(ConfigID.LkoutResetSessDuration))
+        LkoutResetUserDuration = CInt(cv(ConfigID.LkoutResetUserDuration))
+        LkoutResetUserWindow = CInt(cv(ConfigID.LkoutResetUserWindow))
+        LkoutResetShowRemainThreshold = CInt(cv(ConfigID.LkoutResetShowRemainThreshold))
+        LkoutResetSessShowUntil = CBool(cv(ConfigID.LkoutResetSessShowUntil))
+        LkoutResetUserShowUntil = CBool(cv(ConfigID.LkoutResetUserShowUntil))
+        LkoutSetupUnFail = CInt(cv(ConfigID.LkoutSetupUnFail))
+        LkoutSetupSessDuration = CInt(cv(ConfigID.LkoutSetupSessDuration))
+        LkoutSetupUserDuration = CInt(cv(ConfigID.LkoutSetupUserDuration))
+        LkoutSetupSessWindow = CInt(cv(ConfigID.LkoutSetupSessWindow))
+        LkoutSetupShowRemainThreshold = CInt(cv(ConfigID.LkoutSetupShowRemainThreshold))
+        LkoutSetupSessShowUntil = CBool(cv(ConfigID.LkoutSetupSessShowUntil))
+        LkoutSetupUserShowUntil = CBool(cv(ConfigID.LkoutSetupUserShowUntil))
+
+        MotdAU = cv(ConfigID.MotdAU)
+        MotdAUMd5 = cv(ConfigID.MotdAUMd5)
+        MotdAUHeight = CInt(cv(ConfigID.MotdAUHeight))
+        MotdAUScroll = cv(ConfigID.MotdAUScroll)
+        MotdEnrol = cv(ConfigID.MotdEnrol)
+        MotdEnrolMd5 = cv(ConfigID.MotdEnrolMd5)
+        MotdEnrolHeight = CInt(cv(ConfigID.MotdEnrolHeight))
+        MotdEnrolScroll = cv(ConfigID.MotdEnrolScroll)
+        MotdHttps = cv(ConfigID.MotdHttps)
+        MotdHttpsMd5 = cv(ConfigID.MotdHttpsMd5)
+        MotdHttpsHeight = CInt(cv(ConfigID.MotdHttpsHeight))
+        MotdHttpsScroll = cv(ConfigID.MotdHttpsScroll)
+        MotdIS = cv(ConfigID.MotdIS)
+        MotdISMd5 = cv(ConfigID.MotdISMd5)
+        MotdISHeight = CInt(cv(ConfigID.MotdISHeight))
+        MotdISScroll = cv(ConfigID.MotdISScroll)
+        MotdLExc = cv(ConfigID.MotdLExc)
+        MotdLExcMd5 = cv(ConfigID.MotdLExcMd5)
+        MotdLExcHeight = CInt(cv(ConfigID.MotdLExcHeight))
+        MotdLExcScroll = cv(ConfigID.MotdLExcScroll)
+        MotdLExp = cv(ConfigID.MotdLExp)
+        MotdLExpMd5 = cv(ConfigID.MotdLExpMd5)
+        MotdLExpHeight = CInt(cv(ConfigID.MotdLExpHeight))
+        MotdLExpScroll = cv(ConfigID.MotdLExpScroll)
+        MotdLSR = cv(ConfigID.MotdLSR)
+        MotdLSRMd5 = cv(ConfigID.MotdLSRMd5)
+        MotdLSRHeight = CInt(cv(ConfigID.MotdLSRHeight))
+        MotdLSRScroll = cv(ConfigID.MotdLSRScroll)
+        MotdLSS = cv(ConfigID.MotdLSS)
+        MotdLSSMd5 = cv(ConfigID.MotdLSSMd5)
+        MotdLSSHeight = CInt(cv(ConfigID.MotdLSSHeight))
+        MotdLSSScroll = cv(ConfigID.MotdLSSScroll)
+        MotdLUR = cv(ConfigID.MotdLUR)
+        MotdLURMd5 = cv(ConfigID.MotdLURMd5)
+        MotdLURHeight = CInt(cv(ConfigID.MotdLURHeight))
+        MotdLURScroll = cv(ConfigID.MotdLURScroll)
+        MotdLUS = cv(ConfigID.MotdLUS)
+        MotdLUSMd5 = cv(ConfigID.MotdLUSMd5)
+        MotdLUSHeight = CInt(cv(ConfigID.MotdLUSHeight))
+        MotdLUSScroll = cv(ConfigID.MotdLUSScroll)
+        MotdLogin1 = cv(ConfigID.MotdLogin1)
+        MotdLogin1Md5 = cv(ConfigID.MotdLogin1Md5)
+        MotdLogin1Height = CInt(cv(ConfigID.MotdLogin1Height))
+        MotdLogin1Scroll = cv(ConfigID.MotdLogin1Scroll)
+        MotdLogout = cv(ConfigID.MotdLogout)
+        MotdLogoutMd5 = cv(ConfigID.MotdLogoutMd5)
+        MotdLogoutHeight = CInt(cv(ConfigID.MotdLogoutHeight))
+        MotdLogoutScroll = cv(ConfigID.MotdLogoutScroll)
+        MotdNE = cv(ConfigID.MotdNE)
+        MotdNEMd5 = cv(ConfigID.MotdNEMd5)
+        MotdNEHeight = CInt(cv(ConfigID.MotdNEHeight))
+        MotdNEScroll = cv(ConfigID.MotdNEScroll)
+        MotdNP = cv(ConfigID.MotdNP)
+        MotdNPMd5 = cv(ConfigID.MotdNPMd5)
+        MotdNPHeight = CInt(cv(ConfigID.MotdNPHeight))
+        MotdNPScroll = cv(ConfigID.MotdNPScroll)
+        MotdPU = cv(ConfigID.MotdPU)
+        MotdPUMd5 = cv(ConfigID.MotdPUMd5)
+        MotdPUHeight = CInt(cv(ConfigID.MotdPUHeight))
+        MotdPUScroll = cv(ConfigID.MotdPUScroll)
+        MotdReset = cv(ConfigID.MotdReset)
+        MotdResetMd5 = cv(ConfigID.MotdResetMd5)
+        MotdResetHeight = CInt(cv(ConfigID.MotdResetHeight))
+        MotdResetScroll = cv(ConfigID.MotdResetScroll)
+        MotdResetExpiredMd5 = cv(ConfigID.MotdResetExpiredMd5)
+        MotdResetExpiredHeight = CInt(cv(ConfigID.MotdResetExpiredHeight))
+        MotdResetExpiredScroll = cv(ConfigID.MotdResetExpiredScroll)
+        MotdSQ = cv(ConfigID.MotdSQ)
+        MotdSQMd5 = cv(ConfigID.MotdSQMd5)
+        MotdSQHeight = CInt(cv(ConfigID.MotdSQHeight))
+        MotdSQScroll = cv(ConfigID.MotdSQScroll)
+        MotdTFQ = cv(ConfigID.MotdTFQ)
+        MotdTFQMd5 = cv(ConfigID.MotdTFQMd5)
+        MotdTFQHeight = CInt(cv(ConfigID.MotdTFQHeight))
+        MotdTFQScroll = cv(ConfigID.MotdTFQScroll)
+        MotdUA = cv(ConfigID.MotdUA)
+        MotdUAMd5 = cv(ConfigID.MotdUAMd5)
+        MotdUAHeight = CInt(cv(ConfigID.MotdUAHeight))
+        MotdUAScroll = cv(ConfigID.MotdUAScroll)
+        MotdUD = cv(ConfigID.MotdUD)
+        MotdUDMd5 = cv(ConfigID.MotdUDMd5)
+        MotdUDHeight = CInt(cv(ConfigID.MotdUDHeight))
+        MotdUDScroll = cv(ConfigID.MotdUDScroll)
+
+        MPHdr = cv(ConfigID.MPHdr)
+        MPHdrMd5 = cv(ConfigID.MPHdrMd5)
+        MPHdrHeight = CInt(cv(ConfigID.MPHdrHeight))
+        MPHdrScroll = cv(ConfigID.MPHdrScroll)
+        MPFtr = cv(ConfigID.MPFtr)
+        MPFtrMd5 = cv(ConfigID.MPFtrMd5)
+        MPFtrHeight = CInt(cv(ConfigID.MPFtrHeight))
+        MPFtrScroll = cv(ConfigID.MPFtrScroll)
+
+        EmailUserAlertCc = cv(ConfigID.EmailUserAlertCc)
+        EmailUserAlertBcc = cv(ConfigID.EmailUserAlertBcc)
+        SuppressLckOutAlert = CBool(cv(ConfigID.SuppressLckOutAlert))
+        SuppressLogin1Alert = CBool(cv(ConfigID.SuppressLogin1Alert))
+        SuppressQAccAlert = CBool(cv(ConfigID.SuppressQAccAlert))
+        SuppressQFailAlert = CBool(cv(ConfigID.SuppressQFailAlert))
+        SuppressQPassAlert = CBool(cv(ConfigID.SuppressQPassAlert))
+        EmailSepChrs = cv(ConfigID.EmailSepChrs).ToCharArray
+        EmailRegex = cv(ConfigID.EmailRegex)
+        EmailSmtpHost = cv(ConfigID.EmailSmtpHost)
+        EmailSmtpPort = CInt(cv(ConfigID.EmailSmtpPort))
+        EmailSmtpSendOptions = CType(CInt(cv(ConfigID.EmailSmtpSendOptions)), MailKit.Security.SecureSocketOptions)
+        EmailSmtpFrom = cv(ConfigID.EmailSmtpFrom)
+        EmailSmtpUserName = cv(ConfigID.EmailSmtpUserName)
+        EmailSmtpPassword = cv(ConfigID.EmailSmtpPassword)
+
+        L4SmtpTo = cv(ConfigID.L4SmtpTo)
+        L4SmtpCC = cv(ConfigID.L4SmtpCC)
+        L4SmtpBcc = cv(ConfigID.L4SmtpBcc)
+
+        DefaultDomainID = CInt(cv(ConfigID.DefaultDomainID))
+        DomSepChrs = cv(ConfigID.DomSepChrs).ToCharArray
+
+        MinQuestions = CInt(cv(ConfigID.MinQuestions))
+        MaxQuestions = CInt(cv(ConfigID.MaxQuestions))
+        MinAnswers = CInt(cv(ConfigID.MinAnswers))
+        AllowHints = CBool(cv(ConfigID.AllowHints))
+        AllowCustomQuestions = CBool(cv(ConfigID.AllowCustomQuestions))
+
+        CentralServer = cv(ConfigID.CentralServer)
+        CentralServerPort = CInt(cv(ConfigID.CentralServerPort))
+        SessionTimeoutMins = CInt(cv(ConfigID.SessionTimeoutMins))
+        UsernameValidationRegex = cv(ConfigID.UsernameValidationRegex)
+        WebpagesHTTPSRoot = cv(ConfigID.WebpagesHTTPSRoot)
+        AccountWarningDisplay = CType(CInt(cv(ConfigID.AccountWarningDisplay)), WarningDisplay)
+        SessionWarningDisplay = CType(CInt(cv(ConfigID.SessionWarningDisplay)), WarningDisplay)
+
+        '    BData: Int32 slots named by Gbl.dlDom (4 bytes each, byte lengths of the texts among them),
+        '    then from slot Server on the texts in UTF-16LE: server, container, user name, password
+        DomListActive.Clear()
+        For Each dm As Domain In db.Domains.Where(Function(d) Not d.Disabled).OrderBy(Function(d) d.DisplayOrder).ToList
+            Dim slot = Function(i As Gbl.dlDom) BitConverter.ToInt32(dm.BData, 4 * i)
+            dm.ContextType = CUShort(slot(Gbl.dlDom.ContextType))
+            dm.ContextOptions = CUShort(slot(Gbl.dlDom.ContextOpt))
+            dm.Port = CUShort(slot(Gbl.dlDom.Port))
+            Dim p As Integer = 4 * Gbl.dlDom.Server
+            dm.Server = Text.Encoding.Unicode.GetString(dm.BData, p, slot(Gbl.dlDom.LenServer))
+            p += slot(Gbl.dlDom.LenServer)
+            dm.ContainerDN = Text.Encoding.Unicode.GetString(dm.BData, p, slot(Gbl.dlDom.LenCont))
+            p += slot(Gbl.dlDom.LenCont)
+            dm.Username = Text.Encoding.Unicode.GetString(dm.BData, p, slot(Gbl.dlDom.LenUN))
+            p += slot(Gbl.dlDom.LenUN)
+            dm.Password = Text.Encoding.Unicode.GetString(dm.BData, p, slot(Gbl.dlDom.LenPW))
+            DomListActive.Add(dm)
+        Next
+
+        CQuestsActive = db.CannedQuestions.Where(Function(c) Not c.Disabled).OrderBy(Function(c) c.DisplayOrder).ToList
+
+        '    GetSettingsEmails adds to EmailStrDict, so a second load starts from an empty one
+        EmailStrDict.Clear()
+        Dim emErr As String = Gbl.GetSettingsEmails(db)
+        If Not String.IsNullOrWhiteSpace(emErr) Then
+            mLog4.Log4.Error("LoadFromDatabase: " & emErr)
+        End If
+
+        Gbl.GetDBEnabledUsers(db)
+
+        '    no custom header/footer image is configured: .png copies without an MD5
+        For i As Integer = 0 To 9
+            Gbl.SSPR_MPHdrs(i).CustomFilename = String.Empty
+            Gbl.SSPR_MPHdrs(i).CustomFilenameMd5 = String.Empty
+            Gbl.SSPR_MPHdrs(i).SecuredFilename = String.Format(Gbl.SSPR_MPHdrImgFmt, i)
+            Gbl.SSPR_MPFtrs(i).CustomFilename = String.Empty
+            Gbl.SSPR_MPFtrs(i).CustomFilenameMd5 = String.Empty
+            Gbl.SSPR_MPFtrs(i).SecuredFilename = String.Format(Gbl.SSPR_MPFtrImgFmt, i)
+        Next
+
+        '    no licence is configured and none ships
+        SetLicense(License.CreateExpiredTrialLicense(String.Empty))
     End Sub
 
 End Class

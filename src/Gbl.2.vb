@@ -62,8 +62,21 @@ Partial Public Class Gbl
         tmpftrimg = DirectCast(mp.FindControl("MPFtrImg"), HtmlImage)
         tmpftrimg.Src = "data:image/gif;base64," & My.Resources.Gbl019s
         '
-        Await Gbl.CheckCIFsAsync(srv, req.TimedOutToken)
+        Await Gbl.CheckCIFsAsync(srv, ReqTimedOutToken(req))
 
+    End Function
+
+    ''' <summary>
+    ''' The request's TimedOutToken, or CancellationToken.None where the host has none: Mono's HttpRequest.TimedOutToken
+    ''' throws NotImplementedException (and its HttpResponse has no ClientDisconnectedToken, so callers pass
+    ''' CancellationToken.None in its place).
+    ''' </summary>
+    Public Shared Function ReqTimedOutToken(req As HttpRequest) As CancellationToken
+        Try
+            Return req.TimedOutToken
+        Catch ex As NotImplementedException
+            Return CancellationToken.None
+        End Try
     End Function
 
     ''' <summary>
@@ -320,7 +333,7 @@ Partial Public Class Gbl
         motd.req = req
         Try
             ' Linked to the request timeout; cbCancellationToken is called with motd when it fires.
-            Dim cts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(req.TimedOutToken)
+            Dim cts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(ReqTimedOutToken(req))
             Dim ctsToken As CancellationToken = cts.Token
             ctsToken.Register(AddressOf cbCancellationToken, motd)
             Log4.Debug(myName & " about to Await tskReadFileAsyncCT")

@@ -189,10 +189,12 @@ Partial Public Class NewPassword
 
         ' This takes the first Label under upUnlock, so placing another label earlier in that
         ' template would change which one gets this text.
+        ' Mono's UpdateProgress makes its template's controls only at PreRender (no Label yet); the markup's
+        ' meta:resourcekey then gives that Label the same text.
         l1 = CType(Gbl.FindFirstControlRecursive("System.Web.UI.WebControls.Label", upUnlock), Label)
-        l1.Text = GetLocalResourceObject("lblUaResource1.Text").ToString
+        If l1 IsNot Nothing Then l1.Text = GetLocalResourceObject("lblUaResource1.Text").ToString
         l1 = CType(Gbl.FindFirstControlRecursive("System.Web.UI.WebControls.Label", udpAddOwn), Label)
-        l1.Text = GetLocalResourceObject("lblUpResource1.Text").ToString
+        If l1 IsNot Nothing Then l1.Text = GetLocalResourceObject("lblUpResource1.Text").ToString
         ' Each id must match the markup. FindControl returns Nothing for an unknown id, and the
         ' property set on the next line then throws.
         cstVal1 = CType(upnlNewPwd.FindControl("valPwdMatch"), CustomValidator)

@@ -321,7 +321,7 @@ Partial Public Class ResetPassword
           Await Email.QueueUserAlertEmail(Email.EmailStringsConcat(usr.EmailMain, usr.EmailAddl), AppConfig.EmailUserAlertCc,
                                           AppConfig.EmailUserAlertBcc, Resources._Global.Gbl026s,
                                           usr.Domain, usr.Name, String.Format(Resources._Global.Gbl024f, vbCrLf, usrIPadr),
-                                          "ResetButton-Click_Lockout_Email", Request.TimedOutToken, Response.ClientDisconnectedToken)
+                                          "ResetButton-Click_Lockout_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
         End If
         Gbl.SessionClear(Session)
         'Post redirect to LockedOutUserReset.aspx

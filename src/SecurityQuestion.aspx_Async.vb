@@ -46,7 +46,7 @@ Partial Public Class SecurityQuestion
                     Dim emBcc = AppConfig.EmailUserAlertBcc
                     Dim ipAddr As String = Gbl.GetIPAddr(Request)
                     Dim emBody As String = String.Format(Resources._Global.Gbl024f, vbCrLf, ipAddr)
-                    Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl026s, DName, UName, emBody, "SQ-Load_Session_RepeatLockout_Email", Request.TimedOutToken, Response.ClientDisconnectedToken)
+                    Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl026s, DName, UName, emBody, "SQ-Load_Session_RepeatLockout_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
                 End If
                 'SessionClear'
                 Gbl.SessionClear(Session)
@@ -71,7 +71,7 @@ Partial Public Class SecurityQuestion
                 Dim emBcc = AppConfig.EmailUserAlertBcc
                 Dim ipAddr As String = Gbl.GetIPAddr(Request)
                 Dim emBody As String = String.Format(Resources._Global.Gbl024f, vbCrLf, ipAddr)
-                Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl026s, DName, UName, emBody, "SQ-Load_Session_Lockout_Email", Request.TimedOutToken, Response.ClientDisconnectedToken)
+                Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl026s, DName, UName, emBody, "SQ-Load_Session_Lockout_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
             End If
             'SessionClear'
             Gbl.SessionClear(Session)

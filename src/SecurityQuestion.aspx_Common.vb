@@ -31,7 +31,7 @@ Partial Public Class SecurityQuestion
             Dim emTo = Email.EmailStringsConcat({ADEmail, emAddl})
             Dim emCc = AppConfig.EmailUserAlertCc
             Dim emBcc = AppConfig.EmailUserAlertBcc
-            Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl009s, DName, UName, emBody, "SecurityQuestion_Shown_Email", Request.TimedOutToken, Response.ClientDisconnectedToken)
+            Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl009s, DName, UName, emBody, "SecurityQuestion_Shown_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
         End If
         Return True
     End Function
@@ -68,7 +68,7 @@ Partial Public Class SecurityQuestion
                 Dim emTo = Email.EmailStringsConcat({ADEmail, emAddl})
                 Dim emCc = AppConfig.EmailUserAlertCc
                 Dim emBcc = AppConfig.EmailUserAlertBcc
-                Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl028s, DName, UName, emBody, "SecurityQuestion_Fail_Email", Request.TimedOutToken, Response.ClientDisconnectedToken)
+                Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl028s, DName, UName, emBody, "SecurityQuestion_Fail_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
             End If
 
             'In each of the locks below, if they are to be implemented, this is where the log entries would/could be made, the user alert email or supervisor email would be triggered (which is a separate email) and then flow out to the proper UI for this situation'
@@ -95,7 +95,7 @@ Partial Public Class SecurityQuestion
                     Dim emCc = AppConfig.EmailUserAlertCc
                     Dim emBcc = AppConfig.EmailUserAlertBcc
                     Dim emBody As String = String.Format(Resources._Global.Gbl024f, vbCrLf, ipAddr)
-                    Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl026s, DName, UName, emBody, "SecurityQuestion_ValAns_Email", Request.TimedOutToken, Response.ClientDisconnectedToken)
+                    Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl026s, DName, UName, emBody, "SecurityQuestion_ValAns_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
                 End If
                 Gbl.SessionClear(Session)
                 'Redirect to the user’s account locked out with session reset page
@@ -124,7 +124,7 @@ Partial Public Class SecurityQuestion
                 Dim emTo = Email.EmailStringsConcat({ADEmail, emAddl})
                 Dim emCc = AppConfig.EmailUserAlertCc
                 Dim emBcc = AppConfig.EmailUserAlertBcc
-                Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl030s, DName, UName, emBody, "SecurityQuestion_Pass_Email", Request.TimedOutToken, Response.ClientDisconnectedToken)
+                Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl030s, DName, UName, emBody, "SecurityQuestion_Pass_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
             End If
         End If
     End Sub
@@ -141,7 +141,7 @@ Partial Public Class SecurityQuestion
             Dim emBcc = AppConfig.EmailUserAlertBcc
             Dim ipAddr As String = Gbl.GetIPAddr(Request)
             Dim emBody As String = String.Format(Resources._Global.Gbl024f, vbCrLf, ipAddr)
-            Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl026s, DName, UName, emBody, "SQ-LockUserOut_Email", Request.TimedOutToken, Response.ClientDisconnectedToken)
+            Await Email.QueueUserAlertEmail(emTo, emCc, emBcc, Resources._Global.Gbl026s, DName, UName, emBody, "SQ-LockUserOut_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
         End If
         'SessionClear'
         Gbl.SessionClear(Session)

@@ -255,4 +255,40 @@ Partial Public Class SecuredPages_Setup
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
     Protected WithEvents PageUpdateProgress As Global.System.Web.UI.UpdateProgress
+
+    '''<summary>
+    '''btnDelQ control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents btnDelQ As Global.System.Web.UI.WebControls.Button
+
+    '''<summary>
+    '''ddlCQuests control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents ddlCQuests As Global.System.Web.UI.WebControls.DropDownList
+
+    '''<summary>
+    '''btnAddCanned control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents btnAddCanned As Global.System.Web.UI.WebControls.Button
+
+    '''<summary>
+    '''btnAddOwn control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents btnAddOwn As Global.System.Web.UI.WebControls.Button
 End Class

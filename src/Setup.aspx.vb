@@ -177,6 +177,8 @@ Partial Public Class SecuredPages_Setup
 
         ' A non-breaking space keeps the empty label's height.
         Me.lblEmailResult.Text = "&nbsp;"
+        ' The session (and the Refresh above) end SessionTimeoutMins after this request.
+        Session("SUExpTim") = Date.Now.AddMinutes(AppConfig.SessionTimeoutMins).ToLongTimeString
         Dim sExp As String = CStr(Session("SUExpTim"))
         ' The expiry line is shown only when SUExpTim was stored in the session.
         If Not String.IsNullOrWhiteSpace(sExp) Then
@@ -202,6 +204,10 @@ Partial Public Class SecuredPages_Setup
             ue = 0
             If AppConfig.AllowHints Then ue = Gbl.SSPR_Instr2_Flags.Hints
             Me.lblInstr2.Text = Gbl.SSPR_Instr2s(ue)
+            Me.ddlCQuests.Items.Clear()
+            For Each cq As CannedQuestion In AppConfig.CQuestsActive
+                Me.ddlCQuests.Items.Add(New ListItem(cq.Question, cq.ID.ToString))
+            Next
             mLog4.Log4.Debug("Setup Page_Load calling GetQuestions")
             ' Questions are loaded only on first load; postbacks keep the controls' own state.
             Me.GetQuestions()
@@ -232,6 +238,71 @@ Partial Public Class SecuredPages_Setup
         For Each q As UQ In ur.UQs
             Me.rblQuestions.Items.Add(New ListItem(q.QText, q.QID.ToString))
         Next
+    End Sub
+
+    Private Sub btnAddCanned_Click(sender As Object, e As EventArgs) Handles btnAddCanned.Click
+        Dim cq As ListItem = Me.ddlCQuests.SelectedItem
+        If cq IsNot Nothing Then Me.AddQuestion(CInt(cq.Value), cq.Text, Me.tbAnsCanned, Me.tbHintCanned)
+    End Sub
+
+    Private Sub btnAddOwn_Click(sender As Object, e As EventArgs) Handles btnAddOwn.Click
+        If Not AppConfig.AllowCustomQuestions Then Return
+        If String.IsNullOrWhiteSpace(Me.tbQOwn.Text) Then
+            Me.lblError.Text = Me.GetLocalResourceObject("WPEmptyQuestion").ToString
+            Me.pnlError.Visible = True
+        ElseIf Me.AddQuestion(0, Me.tbQOwn.Text.Trim, Me.tbAnsOwn, Me.tbHintOwn) Then
+            Me.tbQOwn.Text = String.Empty
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Stores a question (canned question ID, or 0 for an own one) through Gbl.QInsert. The answer is normalised
+    ''' and hashed exactly as SecurityQuestion compares it (Trim, ToLower, CompressAllWhite, MD5); the hint is kept
+    ''' only when AllowHints. An empty answer, or a user who already has MaxQuestions, is refused with its message.
+    ''' </summary>
+    Private Function AddQuestion(cqid As Integer, txtq As String, tbAns As TextBox, tbHint As TextBox) As Boolean
+        Dim msg As String
+        ' UID stays 0 when Page_Load has redirected (the click events still run after it).
+        If Me.UID = 0 Then Return False
+        Dim ur = Gbl.UserRecGetByID(Me.UID, Me.Session.SessionID)
+        If String.IsNullOrWhiteSpace(tbAns.Text) Then
+            msg = Me.GetLocalResourceObject("WPEmptyAnswer").ToString
+        ElseIf ur.UQs.Count >= AppConfig.MaxQuestions Then
+            msg = String.Format(Me.GetLocalResourceObject("WPMaxQuestions").ToString, AppConfig.MaxQuestions)
+        Else
+            Dim ansMd5 As Byte() = Crypto.CalculateMd5FromString(CompressWhitespace.CompressAllWhite(tbAns.Text.Trim().ToLower()))
+            Dim hint As String = If(AppConfig.AllowHints, tbHint.Text.Trim, String.Empty)
+            msg = Gbl.QInsert(Me.UID, Me.Session.SessionID, cqid, txtq, ansMd5, hint, Gbl.GetIPAddr(Request))
+        End If
+        tbAns.Text = String.Empty
+        tbHint.Text = String.Empty
+        If Not String.IsNullOrEmpty(msg) Then
+            Me.lblError.Text = msg
+            Me.pnlError.Visible = True
+        End If
+        Me.GetQuestions()
+        Return String.IsNullOrEmpty(msg)
+    End Function
+
+    Private Sub btnDelQ_Click(sender As Object, e As EventArgs) Handles btnDelQ.Click
+        If Me.UID = 0 OrElse Me.rblQuestions.SelectedItem Is Nothing Then Return
+        Gbl.QDelete(Me.UID, Me.Session.SessionID, CInt(Me.rblQuestions.SelectedValue), Request.Path, Gbl.GetIPAddr(Request))
+        Me.GetQuestions()
+    End Sub
+
+    ''' <summary>
+    ''' Changes the additional e-mail address (Gbl.EmailAddlUpdate); an address Gbl.validateEmail rejects is refused.
+    ''' </summary>
+    Private Sub btnUpdateEmail_Click(sender As Object, e As EventArgs) Handles btnUpdateEmail.Click
+        Dim newEM As String = Me.tbEmailAddl.Text.Trim
+        If Not Gbl.validateEmail(newEM) Then
+            Me.lblEmailResult.Text = Me.GetLocalResourceObject("WPBadEmail").ToString
+        ElseIf Gbl.EmailAddlUpdate(Me.UID, Me.emAddl, newEM, Me.Session.SessionID, Gbl.GetIPAddr(Request)) Then
+            Me.emAddl = newEM
+            Me.lblEmailResult.Text = Me.GetLocalResourceObject("WPEmailUpdated").ToString
+        Else
+            Me.lblEmailResult.Text = Me.GetLocalResourceObject("WPEmailNotUpdated").ToString
+        End If
     End Sub
 
 End Class

@@ -300,7 +300,7 @@ Partial Public Class SetupLogin1
                 Session("LSSTim") = CStr(datLockoutTime)
                 mLog4.Log4.Info("In SetupLogin1\LoginButton_Click set new Lockout Session Setup Time until" & datLockoutTime.ToString())
                 Gbl.SessionClear(Session)
-                Dim strLockedoutSessSetupPg As String = MakeURLSecure("LockedoutSessSetup.aspx", Request.Url)
+                Dim strLockedoutSessSetupPg As String = MakeURLSecure("LockedOutSessSetup.aspx", Request.Url)
                 Response.Redirect(strLockedoutSessSetupPg, False)
                 mLog4.Log4.Debug("Did Redirect to " & strLockedoutSessSetupPg & " so now CompleteRequest")
                 HttpContext.Current.ApplicationInstance.CompleteRequest()
@@ -387,7 +387,7 @@ Partial Public Class SetupLogin1
                     ' The request-timeout and client-disconnect tokens let queuing stop if the
                     ' request ends first.
                     Await Email.QueueUserAlertEmail(strToList, strCC, strBCC, Resources._Global.Gbl032s, myADUserRecord.Domain, myADUserRecord.Name, strBody,
-                                                "SetupLogin1-ButtonClick_Email", Request.TimedOutToken, Response.ClientDisconnectedToken)
+                                                "SetupLogin1-ButtonClick_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
                 End If
             End If
         End If

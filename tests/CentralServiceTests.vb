@@ -1,0 +1,196 @@
+Imports System.IO
+Imports System.Reflection
+Imports System.Security.Cryptography
+Imports System.Security.Principal
+Imports System.Threading
+Imports System.Web
+Imports System.Web.UI.WebControls
+
+' The site's exchanges with the central service, run by its own client code (NewPassword's ConverseWithCentServAsync as
+' the two buttons call it, Email.QueueUserAlertEmail -> QueueCSEmail) against the stand-in of stubs/CentralService.
+' scripts/test.sh starts it (scripts/cs-start.sh) on the accounts file SSPR_DIRECTORY_FILE, a copy made for the run,
+' together with the database and the SMTP server (messages in .run/smtp.log).
+Public Class CentralServiceTests
+
+    Private ReadOnly AccountsFile As String = Environment.GetEnvironmentVariable("SSPR_DIRECTORY_FILE")
+
+    Public Sub New()
+        TestHost.StartDb()
+        Assert.False(String.IsNullOrEmpty(AccountsFile), "SSPR_DIRECTORY_FILE is not set: run the tests with scripts/test.sh")
+    End Sub
+
+    ''' <summary>a new account in the accounts file and its Users row</summary>
+    Private Function NewAccount(pwd As String, locked As Boolean) As DB.UserRec
+        Dim name As String = TestHost.NewUserName()
+        File.AppendAllText(AccountsFile, String.Join(vbTab, name, pwd, name & "@ssprtest.local", If(locked, "1", "0"), "0") & vbLf)
+        Return Gbl.UserRecGetOrAddNoEmail(0, "SSPRTEST", name, Nothing, 0, "sid", "127.0.0.1")
+    End Function
+
+    Private Function Authenticates(ur As DB.UserRec, pwd As String) As Boolean
+        Dim uservalid As String = Nothing, emailMain As String = Nothing, cp As CustomPrincipal = Nothing
+        Return Gbl.AuthenticateUser(ur.UserID, ur.domId, ur.Name, pwd, uservalid, emailMain, cp)
+    End Function
+
+    Private Shared Function Member(pg As NewPassword, name As String) As Object
+        Dim f As FieldInfo = GetType(NewPassword).GetField(name, BindingFlags.Instance Or BindingFlags.NonPublic)
+        Return f.GetValue(pg)
+    End Function
+
+    ''' <summary>
+    ''' NewPassword's exchange as btnUpdatePwd_Click (unlock False) and btnUnlock_Click (True) start it, with the
+    ''' session's UID and the password box set as Page_Load and the form leave them
+    ''' </summary>
+    Private Async Function Converse(uid As Integer, pwd As String, unlock As Boolean) As Task(Of NewPassword)
+        Dim t As Type = GetType(NewPassword)
+        Dim nonPublic As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Dim pg As New NewPassword()
+        t.GetProperty("tbPassword", nonPublic).SetValue(pg, New TextBox With {.Text = pwd})
+        t.GetProperty("UID", nonPublic).SetValue(pg, uid)
+        t.GetField("csUnlockFlag", nonPublic).SetValue(pg, unlock)
+        Await CType(t.GetMethod("ConverseWithCentServAsync", nonPublic).Invoke(pg, Nothing), Task)
+        Return pg
+    End Function
+
+    <Fact>
+    Public Async Function SetPassword_TheNewOneSignsInAndTheOldOneNoLonger() As Task
+        Dim ur As DB.UserRec = NewAccount("Old-Pass1", False)
+        Assert.True(Authenticates(ur, "Old-Pass1"))
+
+        Dim pg As NewPassword = Await Converse(ur.UserID, "Nouveau-Mot2é", False)
+
+        Assert.Null(Member(pg, "csError"))
+        Assert.True(CBool(Member(pg, "csPwdStatus")))
+        Assert.True(Authenticates(ur, "Nouveau-Mot2é"))
+        Assert.False(Authenticates(ur, "Old-Pass1"))
+    End Function
+
+    <Fact>
+    Public Async Function Unlock_ClearsTheLockAndKeepsThePassword() As Task
+        Dim ur As DB.UserRec = NewAccount("Locked-Pass1", True)
+        Assert.False(Authenticates(ur, "Locked-Pass1"))
+
+        Dim pg As NewPassword = Await Converse(ur.UserID, "", True)
+
+        Assert.True(CBool(Member(pg, "csPwdStatus")))
+        Assert.True(Authenticates(ur, "Locked-Pass1"))
+    End Function
+
+    <Fact>
+    Public Async Function UnknownUser_IsRefusedWithItsReason() As Task
+        Dim pg As NewPassword = Await Converse(Integer.MaxValue, "Any-Pass1", False)
+
+        Assert.False(CBool(Member(pg, "csPwdStatus")))
+        Assert.Contains("Unknown user", CStr(Member(pg, "csError")))
+    End Function
+
+    ''' <summary>
+    ''' the page's Website message made by hand with a wrong MAC key: the stand-in refuses it (a reply the right keys
+    ''' open, with status 0 and the reason) and leaves the account as it was
+    ''' </summary>
+    <Fact>
+    Public Async Function WrongKey_IsRefusedAndChangesNothing() As Task
+        Dim ur As DB.UserRec = NewAccount("Kept-Pass1", False)
+        Dim ct As CancellationToken = CancellationToken.None
+        Using asc As New AsyncClient()
+            Await asc.AsyncCSConnect()
+            Assert.Equal("", asc.sbResults.ToString)
+            asc.CurrentState = AsyncClient.CommandCodes.WsEstab
+            asc.MessageCode = asc.CurrentState
+            Await asc.SendAsync(NewPassword.ComposeEstablishSessionMsg(asc, AsyncClient.SessionFlags.FLAG_BASIC_SECURITY), ct)
+            asc.HeaderReceived = False : asc.BytesReceived = 0 : asc.BytesExpected = 20 : asc.Bytes2Go = 20
+            Await asc.ReceiveAsync(ct)
+            Assert.True(asc.tcpc.Client.Connected)
+            Assert.Equal(94UI, asc.MessageSize)
+
+            Dim k(31) As Byte
+            Crypto.GetWebsiteKey(k, asc.Key, 6, 50)
+            Dim hk(63) As Byte
+            Array.Copy(k, hk, 32)
+            Array.Copy(asc.Key, 6, hk, 32, 32)
+            Dim wrongHk As Byte() = CType(hk.Clone(), Byte())
+            wrongHk(63) = wrongHk(63) Xor CByte(1)
+
+            ' MAC(32) | unlock 0 | salt | UserID | salt | length | password, as the page lays it out
+            Dim pwd As Byte() = Text.Encoding.UTF8.GetBytes("Other-Pass2")
+            Dim plain(AsyncClient.WebsiteBData.Password_BData + pwd.Length - 1) As Byte
+            Array.Copy(BitConverter.GetBytes(ur.UserID), 0, plain, AsyncClient.WebsiteBData.UserID, 4)
+            Array.Copy(BitConverter.GetBytes(pwd.Length), 0, plain, AsyncClient.WebsiteBData.Password_Length, 4)
+            Array.Copy(pwd, 0, plain, AsyncClient.WebsiteBData.Password_BData, pwd.Length)
+            Using hm As New HMACSHA256(wrongHk)
+                Array.Copy(hm.ComputeHash(plain, 32, plain.Length - 32), plain, 32)
+            End Using
+            Dim iv(15) As Byte
+            AsyncClient.GetNonZeroBytes(iv, 0, 16)
+            Dim cipher As Byte() = Nothing
+            Using aes As New AesCryptoServiceProvider With {.KeySize = 256, .Key = k, .IV = iv}
+                Crypto.doencryption(aes, False, plain, 0, plain.Length, cipher)
+            End Using
+            Dim len As Integer = 40 + cipher.Length
+            Array.Copy(BitConverter.GetBytes(len), 0, asc.iobuf, 0, 4)
+            Array.Copy(BitConverter.GetBytes(AsyncClient.CommandCodes.Website), 0, asc.iobuf, 12, 4)
+            Array.Copy(iv, 0, asc.iobuf, 20, 16)
+            Array.Copy(BitConverter.GetBytes(cipher.Length), 0, asc.iobuf, 36, 4)
+            Array.Copy(cipher, 0, asc.iobuf, 40, cipher.Length)
+            asc.CurrentState = AsyncClient.CommandCodes.Website
+            asc.MessageCode = asc.CurrentState
+            Await asc.SendAsync(len, ct)
+            asc.HeaderReceived = False : asc.BytesReceived = 0 : asc.BytesExpected = 20 : asc.Bytes2Go = 20
+            Await asc.ReceiveAsync(ct)
+            Assert.True(asc.tcpc.Client.Connected)
+
+            Array.Copy(asc.iobuf, 20, iv, 0, 16)
+            Dim reply As Byte() = Nothing
+            Using aes As New AesCryptoServiceProvider With {.KeySize = 256, .Key = k, .IV = iv}
+                Crypto.doencryption(aes, True, asc.iobuf, 40, CInt(asc.MessageSize) - 40, reply)
+            End Using
+            Using hm As New HMACSHA256(hk)
+                Assert.Equal(hm.ComputeHash(reply, 32, reply.Length - 32), reply.Take(32).ToArray())
+            End Using
+            Assert.Equal(0, reply(AsyncClient.WebsiteBDataResponse.Status))
+            Dim errLen As Integer = BitConverter.ToInt32(reply, AsyncClient.WebsiteBDataResponse.Error_Length)
+            Assert.Contains("MAC", Text.Encoding.UTF8.GetString(reply, AsyncClient.WebsiteBDataResponse.ErrorUTF8Text, errLen))
+        End Using
+
+        Assert.True(Authenticates(ur, "Kept-Pass1"))
+        Assert.False(Authenticates(ur, "Other-Pass2"))
+    End Function
+
+    <Fact>
+    Public Async Function AlertEmail_ReachesTheSmtpServerWithSubjectAndRecipient() As Task
+        Dim name As String = TestHost.NewUserName()
+        Dim rcpt As String = name & "@ssprtest.local"
+        Dim subj As String = "Alert " & Guid.NewGuid().ToString("N")
+        ' QueueCSEmail only sends for a signed-in user of a request
+        HttpContext.Current = New HttpContext(New HttpRequest("", "https://127.0.0.1/SecurityQuestion.aspx", ""), New HttpResponse(New StringWriter()))
+        HttpContext.Current.User = New GenericPrincipal(New GenericIdentity("SSPRTEST\" & name), New String() {})
+        Dim rslt As Email.SentAlertResult
+        Try
+            rslt = Await Email.QueueUserAlertEmail(rcpt, "", "", subj, "SSPRTEST", name, "A test alert.", "CentralServiceTests", CancellationToken.None, CancellationToken.None)
+        Finally
+            HttpContext.Current = Nothing
+        End Try
+        Assert.Equal(Email.SentAlertResult.Success, rslt)
+
+        ' the stand-in has sent it before it replied; the SMTP server prints each message it takes
+        Dim runDir As String = Environment.GetEnvironmentVariable("SSPR_RUN_DIR")
+        Dim smtpLog As String = Path.Combine(If(String.IsNullOrEmpty(runDir), ".run", runDir), "smtp.log")
+        Dim msg As String = Nothing
+        For i As Integer = 1 To 50
+            Using fs As New FileStream(smtpLog, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), rd As New StreamReader(fs)
+                Dim all As String = rd.ReadToEnd()
+                Dim at As Integer = all.IndexOf("Subject: " & subj, StringComparison.Ordinal)
+                If at >= 0 Then
+                    Dim start As Integer = all.LastIndexOf("MESSAGE FOLLOWS", at, StringComparison.Ordinal)
+                    Dim finish As Integer = all.IndexOf("END MESSAGE", at, StringComparison.Ordinal)
+                    msg = all.Substring(start, If(finish < 0, all.Length, finish) - start)
+                    Exit For
+                End If
+            End Using
+            Await Task.Delay(100)
+        Next
+        Assert.NotNull(msg)
+        Assert.Contains("To: " & rcpt, msg)
+        Assert.Contains("A test alert.", msg)
+    End Function
+
+End Class
