@@ -1,6 +1,6 @@
 #!/bin/sh
 # Starts the whole SSPR site on 127.0.0.1 over HTTPS: MariaDB (scripts/db-start.sh, which loads the database anew),
-# the SMTP server (python3-aiosmtpd), the web host (fastcgi-mono-server4 with src/ as the site root) and nginx in front
+# the SMTP server (python3-aiosmtpd), the central-service stand-in (scripts/cs-start.sh), the web host (fastcgi-mono-server4 with src/ as the site root) and nginx in front
 # of it with a self-signed certificate. Builds src/ first when src/bin/SSPR.dll is missing (or SSPR_BUILD=1).
 # Settings (environment):
 #   SSPR_HTTPS_PORT  nginx HTTPS port            (default 8443)
@@ -29,11 +29,18 @@ fi
 
 sh "$ROOT/scripts/db-start.sh"
 
+# The directory stand-in's accounts, fresh like the database: the central-service stand-in changes passwords and locks
+# in this copy, and the site reads it (SSPR_DIRECTORY_FILE).
+cp "$SITE/App_Data/directory.txt" "$RUN/directory.txt"
+export SSPR_DIRECTORY_FILE="$RUN/directory.txt"
+
 if ! alive "$RUN/smtp.pid"; then
     echo "start: SMTP server on 127.0.0.1:$SMTP_PORT (messages in $RUN/smtp.log)"
     setsid /usr/bin/python3 -u -m aiosmtpd -n -l "127.0.0.1:$SMTP_PORT" </dev/null >>"$RUN/smtp.log" 2>&1 &
     echo $! >"$RUN/smtp.pid"
 fi
+
+SSPR_RUN_DIR=$RUN sh "$ROOT/scripts/cs-start.sh"
 
 if ! alive "$RUN/fcgi.pid"; then
     echo "start: fastcgi-mono-server4 on 127.0.0.1:$FCGI_PORT"

@@ -1,5 +1,5 @@
 #!/bin/sh
-# Stops what scripts/start.sh started: nginx, fastcgi-mono-server4, the SMTP server and MariaDB (same SSPR_RUN_DIR).
+# Stops what scripts/start.sh started: nginx, fastcgi-mono-server4, the central-service stand-in, the SMTP server and MariaDB (same SSPR_RUN_DIR).
 set -u
 
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
@@ -21,5 +21,6 @@ stop_pid() {
 
 stop_pid nginx "$RUN/nginx/nginx.pid"
 stop_pid fastcgi-mono-server4 "$RUN/fcgi.pid"
+stop_pid "central-service stand-in" "$RUN/centralservice.pid"
 stop_pid "SMTP server" "$RUN/smtp.pid"
 sh "$ROOT/scripts/db-stop.sh"

@@ -1,6 +1,6 @@
 ' Stand-in for the directory (System.DirectoryServices.AccountManagement is not in Mono). It is a sign-in service and
-' is not rebuilt: only the members SSPR's Gbl calls, over a plain accounts file whose path is the appSettings key
-' "DirectoryAccountsFile" (or the environment variable SSPR_DIRECTORY_FILE). One account a line, tab-separated:
+' is not rebuilt: only the members SSPR's Gbl calls, over a plain accounts file whose path is the environment variable
+' SSPR_DIRECTORY_FILE (set by scripts/start.sh), else the appSettings key "DirectoryAccountsFile". One account a line, tab-separated:
 ' name, password, e-mail, locked (0/1), disabled (0/1); lines starting with # are comments.
 Imports System.Configuration
 Imports System.IO
@@ -45,8 +45,8 @@ Namespace System.DirectoryServices.AccountManagement
         Friend ReadOnly Accounts As New List(Of String())
 
         Public Sub New(contextType As ContextType)
-            Dim path As String = ConfigurationManager.AppSettings("DirectoryAccountsFile")
-            If String.IsNullOrWhiteSpace(path) Then path = Environment.GetEnvironmentVariable("SSPR_DIRECTORY_FILE")
+            Dim path As String = Environment.GetEnvironmentVariable("SSPR_DIRECTORY_FILE")
+            If String.IsNullOrWhiteSpace(path) Then path = ConfigurationManager.AppSettings("DirectoryAccountsFile")
             If String.IsNullOrWhiteSpace(path) OrElse Not File.Exists(path) Then
                 Throw New PrincipalServerDownException("The directory accounts file cannot be read: " & path)
             End If
