@@ -6,7 +6,9 @@
 ' PreRenderComplete and SaveStateComplete until all of them have ended, so their exceptions, redirects and control
 ' changes happen inside the page as in ASP.NET. Mono keeps HttpContext.Current in the thread's call context, which a
 ' continuation run under a captured ExecutionContext does not see: Install suppresses the ExecutionContext flow for
-' the page, so the continuations run in the request thread's own context.
+' the page, so the continuations run in the request thread's own context. What is posted once the page has unloaded (the
+' continuations of a Task the page started and did not await, as Gbl.SendUserAlertEmail's) runs on the thread pool, as
+' ASP.NET runs it after the request.
 Imports System.Collections.Concurrent
 Imports System.Threading
 Imports System.Web.UI
@@ -16,6 +18,7 @@ Public Class PageSynchronizationContext
 
     Private ReadOnly queue As New BlockingCollection(Of Action)
     Private running As Integer
+    Private ended As Boolean
 
     ''' <summary>
     ''' Makes a new context current on the request thread; pg runs its queue after its own handlers of the three
@@ -31,11 +34,21 @@ Public Class PageSynchronizationContext
         AddHandler pg.Unload, Sub()
                                   SetSynchronizationContext(Nothing)
                                   If ExecutionContext.IsFlowSuppressed Then ExecutionContext.RestoreFlow()
+                                  SyncLock sc.queue
+                                      sc.ended = True
+                                  End SyncLock
+                                  Dim act As Action = Nothing
+                                  Do While sc.queue.TryTake(act)
+                                      ThreadPool.QueueUserWorkItem(Sub(a) CType(a, Action).Invoke(), act)
+                                  Loop
                               End Sub
     End Sub
 
     Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
-        queue.Add(Sub() d(state))
+        SyncLock queue
+            If Not ended Then queue.Add(Sub() d(state)) : Return
+        End SyncLock
+        ThreadPool.QueueUserWorkItem(Sub(s) d(s), state)
     End Sub
 
     Public Overrides Sub Send(d As SendOrPostCallback, state As Object)
