@@ -42,16 +42,21 @@ fi
 
 SSPR_RUN_DIR=$RUN sh "$ROOT/scripts/cs-start.sh"
 
-if ! alive "$RUN/fcgi.pid"; then
-    echo "start: fastcgi-mono-server4 on 127.0.0.1:$FCGI_PORT"
-    # The working folder is the site root: relative paths in web.config (DirectoryAccountsFile) are taken from it.
-    # MONO_IOMAP=all lets redirects that spell a page name in another case (LockedoutSessReset.aspx) find the file.
-    cd "$SITE"
-    MONO_IOMAP=all setsid fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
-        /logfile="$RUN/fcgi.log" /loglevels=Standard </dev/null >>"$RUN/fcgi.out" 2>&1 &
-    echo $! >"$RUN/fcgi.pid"
-    cd "$ROOT"
+# The database was loaded anew: a web host still running from before keeps users cached from the old one, so it starts
+# again too.
+if alive "$RUN/fcgi.pid"; then
+    echo "start: stopping the web host started before (pid $(cat "$RUN/fcgi.pid"))"
+    kill "$(cat "$RUN/fcgi.pid")"
+    while alive "$RUN/fcgi.pid"; do sleep 0.5; done
 fi
+echo "start: fastcgi-mono-server4 on 127.0.0.1:$FCGI_PORT"
+# The working folder is the site root: relative paths in web.config (DirectoryAccountsFile) are taken from it.
+# MONO_IOMAP=all lets redirects that spell a page name in another case (LockedoutSessReset.aspx) find the file.
+cd "$SITE"
+MONO_IOMAP=all setsid fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:"$FCGI_PORT" \
+    /logfile="$RUN/fcgi.log" /loglevels=Standard </dev/null >>"$RUN/fcgi.out" 2>&1 &
+echo $! >"$RUN/fcgi.pid"
+cd "$ROOT"
 
 if [ ! -f "$RUN/nginx/cert.pem" ]; then
     openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj "/CN=127.0.0.1" \
@@ -80,6 +85,11 @@ http {
         # jQuery of the master page (/javascript/jquery/jquery.min.js): Debian's libjs-jquery.
         location /javascript/ {
             alias /usr/share/javascript/;
+        }
+        # A browser asks for /favicon.ico on its own; there is none, and a not-found page would sign the user out
+        # (the master page signs out outside SecuredPages/).
+        location = /favicon.ico {
+            return 204;
         }
         location / {
             fastcgi_pass 127.0.0.1:$FCGI_PORT;
