@@ -1,15 +1,12 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Security.Cryptography
-Imports System.Security.Principal
 Imports System.Threading
-Imports System.Web
 Imports System.Web.UI.WebControls
 
 ' The site's exchanges with the central service, run by its own client code (NewPassword's ConverseWithCentServAsync as
-' the two buttons call it, Email.QueueUserAlertEmail -> QueueCSEmail) against the stand-in of stubs/CentralService.
-' scripts/test.sh starts it (scripts/cs-start.sh) on the accounts file SSPR_DIRECTORY_FILE, a copy made for the run,
-' together with the database and the SMTP server (messages in .run/smtp.log).
+' the two buttons call it) against the stand-in of stubs/CentralService; the alert e-mails it relays are tested in
+' EnrolmentTests. scripts/test.sh starts it on the accounts file SSPR_DIRECTORY_FILE, a copy made for the run.
 Public Class CentralServiceTests
 
     Private ReadOnly AccountsFile As String = Environment.GetEnvironmentVariable("SSPR_DIRECTORY_FILE")
@@ -153,44 +150,6 @@ Public Class CentralServiceTests
 
         Assert.True(Authenticates(ur, "Kept-Pass1"))
         Assert.False(Authenticates(ur, "Other-Pass2"))
-    End Function
-
-    <Fact>
-    Public Async Function AlertEmail_ReachesTheSmtpServerWithSubjectAndRecipient() As Task
-        Dim name As String = TestHost.NewUserName()
-        Dim rcpt As String = name & "@ssprtest.local"
-        Dim subj As String = "Alert " & Guid.NewGuid().ToString("N")
-        ' QueueCSEmail only sends for a signed-in user of a request
-        HttpContext.Current = New HttpContext(New HttpRequest("", "https://127.0.0.1/SecurityQuestion.aspx", ""), New HttpResponse(New StringWriter()))
-        HttpContext.Current.User = New GenericPrincipal(New GenericIdentity("SSPRTEST\" & name), New String() {})
-        Dim rslt As Email.SentAlertResult
-        Try
-            rslt = Await Email.QueueUserAlertEmail(rcpt, "", "", subj, "SSPRTEST", name, "A test alert.", "CentralServiceTests", CancellationToken.None, CancellationToken.None)
-        Finally
-            HttpContext.Current = Nothing
-        End Try
-        Assert.Equal(Email.SentAlertResult.Success, rslt)
-
-        ' the stand-in has sent it before it replied; the SMTP server prints each message it takes
-        Dim runDir As String = Environment.GetEnvironmentVariable("SSPR_RUN_DIR")
-        Dim smtpLog As String = Path.Combine(If(String.IsNullOrEmpty(runDir), ".run", runDir), "smtp.log")
-        Dim msg As String = Nothing
-        For i As Integer = 1 To 50
-            Using fs As New FileStream(smtpLog, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), rd As New StreamReader(fs)
-                Dim all As String = rd.ReadToEnd()
-                Dim at As Integer = all.IndexOf("Subject: " & subj, StringComparison.Ordinal)
-                If at >= 0 Then
-                    Dim start As Integer = all.LastIndexOf("MESSAGE FOLLOWS", at, StringComparison.Ordinal)
-                    Dim finish As Integer = all.IndexOf("END MESSAGE", at, StringComparison.Ordinal)
-                    msg = all.Substring(start, If(finish < 0, all.Length, finish) - start)
-                    Exit For
-                End If
-            End Using
-            Await Task.Delay(100)
-        Next
-        Assert.NotNull(msg)
-        Assert.Contains("To: " & rcpt, msg)
-        Assert.Contains("A test alert.", msg)
     End Function
 
 End Class

@@ -214,4 +214,15 @@ Public Class EnrolmentTests
         Assert.Single(MailsSince(start).Where(Function(m) m.Contains(rcpt)))
     End Function
 
+    <Fact>
+    Public Sub AdminEmail_SendMailReachesTheSmtpServer()
+        Dim subj As String = "Admin " & Guid.NewGuid().ToString("N")
+        Dim start As Long = New FileInfo(SmtpLog).Length
+        Assert.Equal("", Email.SendMail("admin@ssprtest.local", subj, "Licensed users are running out.", "", "",
+                                        AppConfig.EmailSmtpFrom, AppConfig.EmailSmtpHost, AppConfig.EmailSmtpPort,
+                                        AppConfig.EmailSmtpUserName, AppConfig.EmailSmtpPassword))
+        Dim mail As String = MailsSince(start).Single(Function(m) m.Contains("Subject: " & subj))
+        Assert.Contains("To: admin@ssprtest.local", mail)
+    End Sub
+
 End Class
