@@ -26,7 +26,7 @@ Partial Public Class LockedoutUserReset
         Session("SessionState") = Gbl.SessionStates.LockoutUserReset
 
         Dim resxVal As String = GetLocalResourceObject("WPLockedoutUserResetAlert").ToString
-        Dim strScriptVar As String = String.Format("alert('{0}')", resxVal)
+        Dim strScriptVar As String = String.Format("alert('{0}');", resxVal)
 
         ' The "Info" key with this page type allows one such alert per request, and True adds the
         ' script tags.

@@ -23,7 +23,7 @@ Partial Public Class LockedoutUserSetup
         Session("SessionState") = Gbl.SessionStates.LockoutUserSetup
 
         Dim resxVal As String = GetLocalResourceObject("WPLockedoutUserSetupAlert").ToString
-        Dim strScriptVar As String = String.Format("alert('{0}')", resxVal)
+        Dim strScriptVar As String = String.Format("alert('{0}');", resxVal)
 
         ' The "Info" key with this page type allows one such alert per request, and True adds the
         ' script tags.

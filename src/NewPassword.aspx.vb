@@ -355,7 +355,7 @@ Partial Public Class NewPassword
                 lblError.Text = GetLocalResourceObject("lblErrorText3").ToString()
                 pnlError.Style.Item("display") = "block"
 
-                Dim msgalert As String = $"alert('{lblError.Text}')"
+                Dim msgalert As String = $"alert('{lblError.Text}');"
                 ScriptManager.RegisterStartupScript(Me, [GetType](), "Info", msgalert, True)
                 ' This throw is caught by the outer Catch below, which sets lblError to
                 ' lblErrorText4 and throws a new ApplicationException.
@@ -388,7 +388,7 @@ Partial Public Class NewPassword
                 mLog4.Log4.Error(ex5)
                 lblError.Text = GetLocalResourceObject("lblErrorText4").ToString()
                 pnlError.Style.Item("display") = "block"
-                Dim msgalert As String = $"alert('{lblError.Text}')"
+                Dim msgalert As String = $"alert('{lblError.Text}');"
                 ScriptManager.RegisterStartupScript(Me, [GetType](), "Info", msgalert, True)
                 Throw ex5 ' caught and displayed/Response.Redirect in calling routine
             End If
@@ -627,7 +627,7 @@ Partial Public Class NewPassword
             lblError.Text = GetLocalResourceObject("lblErrorText4").ToString()
             pnlError.Style.Item("display") = "block"
 
-            Dim msgalert As String = $"alert('{lblError.Text}')"
+            Dim msgalert As String = $"alert('{lblError.Text}');"
             ScriptManager.RegisterStartupScript(Me, [GetType](), "Info", msgalert, True)
             Throw ex2 ' caught and displayed/Response.Redirect in calling routine
         Finally

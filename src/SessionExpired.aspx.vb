@@ -9,7 +9,7 @@ Partial Public Class SessionExpired
         'immediately closes their browser
         Session("SessionState") = Gbl.SessionStates.SessionExpired
         ' The alert is registered on every load of this page, including reloads.
-        Dim strAlert As String = "alert('Your Password-Reset session has expired')"
+        Dim strAlert As String = "alert('Your Password-Reset session has expired');"
         ScriptManager.RegisterStartupScript(Page, Page.GetType(), "Info", strAlert, True)
 
         NoBrowserCaching(Request, Response)

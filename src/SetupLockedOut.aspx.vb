@@ -26,7 +26,7 @@ Partial Public Class SetupLockedOut
         Session("SessionState") = Gbl.SessionStates.LockoutSessSetup
 
         Dim resxVal As String = GetLocalResourceObject("WPLockedoutSessSetupAlert").ToString
-        Dim strScriptVar As String = String.Format("alert('{0}')", resxVal)
+        Dim strScriptVar As String = String.Format("alert('{0}');", resxVal)
 
         ' The "Info" key with this page type allows one such alert per request, and True adds the
         ' script tags.

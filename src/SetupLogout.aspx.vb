@@ -11,7 +11,7 @@ Partial Public Class _SetupLogout : Inherits System.Web.UI.Page
         ' The state is set before anything else, so it is recorded even if the loading below
         ' fails.
         Session("SessionState") = Gbl.SessionStates.SetupLogout
-        Dim strAlert As String = "alert('Your browser session has ended')"
+        Dim strAlert As String = "alert('Your browser session has ended');"
         ScriptManager.RegisterStartupScript(Page, Page.GetType(), "Info", strAlert, True)
 
         NoBrowserCaching(Request, Response)

@@ -33,6 +33,8 @@ Public Class PageTests
             Dim html As String = Await c.GetAsync(page)
             Assert.Equal(HttpStatusCode.OK, c.Status)
             Assert.Contains(message, html)
+            ' An alert the page registers must end its statement: Mono joins the startup scripts without a line break.
+            Assert.DoesNotMatch("'\)Sys\.", html)
             ' It stays where it was opened and leaves the browser no cookie but the session's and the masters' anti-XSRF
             ' token (the masters sign out whoever comes outside SecuredPages/: no forms cookie).
             Assert.Empty(c.Redirects)
