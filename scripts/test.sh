@@ -14,4 +14,7 @@ export SSPR_DIRECTORY_FILE="$SSPR_RUN_DIR/directory.txt"
 sh scripts/start.sh
 
 packages="$(dotnet nuget locals global-packages --list | sed 's/^global-packages: *//')"
-mono "${packages%/}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/SSPR.Tests.dll
+mono "${packages%/}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" tests/bin/SSPR.Tests.dll | tee "$SSPR_RUN_DIR/xunit.log"
+# The runner's totals as one plain closing line.
+grep -o 'Total: [0-9]*, Errors: [0-9]*, Failed: [0-9]*, Skipped: [0-9]*' "$SSPR_RUN_DIR/xunit.log" |
+    awk -F'[^0-9]+' '{ print $2 - $3 - $4 - $5 " passed, " $3 + $4 " failed, " $5 " skipped" }'
