@@ -1,7 +1,7 @@
 #!/bin/sh
 # Builds the central-service stand-in (stubs/CentralService) and starts it in the background. It listens on 127.0.0.1
 # at the port of the Config row CentralServerPort, so the database of scripts/db-start.sh must be up first; it sends
-# the alert e-mails to the SMTP server of the Config rows EmailSmtpHost/EmailSmtpPort (scripts/smtp-start.sh).
+# the alert e-mails to the SMTP server of the Config rows EmailSmtpHost/EmailSmtpPort (started by scripts/start.sh).
 # Safe to run again: a stand-in started before (pid file) is stopped and the new build started.
 # Settings (environment):
 #   SSPR_DB_PORT, SSPR_DB_NAME, SSPR_DB_USER, SSPR_DB_PASSWORD   as for scripts/db-start.sh

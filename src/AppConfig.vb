@@ -196,7 +196,7 @@ Public Class AppConfig
     ''' Takes the licensee, term and user count from lic. A licence without a Termination never ends;
     ''' Users 0 ("Unlimited") leaves the user count unchecked.
     ''' </summary>
-    Public Shared Sub SetLicense(lic As License)
+    Private Shared Sub SetLicense(lic As License)
         LicTo = lic.LicensedTo
         LicTerm = If(lic.Termination, Date.MaxValue)
         LicUsers = lic.Users

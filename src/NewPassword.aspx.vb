@@ -261,6 +261,8 @@ Partial Public Class NewPassword
         ' All four flags are reset so PreRenderComplete acts only on this click's outcome.
         csError = Nothing : csUnlockFlag = False : csPwdStatus = False : csPwdRetry = False
         Log4.Debug("Start btnUpdatePwd_Click with UID=" & UID.ToString)
+        ' The password validators also run on the server: no password they refuse goes to the service.
+        If Not Page.IsValid Then Return
         Await ConverseWithCentServAsync()
         pwd = tbPassword.Text
         ' Clearing the box keeps the entered password from being written back into the response.
@@ -341,7 +343,10 @@ Partial Public Class NewPassword
 
             ' A connect failure leaves text in sbResults; it goes to csError without a throw.
             If Not String.IsNullOrWhiteSpace(errReturn) Then
-                csError = errReturn : Return ' message already logged
+                csError = errReturn ' message already logged
+                lblError.Text = GetLocalResourceObject("lblErrorText4").ToString()
+                pnlError.Style.Item("display") = "block"
+                Return
             End If
 
             ' first exchange EstabReq EstabResp
@@ -577,6 +582,9 @@ Partial Public Class NewPassword
                         Else
                             csPwdRetry = Retry ' got from message not set above
                             csError = respStatus
+                            ' The service's reason (e.g. a password the directory refuses) is shown with the form.
+                            lblNewPwdError.Text = respStatus
+                            pnlNewPwdError.Style.Item("display") = "block"
                             mLog4.Log4.Debug($"{methodName}: Set Me.CSError")
                         End If
 

@@ -384,8 +384,7 @@ Partial Public Class SetupLogin1
                                                             myADUserRecord.Name, myADUserRecord.Domain,
                                                             strAccessedBy
                                                          )
-                    ' The request-timeout and client-disconnect tokens let queuing stop if the
-                    ' request ends first.
+                    ' Queuing is not cancelled when the request ends: Mono has neither request token (Gbl.ReqTimedOutToken).
                     Await Email.QueueUserAlertEmail(strToList, strCC, strBCC, Resources._Global.Gbl032s, myADUserRecord.Domain, myADUserRecord.Name, strBody,
                                                 "SetupLogin1-ButtonClick_Email", Gbl.ReqTimedOutToken(Request), Threading.CancellationToken.None)
                 End If

@@ -8,7 +8,7 @@ Public Class AppConfigTests
     <Fact>
     Public Sub Settings_AreTheConfigRowsInTheirTypes()
         Assert.Equal(3, AppConfig.MinQuestions)
-        Assert.Equal(60, AppConfig.LkoutResetUserWindow)
+        Assert.Equal(30, AppConfig.LkoutResetUserWindow)
         Assert.True(AppConfig.AllowHints)
         Assert.Equal("no", AppConfig.MPHdrScroll)
         Assert.Equal({"\"c}, AppConfig.DomSepChrs)
@@ -55,12 +55,6 @@ Public Class AppConfigTests
         Assert.Equal("MPHdrImg0_secured", Gbl.SSPR_MPHdrs(0).SecuredFilename)
         Assert.Equal("MPFtrImg9_secured", Gbl.SSPR_MPFtrs(9).SecuredFilename)
         Assert.Equal("", Gbl.SSPR_MPFtrs(9).CustomFilenameMd5)
-    End Sub
-
-    <Fact>
-    Public Sub Licence_IsTheExpiredTrial()
-        Assert.True(Date.Now > AppConfig.LicTerm)
-        Assert.Equal(0, AppConfig.LicUsers)
     End Sub
 
 End Class

@@ -42,6 +42,8 @@ Public Class CentralServiceTests
         Dim nonPublic As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
         Dim pg As New NewPassword()
         t.GetProperty("tbPassword", nonPublic).SetValue(pg, New TextBox With {.Text = pwd})
+        t.GetProperty("lblNewPwdError", nonPublic).SetValue(pg, New Label)
+        t.GetProperty("pnlNewPwdError", nonPublic).SetValue(pg, New Panel)
         t.GetProperty("UID", nonPublic).SetValue(pg, uid)
         t.GetField("csUnlockFlag", nonPublic).SetValue(pg, unlock)
         Await CType(t.GetMethod("ConverseWithCentServAsync", nonPublic).Invoke(pg, Nothing), Task)
@@ -73,11 +75,14 @@ Public Class CentralServiceTests
     End Function
 
     <Fact>
-    Public Async Function UnknownUser_IsRefusedWithItsReason() As Task
+    Public Async Function UnknownUser_IsRefusedWithItsReasonOnThePage() As Task
         Dim pg As NewPassword = Await Converse(Integer.MaxValue, "Any-Pass1", False)
 
         Assert.False(CBool(Member(pg, "csPwdStatus")))
         Assert.Contains("Unknown user", CStr(Member(pg, "csError")))
+        ' the page shows the service's reason
+        Dim lbl As Label = CType(GetType(NewPassword).GetProperty("lblNewPwdError", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(pg), Label)
+        Assert.Contains("Unknown user", lbl.Text)
     End Function
 
     ''' <summary>

@@ -186,7 +186,7 @@ Public Class EnrolmentTests
         Assert.True(String.IsNullOrEmpty(ur.EmailAddl))
     End Function
 
-    ' Issue 7: Setup.aspx raises an alert for its signed-in user on its first load; SetupLogin1 raises one for a user
+    ' Setup.aspx raises an alert for its signed-in user on its first load; SetupLogin1 raises one for a user
     ' already known, on an anonymous page, and QueueCSEmail queues none of those.
     <Fact>
     Public Async Function AlertEmail_FromSetupArrives_OneFromAnAnonymousPageIsNotQueued() As Task

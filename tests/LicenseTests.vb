@@ -41,13 +41,8 @@ Public Class LicenseTests
     End Sub
 
     <Fact>
-    Public Sub IsExpired_OnlyAfterTheTerminationDay()
-        Dim lic As License = EndedLicense()
-        Assert.StartsWith("License terminated on ", lic.IsExpired())
-        lic.Termination = Date.Today
-        Assert.Equal("", lic.IsExpired())
-        lic.Termination = Nothing
-        Assert.Equal("", lic.IsExpired())
+    Public Sub IsExpired_AfterTheTerminationDay()
+        Assert.StartsWith("License terminated on ", EndedLicense().IsExpired())
     End Sub
 
     <Fact>

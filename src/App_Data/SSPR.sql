@@ -495,14 +495,14 @@ CALL spConfigSet(20, 'LkoutResetSQFail', 'Int32', '3', 'Reset: wrong answers per
 CALL spConfigSet(21, 'LkoutResetUnFail', 'Int32', '5', 'Reset: unknown user names per session / wrong answers per user in the window before lockout');
 CALL spConfigSet(22, 'LkoutResetSessDuration', 'Int32', '15', 'Reset: session lockout, minutes');
 CALL spConfigSet(23, 'LkoutResetUserDuration', 'Int32', '30', 'Reset: user lockout, minutes');
-CALL spConfigSet(24, 'LkoutResetUserWindow', 'Int32', '60', 'Reset: window in which a user''s wrong answers are counted, minutes');
+CALL spConfigSet(24, 'LkoutResetUserWindow', 'Int32', '30', 'Reset: window in which a user''s wrong answers are counted, minutes');
 CALL spConfigSet(25, 'LkoutResetShowRemainThreshold', 'Int32', '2', 'Reset: show the tries left at or below this count');
 CALL spConfigSet(26, 'LkoutResetSessShowUntil', 'Boolean', '1', 'Reset: show when the session lockout ends');
 CALL spConfigSet(27, 'LkoutResetUserShowUntil', 'Boolean', '1', 'Reset: show when the user lockout ends');
 CALL spConfigSet(28, 'LkoutSetupUnFail', 'Int32', '5', 'Setup: failed logins per session before lockout');
 CALL spConfigSet(29, 'LkoutSetupSessDuration', 'Int32', '15', 'Setup: session lockout, minutes');
 CALL spConfigSet(30, 'LkoutSetupUserDuration', 'Int32', '30', 'Setup: user lockout, minutes');
-CALL spConfigSet(31, 'LkoutSetupSessWindow', 'Int32', '60', 'Window in which failures of a session are counted, minutes');
+CALL spConfigSet(31, 'LkoutSetupSessWindow', 'Int32', '15', 'Window in which failures of a session are counted, minutes');
 CALL spConfigSet(32, 'LkoutSetupShowRemainThreshold', 'Int32', '2', 'Setup: show the tries left at or below this count');
 CALL spConfigSet(33, 'LkoutSetupSessShowUntil', 'Boolean', '1', 'Setup: show when the session lockout ends');
 CALL spConfigSet(34, 'LkoutSetupUserShowUntil', 'Boolean', '1', 'Setup: show when the user lockout ends');

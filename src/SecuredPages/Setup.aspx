@@ -35,14 +35,14 @@
     <asp:Panel ID="pnlAddQs" runat="server" Visible="false">
         <p>Question: <asp:DropDownList ID="ddlCQuests" runat="server" /></p>
         <p>Answer: <asp:TextBox ID="tbAnsCanned" runat="server" /></p>
-        <p>Hint: <asp:TextBox ID="tbHintCanned" runat="server" /></p>
+        <p>Hint: <asp:TextBox ID="tbHintCanned" runat="server" MaxLength="127" /></p>
         <p><asp:Button ID="btnAddCanned" runat="server" Text="Add this question" /></p>
     </asp:Panel>
     <asp:Panel ID="pnlComposeOwnQ" runat="server" Visible="false">
         <p>Or write your own question:</p>
-        <p>Question: <asp:TextBox ID="tbQOwn" runat="server" /></p>
+        <p>Question: <asp:TextBox ID="tbQOwn" runat="server" MaxLength="127" /></p>
         <p>Answer: <asp:TextBox ID="tbAnsOwn" runat="server" /></p>
-        <p>Hint: <asp:TextBox ID="tbHintOwn" runat="server" /></p>
+        <p>Hint: <asp:TextBox ID="tbHintOwn" runat="server" MaxLength="127" /></p>
         <p><asp:Button ID="btnAddOwn" runat="server" Text="Add my question" /></p>
     </asp:Panel>
 

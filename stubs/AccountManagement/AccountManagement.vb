@@ -25,11 +25,7 @@ Namespace System.DirectoryServices.AccountManagement
 
     Public Enum IdentityType
         SamAccountName = 0
-        Name = 1
         UserPrincipalName = 2
-        DistinguishedName = 3
-        Sid = 4
-        Guid = 5
     End Enum
 
     Public Class PrincipalServerDownException
