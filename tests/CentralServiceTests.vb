@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Reflection
 Imports System.Security.Cryptography
 Imports System.Threading
@@ -9,18 +8,14 @@ Imports System.Web.UI.WebControls
 ' EnrolmentTests. scripts/test.sh starts it on the accounts file SSPR_DIRECTORY_FILE, a copy made for the run.
 Public Class CentralServiceTests
 
-    Private ReadOnly AccountsFile As String = Environment.GetEnvironmentVariable("SSPR_DIRECTORY_FILE")
 
     Public Sub New()
         TestHost.StartDb()
-        Assert.False(String.IsNullOrEmpty(AccountsFile), "SSPR_DIRECTORY_FILE is not set: run the tests with scripts/test.sh")
     End Sub
 
     ''' <summary>a new account in the accounts file and its Users row</summary>
     Private Function NewAccount(pwd As String, locked As Boolean) As DB.UserRec
-        Dim name As String = TestHost.NewUserName()
-        File.AppendAllText(AccountsFile, String.Join(vbTab, name, pwd, name & "@ssprtest.local", If(locked, "1", "0"), "0") & vbLf)
-        Return Gbl.UserRecGetOrAddNoEmail(0, "SSPRTEST", name, Nothing, 0, "sid", "127.0.0.1")
+        Return Gbl.UserRecGetOrAddNoEmail(0, "SSPRTEST", TestHost.NewAccount(pwd, locked), Nothing, 0, "sid", "127.0.0.1")
     End Function
 
     Private Function Authenticates(ur As DB.UserRec, pwd As String) As Boolean

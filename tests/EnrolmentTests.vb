@@ -9,21 +9,17 @@ Imports System.Web
 ' site and database touches no later one.
 Public Class EnrolmentTests
 
-    Private ReadOnly AccountsFile As String = Environment.GetEnvironmentVariable("SSPR_DIRECTORY_FILE")
     Private ReadOnly SmtpLog As String = Path.Combine(If(Environment.GetEnvironmentVariable("SSPR_RUN_DIR"), ".run"), "smtp.log")
     Private Const Pwd As String = "Enrol-Pass1"
     Private Const Locked As String = "Setup is locked for this browser session"
 
     Public Sub New()
         TestHost.StartDb()
-        Assert.False(String.IsNullOrEmpty(AccountsFile), "SSPR_DIRECTORY_FILE is not set: run the tests with scripts/test.sh")
     End Sub
 
     ''' <summary>a new enabled account of the accounts file, with the password Pwd; its name</summary>
     Private Function NewAccount() As String
-        Dim name As String = TestHost.NewUserName()
-        File.AppendAllText(AccountsFile, String.Join(vbTab, name, Pwd, name & "@ssprtest.local", "0", "0") & vbLf)
-        Return name
+        Return TestHost.NewAccount(Pwd, False)
     End Function
 
     Private Shared Function Fields(ParamArray kv As String()) As Dictionary(Of String, String)

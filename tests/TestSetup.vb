@@ -38,4 +38,16 @@ Friend Module TestHost
     Function NewUserName() As String
         Return "t" & Guid.NewGuid().ToString("N")
     End Function
+
+    ''' <summary>
+    ''' A new account (user name not used before) in the directory stand-in's accounts file that the site and the
+    ''' central-service stand-in read (SSPR_DIRECTORY_FILE, set by scripts/test.sh); its name.
+    ''' </summary>
+    Function NewAccount(pwd As String, locked As Boolean) As String
+        Dim accountsFile As String = Environment.GetEnvironmentVariable("SSPR_DIRECTORY_FILE")
+        Assert.False(String.IsNullOrEmpty(accountsFile), "SSPR_DIRECTORY_FILE is not set: run the tests with scripts/test.sh")
+        Dim name As String = NewUserName()
+        IO.File.AppendAllText(accountsFile, String.Join(vbTab, name, pwd, name & "@ssprtest.local", If(locked, "1", "0"), "0") & vbLf)
+        Return name
+    End Function
 End Module
