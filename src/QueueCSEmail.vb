@@ -29,10 +29,8 @@ Public Class QueueCSEmail
                                       ByVal timedOutToken As Threading.Cancellationtoken,
                                       ByVal clientDisconnectedToken As Threading.Cancellationtoken) As Task
 
-        ' This check must stay before the next line, which reads Current without testing it.
-        ' Outside a request, or for an anonymous user, nothing is queued.
+        ' Outside a request nothing is queued; alerts from anonymous pages (the user has forgotten the password) are.
         If Web.HttpContext.Current Is Nothing Then Exit Function
-        If Not Web.HttpContext.Current.User.Identity.IsAuthenticated Then Exit Function
 
         _mTo = mTo : _mSub = mSub : _mBod = mBod : _mCc = mCc : _mBcc = mBcc
         ' The request's tokens and asyncWsEmailTimeoutMillisecs end the exchange by closing the

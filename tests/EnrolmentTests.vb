@@ -182,10 +182,21 @@ Public Class EnrolmentTests
         Assert.True(String.IsNullOrEmpty(ur.EmailAddl))
     End Function
 
-    ' Setup.aspx raises an alert for its signed-in user on its first load; SetupLogin1 raises one for a user
-    ' already known, on an anonymous page, and QueueCSEmail queues none of those.
+    ''' <summary>the one message since offset to rcpt with that subject, waited for up to 10 s</summary>
+    Private Async Function MailArrives(offset As Long, rcpt As String, subject As String) As Task(Of String)
+        Dim mine As List(Of String) = Nothing
+        For i As Integer = 1 To 100
+            mine = MailsSince(offset).Where(Function(m) m.Contains("To: " & rcpt) AndAlso m.Contains("Subject: " & subject)).ToList
+            If mine.Count > 0 Then Exit For
+            Await Task.Delay(100)
+        Next
+        Return Assert.Single(mine)
+    End Function
+
+    ' Setup.aspx raises an alert for its signed-in user on its first load; SetupLogin1, an anonymous page, raises one
+    ' for a user already known (here after the first sign-in), and both reach the SMTP server.
     <Fact>
-    Public Async Function AlertEmail_FromSetupArrives_OneFromAnAnonymousPageIsNotQueued() As Task
+    Public Async Function AlertEmail_FromSetupAndFromAnonymousSetupLogin1_Arrive() As Task
         Dim name As String = NewAccount()
         Dim rcpt As String = name & "@ssprtest.local"
         Dim start As Long = New FileInfo(SmtpLog).Length
@@ -193,21 +204,13 @@ Public Class EnrolmentTests
             Await SignIn(c, name, Pwd)
             Assert.Equal("/SecuredPages/Setup.aspx", c.Url.AbsolutePath)
         End Using
-        Dim mine As List(Of String) = Nothing
-        For i As Integer = 1 To 100
-            mine = MailsSince(start).Where(Function(m) m.Contains("To: " & rcpt)).ToList
-            If mine.Count > 0 Then Exit For
-            Await Task.Delay(100)
-        Next
-        Assert.Single(mine)
-        Assert.Contains("Subject: Security question setup opened", mine(0))
+        Await MailArrives(start, rcpt, "Security question setup opened")
 
         Using c As New SiteClient()
             Await Login1(c, name)
             Assert.Equal("/SetupLogin2.aspx", c.Url.AbsolutePath)
         End Using
-        Await Task.Delay(3000)
-        Assert.Single(MailsSince(start).Where(Function(m) m.Contains(rcpt)))
+        Assert.Contains("A sign-in to security question setup was started for SSPRTEST\" & name & ".", Await MailArrives(start, rcpt, "Security question setup sign-in"))
     End Function
 
     <Fact>
