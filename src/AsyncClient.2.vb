@@ -282,8 +282,8 @@ Partial Public Class AsyncClient
 
                                 If crpto_length > 0 Then 'Same on both native and website connections
                                     'need to copy session parameters to start working on hardware encryption break out session
-                                    ErrorText = BitConverter.ToString(Me.iobuf, index, crpto_length)
-                                    ReportProgress("Crypto bytes received:" & ControlChars.NewLine & ErrorText, L4Level.Debug)
+                                    ' Only the count is logged: the bytes are the session's key material.
+                                    ReportProgress("Crypto bytes received: " & crpto_length.ToString, L4Level.Debug)
                                     ' The key material lands at offset 6 of Key, so Key must hold
                                     ' at least 56 bytes, and its first six bytes are left as they
                                     ' were.

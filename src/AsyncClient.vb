@@ -425,8 +425,8 @@ Partial Public Class AsyncClient
         Dim leng, olen As UInteger
 
         leng = ilen
-        ' With VB's default overflow checking, CUShort throws once the counter passes 65535.
-        Dim SeqNum As UShort = CUShort(SeqNumInteger)
+        ' The packet's sequence number is the counter's low 16 bits, so it wraps after 65535.
+        Dim SeqNum As UShort = CUShort(SeqNumInteger And &HFFFF)
         ' Sequence number and length go into Key in machine byte order, at the offsets given by
         ' BFKey.
         Array.Copy(BitConverter.GetBytes(SeqNum), 0, Key, 0, BFKey.SeqNum_Length)

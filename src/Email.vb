@@ -56,16 +56,16 @@ Partial Public Class Email
     Dim body1 = New TextPart(MimeKit.Text.TextFormat.Plain)
     body1.SetText(System.Text.Encoding.UTF8, mBod)
     EM1.Body = body1
-    EM1.From.Add(MailboxAddress.Parse(AppConfig.EmailSmtpFrom))
+    EM1.From.Add(MailboxAddress.Parse(eFrm))
     Using client = New MailKit.Net.Smtp.SmtpClient
       AddHandler client.MessageSent, AddressOf MsgSent
       Try
         Dim tk = New CancellationToken()
-        client.Connect(AppConfig.EmailSmtpHost, AppConfig.EmailSmtpPort, AppConfig.EmailSmtpSendOptions, tk)
+        client.Connect(eHst, ePrt, AppConfig.EmailSmtpSendOptions, tk)
         ' Dropping XOAUTH2 keeps Authenticate on password-based mechanisms when the server also
         ' offers OAuth2.
         client.AuthenticationMechanisms.Remove("XOAUTH2")
-        If Not String.IsNullOrWhiteSpace(AppConfig.EmailSmtpUserName) Then client.Authenticate(AppConfig.EmailSmtpUserName, AppConfig.EmailSmtpPassword, tk)
+        If Not String.IsNullOrWhiteSpace(eUnm) Then client.Authenticate(eUnm, ePwd, tk)
         ' Clearing BinaryMime and Chunking makes the message go through plain DATA instead of
         ' BDAT.
         client.Capabilities = client.Capabilities And Not (MailKit.Net.Smtp.SmtpCapabilities.BinaryMime Or MailKit.Net.Smtp.SmtpCapabilities.Chunking)

@@ -107,10 +107,10 @@ Partial Public Class Gbl
                 Log4.Warn(myName & ": critical-section exception", ex)
             Finally
                 ' Released in Finally so an exception cannot leave the flag at 1, which would stop
-                ' every later check.
-                Interlocked.Exchange(CIFsLockTaken, 0)
+                ' every later check; released last, once the stopwatch is read.
                 SsprStopWatch.Stop()
                 Log4.Debug(myName & " exiting lock, took=" & SsprStopWatch.Elapsed.ToString)
+                Interlocked.Exchange(CIFsLockTaken, 0)
             End Try
         Else
             Log4.Debug(myName & " was already busy")
@@ -156,11 +156,14 @@ Partial Public Class Gbl
                             Try
                                 ' Linked to the request timeout so the check stops with the
                                 ' request; cbCancellationToken is called with cifData when that token fires.
-                                Dim cts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(ct)
-                                Dim ctsToken As CancellationToken = cts.Token
-                                ctsToken.Register(AddressOf cbCancellationToken, cifData)
-                                Log4.Debug(myName & " about to Await tskCheckFileAsyncCT")
-                                Await tskCheckFileAsyncCT(cifData, cts.Token)
+                                ' Both are disposed once the check is done, which unlinks them from the request.
+                                Using cts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(ct)
+                                    Dim ctsToken As CancellationToken = cts.Token
+                                    Using ctsToken.Register(AddressOf cbCancellationToken, cifData)
+                                        Log4.Debug(myName & " about to Await tskCheckFileAsyncCT")
+                                        Await tskCheckFileAsyncCT(cifData, cts.Token)
+                                    End Using
+                                End Using
                                 Dim doneMsg As String = myName & " awaited async task"
                                 Log4.Debug(doneMsg)
                             Catch ex As Exception
@@ -333,11 +336,14 @@ Partial Public Class Gbl
         motd.req = req
         Try
             ' Linked to the request timeout; cbCancellationToken is called with motd when it fires.
-            Dim cts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(ReqTimedOutToken(req))
-            Dim ctsToken As CancellationToken = cts.Token
-            ctsToken.Register(AddressOf cbCancellationToken, motd)
-            Log4.Debug(myName & " about to Await tskReadFileAsyncCT")
-            Await tskReadMotdFileAsyncCT(motd, cts.Token)
+            ' Both are disposed once the file is read, which unlinks them from the request.
+            Using cts As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(ReqTimedOutToken(req))
+                Dim ctsToken As CancellationToken = cts.Token
+                Using ctsToken.Register(AddressOf cbCancellationToken, motd)
+                    Log4.Debug(myName & " about to Await tskReadFileAsyncCT")
+                    Await tskReadMotdFileAsyncCT(motd, cts.Token)
+                End Using
+            End Using
             Dim doneMsg As String = myName & " awaited tskReadFileAsyncCT"
             Log4.Debug(doneMsg)
         Catch ex As Exception

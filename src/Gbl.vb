@@ -134,6 +134,9 @@ Partial Public Class Gbl
 
     Public Shared URs As New List(Of UserRec)
 
+    ''' <summary>held while Crypto.k1 and k2 are filled, used and zeroed, which requests do at once</summary>
+    Private Shared ReadOnly CryptoKeysLock As New Object
+
     Private Shared CIFsLockTaken As Integer
     Private Shared SsprStopWatch As New Stopwatch
 
@@ -247,7 +250,10 @@ Partial Public Class Gbl
                 Catch ex As Exception
                     Log4.Info(String.Format("UserRecUpdateName: DB error for userID {0} name: ""{1}""", UID, UNam), ex)
                 End Try
-                URs.Add(rtn)
+                ' UserRecGetByID has already cached the record.
+                SyncLock URs
+                    If Not URs.Contains(rtn) Then URs.Add(rtn)
+                End SyncLock
             End Using
             Dim ssnFound As Boolean = False
             For Each SID As String In rtn.SessIDs
@@ -267,14 +273,16 @@ Partial Public Class Gbl
     Protected Friend Shared Sub TrashURfromCache(uid As Integer)
         If uid <> 0 Then
             Dim i As Integer = 0
-            For Each ur As UserRec In URs
-                If ur.UserID = uid Then
-                    URs.RemoveAt(i)
-                    mLog4.Log4.Debug("TrashURfromCache removed UserRec " & uid.ToString & vbCrLf & vbCrLf)
-                    Exit For
-                End If
-                i += 1
-            Next
+            SyncLock URs
+                For Each ur As UserRec In URs
+                    If ur.UserID = uid Then
+                        URs.RemoveAt(i)
+                        mLog4.Log4.Debug("TrashURfromCache removed UserRec " & uid.ToString & vbCrLf & vbCrLf)
+                        Exit For
+                    End If
+                    i += 1
+                Next
+            End SyncLock
         End If
     End Sub
 
@@ -303,15 +311,17 @@ Partial Public Class Gbl
             rtn = UserRecGetByID(UID, SessID, fromCache)
         Else
             '    we don't have a userID
-            For Each ur As UserRec In URs
-                If StringComparer.CurrentCultureIgnoreCase.Equals(ur.Name, UNam) AndAlso
-                    StringComparer.CurrentCultureIgnoreCase.Equals(ur.Domain, DNam) Then
-                    ' people that match
-                    rtn = ur
-                    UID = ur.UserID
-                    Exit For
-                End If
-            Next
+            SyncLock URs
+                For Each ur As UserRec In URs
+                    If StringComparer.CurrentCultureIgnoreCase.Equals(ur.Name, UNam) AndAlso
+                        StringComparer.CurrentCultureIgnoreCase.Equals(ur.Domain, DNam) Then
+                        ' people that match
+                        rtn = ur
+                        UID = ur.UserID
+                        Exit For
+                    End If
+                Next
+            End SyncLock
         End If
         If rtn Is Nothing Then
             '    no UID so query DB
@@ -367,7 +377,9 @@ Partial Public Class Gbl
                 End Try
                 If rtn IsNot Nothing Then
                     GetUQsFromDB(DB1Ents, rtn)
-                    URs.Add(rtn)
+                    SyncLock URs
+                        URs.Add(rtn)
+                    End SyncLock
                 End If
             End Using
         End If
@@ -406,14 +418,16 @@ Partial Public Class Gbl
             rtn = UserRecGetByID(UID, SessID, fromCache)
         Else
             '    we don't have a userID
-            For Each ur As UserRec In URs
-                If StringComparer.CurrentCultureIgnoreCase.Equals(ur.Name, UNam) AndAlso
-                    StringComparer.CurrentCultureIgnoreCase.Equals(ur.Domain, DNam) Then
-                    rtn = ur
-                    UID = ur.UserID
-                    Exit For
-                End If
-            Next
+            SyncLock URs
+                For Each ur As UserRec In URs
+                    If StringComparer.CurrentCultureIgnoreCase.Equals(ur.Name, UNam) AndAlso
+                        StringComparer.CurrentCultureIgnoreCase.Equals(ur.Domain, DNam) Then
+                        rtn = ur
+                        UID = ur.UserID
+                        Exit For
+                    End If
+                Next
+            End SyncLock
         End If
         If rtn Is Nothing Then
             '    no ur so query the DB
@@ -472,7 +486,9 @@ Partial Public Class Gbl
                 End Try
                 If rtn IsNot Nothing Then
                     GetUQsFromDB(DB1Ents, rtn)
-                    URs.Add(rtn)
+                    SyncLock URs
+                        URs.Add(rtn)
+                    End SyncLock
                 End If
             End Using
 
@@ -521,14 +537,16 @@ Partial Public Class Gbl
             rtn = UserRecGetByID(UID, SessID, fromCache)
         Else
             '    we don't have a userID
-            For Each ur As UserRec In URs
-                If StringComparer.CurrentCultureIgnoreCase.Equals(ur.Name, UNam) AndAlso
-                    StringComparer.CurrentCultureIgnoreCase.Equals(ur.Domain, DNam) Then
-                    rtn = ur
-                    UID = ur.UserID
-                    Exit For
-                End If
-            Next
+            SyncLock URs
+                For Each ur As UserRec In URs
+                    If StringComparer.CurrentCultureIgnoreCase.Equals(ur.Name, UNam) AndAlso
+                        StringComparer.CurrentCultureIgnoreCase.Equals(ur.Domain, DNam) Then
+                        rtn = ur
+                        UID = ur.UserID
+                        Exit For
+                    End If
+                Next
+            End SyncLock
         End If
         If rtn Is Nothing Then
             '    no ur so query the DB
@@ -588,7 +606,9 @@ Partial Public Class Gbl
                 End Try
                 If rtn IsNot Nothing Then
                     GetUQsFromDB(DB1Ents, rtn)
-                    URs.Add(rtn)
+                    SyncLock URs
+                        URs.Add(rtn)
+                    End SyncLock
                 End If
             End Using
         Else
@@ -623,13 +643,15 @@ Partial Public Class Gbl
         Log4.Debug(String.Format("At {2} with ID {0} SID {1}", UID, SessID, Mname))
         Dim rtn As UserRec = Nothing
 
-        For Each ur As UserRec In URs
-            If ur.UserID = UID Then
-                rtn = ur
-                fromCache = True
-                Exit For
-            End If
-        Next
+        SyncLock URs
+            For Each ur As UserRec In URs
+                If ur.UserID = UID Then
+                    rtn = ur
+                    fromCache = True
+                    Exit For
+                End If
+            Next
+        End SyncLock
         If rtn Is Nothing Then
             'If UserID was not found in the cache, is it really out there?
             Using DB1Ents As New Database1Entities(DB1EConnectionString)
@@ -659,7 +681,9 @@ Partial Public Class Gbl
                     End If
                     If rtn IsNot Nothing Then
                         GetUQsFromDB(DB1Ents, rtn)
-                        URs.Add(rtn)
+                        SyncLock URs
+                            URs.Add(rtn)
+                        End SyncLock
                     End If
                 Catch ex As Exception
                     Log4.Info(String.Format("GetUserRec: Unable to retrieve DB record for UID {0}", UID), ex)
@@ -695,14 +719,16 @@ Partial Public Class Gbl
         Dim rtn As UserRec = Nothing
 
         fromCache = False
-        For Each ur As UserRec In URs
-            If StringComparer.CurrentCultureIgnoreCase.Equals(ur.Name, UNam) AndAlso
-                StringComparer.CurrentCultureIgnoreCase.Equals(ur.Domain, DNam) Then
-                rtn = ur
-                fromCache = True
-                Exit For
-            End If
-        Next
+        SyncLock URs
+            For Each ur As UserRec In URs
+                If StringComparer.CurrentCultureIgnoreCase.Equals(ur.Name, UNam) AndAlso
+                    StringComparer.CurrentCultureIgnoreCase.Equals(ur.Domain, DNam) Then
+                    rtn = ur
+                    fromCache = True
+                    Exit For
+                End If
+            Next
+        End SyncLock
 
         If rtn Is Nothing Then
             'If user was not found in the cache, is it really out there?
@@ -731,7 +757,9 @@ Partial Public Class Gbl
                     End If
                     If rtn IsNot Nothing Then
                         GetUQsFromDB(db1Ents, rtn)
-                        URs.Add(rtn)
+                        SyncLock URs
+                            URs.Add(rtn)
+                        End SyncLock
                     End If
                 Catch ex As Exception
                     Log4.Info(String.Format("GetUserRec: Exception retrieving DB record for user=""{0}"" domain=""{1}""", UNam, DNam), ex)
@@ -1055,54 +1083,56 @@ Partial Public Class Gbl
             Dim ad5len As Integer = aMd5.Length
             Dim nBArr(qlen + alen + ad5len + 7 - 1) As Byte    ' 7 header bytes, then question, answer hash and hint
             Dim ndx As Integer
-            Try
-                ' then set it up for the SP call
-                Crypto.GetMasterKeys(Crypto.k1, Crypto.k2, ConfigIDs.InstanceName)
-
-                Array.Copy(BitConverter.GetBytes(cqid), 0, nBArr, 0, 4)
-                nBArr(5) = CByte(ad5len)
-                nBArr(6) = CByte(alen)
-                nBArr(4) = CByte(qlen)
-                ndx = 7   '   start question here
-                Array.Copy(bdatastr, 0, nBArr, ndx, qlen)
-                ndx += qlen
-                Array.Copy(aMd5, 0, nBArr, ndx, ad5len)
-                ndx += ad5len
-                Array.Copy(hintstr, 0, nBArr, ndx, alen)
-                Crypto.EncryptRecord(qid, nBArr, Crypto.k1, Crypto.k2, qBArr)
+            SyncLock CryptoKeysLock
                 Try
-                    Log4.Debug("Doing DB udpQUpsert to update BData")
-                    Dim oor2 As Objects.ObjectResult = DB1Ents.udpQUpsert(qid, uid, ipAddr, qBArr)
-                    Dim bdR2 As udpQUpsert_Result = DirectCast(oor2(0), udpQUpsert_Result)
-                    qid = bdR2.retQID
-                    If bdR2.retRowsAffected <> 1 OrElse bdR2.retStsValue1 <> 0 OrElse bdR2.retNewFlag = -1 OrElse bdR2.retQID = 0 Then
-                        Log4.Error(String.Format("Error2 RowsAffected {0} updating CQID {1} for UID {2} Sts1 {3} New {4} QID {5}", bdR2.retRowsAffected, cqid, uid, bdR2.retStsValue1, bdR2.retNewFlag.ToString, qid))
-                    End If
+                    ' then set it up for the SP call
+                    Crypto.GetMasterKeys(Crypto.k1, Crypto.k2, ConfigIDs.InstanceName)
 
+                    Array.Copy(BitConverter.GetBytes(cqid), 0, nBArr, 0, 4)
+                    nBArr(5) = CByte(ad5len)
+                    nBArr(6) = CByte(alen)
+                    nBArr(4) = CByte(qlen)
+                    ndx = 7   '   start question here
+                    Array.Copy(bdatastr, 0, nBArr, ndx, qlen)
+                    ndx += qlen
+                    Array.Copy(aMd5, 0, nBArr, ndx, ad5len)
+                    ndx += ad5len
+                    Array.Copy(hintstr, 0, nBArr, ndx, alen)
+                    Crypto.EncryptRecord(qid, nBArr, Crypto.k1, Crypto.k2, qBArr)
+                    Try
+                        Log4.Debug("Doing DB udpQUpsert to update BData")
+                        Dim oor2 As Objects.ObjectResult = DB1Ents.udpQUpsert(qid, uid, ipAddr, qBArr)
+                        Dim bdR2 As udpQUpsert_Result = DirectCast(oor2(0), udpQUpsert_Result)
+                        qid = bdR2.retQID
+                        If bdR2.retRowsAffected <> 1 OrElse bdR2.retStsValue1 <> 0 OrElse bdR2.retNewFlag = -1 OrElse bdR2.retQID = 0 Then
+                            Log4.Error(String.Format("Error2 RowsAffected {0} updating CQID {1} for UID {2} Sts1 {3} New {4} QID {5}", bdR2.retRowsAffected, cqid, uid, bdR2.retStsValue1, bdR2.retNewFlag.ToString, qid))
+                        End If
+
+                    Catch ex As Exception
+                        Log4.Error(String.Format("Error2 adding QID {1} for UID {2}{0}", vbCrLf, qid, uid), ex)
+                        rtn = _Global.Gbl003s
+                        Return rtn
+                    End Try
                 Catch ex As Exception
-                    Log4.Error(String.Format("Error2 adding QID {1} for UID {2}{0}", vbCrLf, qid, uid), ex)
-                    rtn = _Global.Gbl003s
+                    Log4.Error(String.Format("Encryption error adding QID {1} for UID {2} CQID {3}{0}", vbCrLf, qid, uid, cqid), ex)
                     Return rtn
+                Finally
+                    If Crypto.k1 IsNot Nothing Then Array.Clear(Crypto.k1, 0, Crypto.k1.Length)
+                    If Crypto.k2 IsNot Nothing Then Array.Clear(Crypto.k2, 0, Crypto.k2.Length)
+                    If hintstr IsNot Nothing Then
+                        Array.Clear(hintstr, 0, hintstr.Length)
+                        hintstr = Nothing
+                    End If
+                    If bdatastr IsNot Nothing Then
+                        Array.Clear(bdatastr, 0, bdatastr.Length)
+                        hintstr = Nothing
+                    End If
+                    If nBArr IsNot Nothing Then
+                        Array.Clear(nBArr, 0, nBArr.Length)
+                        hintstr = Nothing
+                    End If
                 End Try
-            Catch ex As Exception
-                Log4.Error(String.Format("Encryption error adding QID {1} for UID {2} CQID {3}{0}", vbCrLf, qid, uid, cqid), ex)
-                Return rtn
-            Finally
-                If Crypto.k1 IsNot Nothing Then Array.Clear(Crypto.k1, 0, Crypto.k1.Length)
-                If Crypto.k2 IsNot Nothing Then Array.Clear(Crypto.k2, 0, Crypto.k2.Length)
-                If hintstr IsNot Nothing Then
-                    Array.Clear(hintstr, 0, hintstr.Length)
-                    hintstr = Nothing
-                End If
-                If bdatastr IsNot Nothing Then
-                    Array.Clear(bdatastr, 0, bdatastr.Length)
-                    hintstr = Nothing
-                End If
-                If nBArr IsNot Nothing Then
-                    Array.Clear(nBArr, 0, nBArr.Length)
-                    hintstr = Nothing
-                End If
-            End Try
+            End SyncLock
 
             Dim asof As Boolean
             Dim ur As UserRec = UserRecGetByID(uid, SessID, asof)
@@ -1114,7 +1144,8 @@ Partial Public Class Gbl
             uq.QHint = txth
             uq.QCQID = cqid
             uq.Bdata = qBArr
-            ur.UQs.Add(uq)
+            ' The question is stored; without a record here, the next lookup reads it from the database.
+            If ur IsNot Nothing Then ur.UQs.Add(uq)
 
             rtn = String.Empty
 
@@ -1186,45 +1217,47 @@ Partial Public Class Gbl
                 ur.UQs = uq.ToList
             Catch ex As Exception
                 Log4.Error("Error accessing DB QView for UID " & UID, ex)
-                Return
+                Throw
             End Try
-            Try
-                Crypto.GetMasterKeys(Crypto.k1, Crypto.k2, ConfigIDs.InstanceName)
-                Dim OnePlainText As Byte() = Nothing
-                For Each usrQ As UQ In ur.UQs
-                    If usrQ.Bdata IsNot Nothing Then
-                        Dim qid As Integer = usrQ.QID
-                        Crypto.DecryptRecord(qid, usrQ.Bdata, Crypto.k1, Crypto.k2, OnePlainText)
-                        usrQ.QCQID = BitConverter.ToInt32(OnePlainText, 0)
-                        Dim qlen As Integer = OnePlainText(4)
-                        Dim alen As Integer = OnePlainText(5)
-                        Dim hlen As Integer = OnePlainText(6)
-                        Dim curp As Integer = 7
-                        usrQ.QText = Encoding.Unicode.GetString(OnePlainText, curp, qlen)
-                        curp += qlen
-                        ReDim usrQ.QAnsMd5(alen - 1)
-                        Array.Copy(OnePlainText, curp, usrQ.QAnsMd5, 0, alen)
-                        curp += alen
-                        usrQ.QHint = Encoding.Unicode.GetString(OnePlainText, curp, hlen)
+            SyncLock CryptoKeysLock
+                Try
+                    Crypto.GetMasterKeys(Crypto.k1, Crypto.k2, ConfigIDs.InstanceName)
+                    Dim OnePlainText As Byte() = Nothing
+                    For Each usrQ As UQ In ur.UQs
+                        If usrQ.Bdata IsNot Nothing Then
+                            Dim qid As Integer = usrQ.QID
+                            Crypto.DecryptRecord(qid, usrQ.Bdata, Crypto.k1, Crypto.k2, OnePlainText)
+                            usrQ.QCQID = BitConverter.ToInt32(OnePlainText, 0)
+                            Dim qlen As Integer = OnePlainText(4)
+                            Dim alen As Integer = OnePlainText(5)
+                            Dim hlen As Integer = OnePlainText(6)
+                            Dim curp As Integer = 7
+                            usrQ.QText = Encoding.Unicode.GetString(OnePlainText, curp, qlen)
+                            curp += qlen
+                            ReDim usrQ.QAnsMd5(alen - 1)
+                            Array.Copy(OnePlainText, curp, usrQ.QAnsMd5, 0, alen)
+                            curp += alen
+                            usrQ.QHint = Encoding.Unicode.GetString(OnePlainText, curp, hlen)
 
+                        End If
+                    Next
+                Catch ex As Exception
+                    Dim appEx As New ApplicationException("Error decrypting security questions gotten from database", ex)
+                    Log4.Fatal(appEx)
+                    Throw appEx
+                Finally
+                    If Crypto.k1 IsNot Nothing Then
+                        For i As Integer = 0 To Crypto.k1.Length - 1
+                            Crypto.k1(i) = &H0 'do not remove this line
+                        Next i
                     End If
-                Next
-            Catch ex As Exception
-                Dim appEx As New ApplicationException("Error decrypting security questions gotten from database", ex)
-                Log4.Fatal(appEx)
-                Throw appEx
-            Finally
-                If Crypto.k1 IsNot Nothing Then
-                    For i As Integer = 0 To Crypto.k1.Length - 1
-                        Crypto.k1(i) = &H0 'do not remove this line
-                    Next i
-                End If
-                If Crypto.k2 IsNot Nothing Then
-                    For i As Integer = 0 To Crypto.k2.Length - 1
-                        Crypto.k2(i) = &H0 'do not remove this line
-                    Next i
-                End If
-            End Try
+                    If Crypto.k2 IsNot Nothing Then
+                        For i As Integer = 0 To Crypto.k2.Length - 1
+                            Crypto.k2(i) = &H0 'do not remove this line
+                        Next i
+                    End If
+                End Try
+            End SyncLock
         End If
 
     End Sub
@@ -1431,8 +1464,9 @@ Partial Public Class Gbl
             dm = AppConfig.DomListActive.Single(Function(domitm As Domain) domitm.ID = domId)
         Catch ex As Exception
             Dim sb As New StringBuilder
-            For Each dm In AppConfig.DomListActive
-                sb.AppendLine(String.Format("{0}={1}", dm.ID.ToString, dm.DomainName))
+            ' A loop variable of its own: dm is the caller's and stays as it was.
+            For Each d As Domain In AppConfig.DomListActive
+                sb.AppendLine(String.Format("{0}={1}", d.ID.ToString, d.DomainName))
             Next
             rtn = String.Format("In {1}:{0}Bad domID={2} DomListActive.Count={3}{0}{4}", vbCrLf, mn, domId, AppConfig.DomListActive.Count.ToString, sb.ToString)
         End Try
@@ -1991,13 +2025,15 @@ Partial Public Class Gbl
         Dim tmp As String = "String Initialized"
         Try
             Log4.Debug(String.Format("dumpcache: Cache count {0}", URs.Count))
-            For Each ur In URs
-                Log4.Debug(String.Format("dumpcache: UID {0}", ur.UserID))
-                Log4.Debug(String.Format("dumpcache: EmailAddl {0}", ur.EmailAddl))
-                For Each tmp In ur.SessIDs
-                    Log4.Debug(String.Format("dumpcache: SID {0}", tmp))
+            SyncLock URs
+                For Each ur In URs
+                    Log4.Debug(String.Format("dumpcache: UID {0}", ur.UserID))
+                    Log4.Debug(String.Format("dumpcache: EmailAddl {0}", ur.EmailAddl))
+                    For Each tmp In ur.SessIDs
+                        Log4.Debug(String.Format("dumpcache: SID {0}", tmp))
+                    Next
                 Next
-            Next
+            End SyncLock
         Catch ex As Exception
             Log4.Debug(String.Format("Exception occurred in dumpcache. Last ur was for UID: {1}{0}Last tmp was |{2}|", vbCrLf, ur.UserID, tmp), ex)
         End Try

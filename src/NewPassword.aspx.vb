@@ -124,9 +124,8 @@ Partial Public Class NewPassword
 
         Session.Timeout = AppConfig.SessionTimeoutMins ' do each time Page Loads
         Dim href As String = Request.Url.AbsoluteUri
-        ' String.Replace is case-sensitive, so a URL with other casing is left unchanged and the
-        ' refresh below reloads this page.
-        Dim SessExpPage As String = href.Replace("NewPassword.aspx", "SessionExpired.aspx")
+        ' The page's name is matched in any letter case, as the server finds the page.
+        Dim SessExpPage As String = Replace(href, "NewPassword.aspx", "SessionExpired.aspx", Compare:=CompareMethod.Text)
         ' The browser moves to SessionExpired.aspx two seconds after the timeout, e.g. 20 minutes
         ' gives "1202;URL=...".
         Response.AppendHeader("Refresh", Convert.ToString(AppConfig.SessionTimeoutMins * 60 + 2) & ";URL=" & SessExpPage)

@@ -210,6 +210,8 @@ Partial Public Class ResetPassword
     ' Get the useful information from the screen fields and save
     ' ---------------------------------------------------------
     Dim thisFuncName As String = TraceHelper.GetMemberName("ResetButton_Click")
+    ' The validators run on the server too: a name they refuse goes no further, and they show why.
+    If Not Page.IsValid Then Return
     Dim rblDomains As RadioButtonList = Me.rblDomains
     ' This relies on an item being selected. Page_Load always selects one when the list is built.
     Dim domainID As Integer = CInt(rblDomains.SelectedItem.Value)
@@ -290,6 +292,14 @@ Partial Public Class ResetPassword
       Dim usrEmailMainAD As String = String.Empty
       Dim usrDistinguishedName As String = String.Empty
       Dim usrExists As Boolean = Gbl.CheckUserExists(domainID, userName, usrDistinguishedName, usrEmailMainAD)
+      ' An account the directory no longer has is not enrolled: its stored address stays as it is.
+      If Not usrExists Then
+        postPg = Gbl.MakeURLSecure("NotEnrolled.aspx", Request.Url)
+        Response.Redirect(postPg, False)
+        mLog4.Log4.Debug("Did Redirect to " & postPg & " so now CompleteRequest")
+        HttpContext.Current.ApplicationInstance.CompleteRequest()
+        Return
+      End If
 
       ' The cached main address is synchronised from the directory whenever the two differ.
       If usr.EmailMain <> usrEmailMainAD Then

@@ -125,7 +125,8 @@ Partial Public Class SecurityQuestion
 
         Session.Timeout = AppConfig.SessionTimeoutMins
         Dim pageUrl As String = Request.Url.AbsoluteUri
-        Dim expiredUrl As String = pageUrl.Replace("SecurityQuestion.aspx", "SessionExpired.aspx")
+        ' The page's name is matched in any letter case, as the server finds the page.
+        Dim expiredUrl As String = Replace(pageUrl, "SecurityQuestion.aspx", "SessionExpired.aspx", Compare:=CompareMethod.Text)
         Response.AppendHeader("Refresh", Convert.ToString(AppConfig.SessionTimeoutMins * 60 + 2) & ";URL=" & expiredUrl)
 
         If isRealPostBack Then

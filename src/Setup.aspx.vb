@@ -140,8 +140,8 @@ Partial Public Class SecuredPages_Setup
             End If
         End If
 
-        'ur is from above call
-        If ur.Disabled Then
+        'ur is from above call; it is Nothing when no record was found
+        If ur IsNot Nothing AndAlso ur.Disabled Then
             Me.lblError.Text = Me.GetLocalResourceObject("WPDisabled1").ToString
             Me.pnlError.Visible = True
         Else
@@ -157,9 +157,8 @@ Partial Public Class SecuredPages_Setup
         ' seconds, then the browser goes to SetupLogout.
         Me.Session.Timeout = AppConfig.SessionTimeoutMins
         Dim AbsUri As String = Me.Request.Url.AbsoluteUri
-        ' Replace is case-sensitive, so the URL path must match this literal exactly for the
-        ' target to change.
-        Dim timeoutURL As String = AbsUri.Replace("SecuredPages/Setup.aspx", "SetupLogout.aspx")
+        ' The page's path is matched in any letter case, as the server finds the page.
+        Dim timeoutURL As String = Replace(AbsUri, "SecuredPages/Setup.aspx", "SetupLogout.aspx", Compare:=CompareMethod.Text)
         Me.Response.AppendHeader("Refresh", Convert.ToString((AppConfig.SessionTimeoutMins * 60) + 2) + ";URL=" + timeoutURL)
 
         If String.IsNullOrWhiteSpace(ub.ADEmail) Then

@@ -197,6 +197,8 @@ Partial Public Class SetupLogin1
 
         'First, check for a valid user & their information
         Me.FailureText.Text = String.Empty
+        ' The validators run on the server too: a name they refuse goes no further, and they show why.
+        If Not Page.IsValid Then Exit Sub
 
         Dim rblDomains As RadioButtonList = Me.rblDomains
         ' Assumes a domain is selected. Page_Load always preselects one.

@@ -29,6 +29,13 @@ Public Class AppConfigTests
     End Sub
 
     <Fact>
+    Public Sub DomainFromID_AnUnknownIdIsReportedAndLeavesTheCallersDomain()
+        Dim dm As New Domain
+        Assert.Contains("Bad domID=-1", Gbl.GetDomainFromID(-1, "test", dm))
+        Assert.Null(dm.DomainName)
+    End Sub
+
+    <Fact>
     Public Sub CannedQuestions_AreTheEnabledOnesInDisplayOrder()
         Assert.Equal(8, AppConfig.CQuestsActive.Count)
         Assert.Equal("What was the name of your first pet?", AppConfig.CQuestsActive(0).Question)

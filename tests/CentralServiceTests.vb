@@ -95,9 +95,18 @@ Public Class CentralServiceTests
             asc.MessageCode = asc.CurrentState
             Await asc.SendAsync(NewPassword.ComposeEstablishSessionMsg(asc, AsyncClient.SessionFlags.FLAG_BASIC_SECURITY), ct)
             asc.HeaderReceived = False : asc.BytesReceived = 0 : asc.BytesExpected = 20 : asc.Bytes2Go = 20
-            Await asc.ReceiveAsync(ct)
+            ' the establish reply read with debug logging on: its session key bytes are not logged
+            Dim logged As New log4net.Appender.MemoryAppender
+            log4net.Config.BasicConfigurator.Configure(logged)
+            Try
+                Await asc.ReceiveAsync(ct)
+            Finally
+                CType(log4net.LogManager.GetRepository(), log4net.Repository.Hierarchy.Hierarchy).Root.RemoveAppender(logged)
+            End Try
             Assert.True(asc.tcpc.Client.Connected)
             Assert.Equal(94UI, asc.MessageSize)
+            Assert.Contains(logged.GetEvents(), Function(ev) ev.RenderedMessage.Contains("Crypto bytes received"))
+            Assert.DoesNotContain(logged.GetEvents(), Function(ev) ev.RenderedMessage.Contains(BitConverter.ToString(asc.Key, 6, 50)))
 
             Dim k(31) As Byte
             Crypto.GetWebsiteKey(k, asc.Key, 6, 50)

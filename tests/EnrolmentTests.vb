@@ -149,6 +149,11 @@ Public Class EnrolmentTests
     Public Async Function UnknownUser_GivesItsError_ThenLocksTheSession() As Task
         Dim name As String = TestHost.NewUserName()
         Using c As New SiteClient()
+            ' a name the validator refuses (sent without the browser's own check) is refused with its reason, looked up
+            ' nowhere and not counted
+            Await Login1(c, "no such name!")
+            Assert.Contains("The user name contains characters that are not allowed.", c.Html)
+            Assert.DoesNotContain("was not found", c.Html)
             For i As Integer = 1 To AppConfig.LkoutSetupUnFail - 1
                 Await Login1(c, name)
                 Assert.Equal("/SetupLogin1.aspx", c.Url.AbsolutePath)
@@ -217,11 +222,13 @@ Public Class EnrolmentTests
     Public Sub AdminEmail_SendMailReachesTheSmtpServer()
         Dim subj As String = "Admin " & Guid.NewGuid().ToString("N")
         Dim start As Long = New FileInfo(SmtpLog).Length
+        ' from the sender it is given
         Assert.Equal("", Email.SendMail("admin@ssprtest.local", subj, "Licensed users are running out.", "", "",
-                                        AppConfig.EmailSmtpFrom, AppConfig.EmailSmtpHost, AppConfig.EmailSmtpPort,
+                                        "licensing@ssprtest.local", "127.0.0.1", AppConfig.EmailSmtpPort,
                                         AppConfig.EmailSmtpUserName, AppConfig.EmailSmtpPassword))
         Dim mail As String = MailsSince(start).Single(Function(m) m.Contains("Subject: " & subj))
         Assert.Contains("To: admin@ssprtest.local", mail)
+        Assert.Contains("From: licensing@ssprtest.local", mail)
     End Sub
 
 End Class

@@ -117,4 +117,46 @@ Public Class ProcedureTests
         Assert.Equal("first@example.org", FromDb(uid).EmailAddl)
     End Sub
 
+    <Fact>
+    Public Sub UserUpdateName_StoresTheNameAndCachesTheUserOnce()
+        Dim uid As Integer = NewUser()
+        Dim name As String = TestHost.NewUserName()
+        Gbl.UserRecUpdateName(uid, name, "", Sid)
+        Gbl.UserRecUpdateName(uid, name, "", Sid)
+        SyncLock Gbl.URs
+            Assert.Single(Gbl.URs, Function(u) u.UserID = uid)
+        End SyncLock
+        Assert.Equal(name, FromDb(uid).Name)
+    End Sub
+
+    ''' <summary>
+    ''' Two requests at once, as the web host runs them: one looks up a user cached behind many others while the
+    ''' other drops a user from the cache and reads it back in.
+    ''' </summary>
+    <Fact>
+    Public Sub UserCache_TakesLookupsWhileAnotherRequestChangesIt()
+        Dim moved As Integer = NewUser(), found As Integer = NewUser()
+        SyncLock Gbl.URs
+            Gbl.URs.AddRange(Enumerable.Range(1, 20000).Select(Function(i) New DB.UserRec With {.UserID = -i}))
+        End SyncLock
+        Try
+            Gbl.UserRecGetByID(found, Sid)
+            Dim until As Date = Date.Now.AddSeconds(2)
+            Dim changer As Task = Task.Run(Sub()
+                                               Do While Date.Now < until
+                                                   Gbl.TrashURfromCache(moved)
+                                                   Gbl.UserRecGetByID(moved, Sid)
+                                               Loop
+                                           End Sub)
+            Do While Date.Now < until
+                Assert.Equal(found, Gbl.UserRecGetByID(found, Sid).UserID)
+            Loop
+            changer.Wait()
+        Finally
+            SyncLock Gbl.URs
+                Gbl.URs.RemoveAll(Function(u) u.UserID < 0)
+            End SyncLock
+        End Try
+    End Sub
+
 End Class

@@ -13,7 +13,8 @@ Imports System.Web.UI.WebControls
 ' is configured: the handlers that the pages run after that check (ResetPassword.ResetButton_Click, SecurityQuestion's
 ' SetupContext, ValSQAns_ServerValidate and btnSubmitAnswer_Click), each called on a page given a request and a session
 ' of its own, as the web host would, against the database of scripts/test.sh. A user enrols as Setup.aspx.vb stores
-' questions (Gbl.QInsert with the answer normalised and hashed).
+' questions (Gbl.QInsert with the answer normalised and hashed). Setup.aspx's Page_Load for a signed-in user whose
+' record is not found is run the same way: the site caches every user it has signed in, so no browser reaches it.
 Public Class ResetSideTests
     Implements IDisposable
 
@@ -54,9 +55,13 @@ Public Class ResetSideTests
         End Property
     End Class
 
-    ''' <summary>A user of the test domain with n questions, enrolled as Setup.aspx.vb's AddQuestion stores them.</summary>
-    Private Function Enrol(n As Integer) As DB.UserRec
-        Dim ur As DB.UserRec = Gbl.UserRecGetOrAddNoEmail(0, "SSPRTEST", TestHost.NewUserName(), Nothing, 0, Sid, Ip)
+    ''' <summary>
+    ''' A user of the test domain with n questions, enrolled as Setup.aspx.vb's AddQuestion stores them; an account of
+    ''' the directory unless inDirectory is False (an account removed since).
+    ''' </summary>
+    Private Function Enrol(n As Integer, Optional inDirectory As Boolean = True) As DB.UserRec
+        Dim name As String = If(inDirectory, TestHost.NewAccount("Reset-Pass1", False), TestHost.NewUserName())
+        Dim ur As DB.UserRec = Gbl.UserRecGetOrAddNoEmail(0, "SSPRTEST", name, Nothing, 0, Sid, Ip)
         For i As Integer = 0 To n - 1
             Dim cq As CannedQuestion = AppConfig.CQuestsActive(i)
             Dim ans As String = "Blue  Whale " & i
@@ -121,6 +126,7 @@ Public Class ResetSideTests
         rbl.Items.FindByText("SSPRTEST").Selected = True
         SetMember(pg, "rblDomains", rbl)
         SetMember(pg, "tbUserName", New TextBox With {.Text = userName})
+        pg.Validate()
         Run(pg, "ResetButton_Click", pg, EventArgs.Empty)
         Return pg
     End Function
@@ -244,14 +250,37 @@ Public Class ResetSideTests
     End Sub
 
     <Fact>
-    Public Sub DisabledUsersAndUsersWithTooFewQuestions_AreSentToTheirPages()
+    Public Sub DisabledRemovedAndTooFewQuestionsUsers_AreSentToTheirPages()
         Assert.Equal("TooFewQs.aspx", RedirectedTo(Reset(Enrol(AppConfig.MinQuestions - 1).Name, NewSession())))
         Dim ur As DB.UserRec = Enrol(AppConfig.MinQuestions)
+        Dim removed As DB.UserRec = Enrol(AppConfig.MinQuestions, False)
         Using db As New Database1Entities(Gbl.DB1EConnectionString)
             db.Users.Single(Function(u) u.ID = ur.UserID).Disabled = True
+            db.Users.Single(Function(u) u.ID = removed.UserID).Email = "kept@ssprtest.local"
             db.SaveChanges()
         End Using
         Assert.Equal("UserDisabled.aspx", RedirectedTo(Reset(ur.Name, NewSession())))
+        ' an account the directory no longer has is not enrolled, and its stored address stays
+        Assert.Equal("NotEnrolled.aspx", RedirectedTo(Reset(removed.Name, NewSession())))
+        Gbl.TrashURfromCache(removed.UserID)
+        Assert.Equal("kept@ssprtest.local", Gbl.UserRecGetByID(removed.UserID, Sid).EmailMain)
+    End Sub
+
+    <Fact>
+    Public Sub Setup_PostedBackForASignedInUserWithoutARecord_Loads()
+        Dim ssn As IHttpSessionState = NewSession()
+        ssn("SessionState") = Gbl.SessionStates.Setup
+        Dim pg As SecuredPages_Setup = NewPage(Of SecuredPages_Setup)("SecuredPages/Setup.aspx", ssn)
+        GetType(Page).GetField("isPostBack", Members).SetValue(pg, True)
+        GetType(HttpRequest).GetField("http_method", Members).SetValue(pg.Request, "POST")
+        For Each p As PropertyInfo In GetType(SecuredPages_Setup).GetProperties(Members).Where(Function(pi) pi.DeclaringType Is GetType(SecuredPages_Setup) AndAlso GetType(Control).IsAssignableFrom(pi.PropertyType))
+            p.SetValue(pg, Activator.CreateInstance(p.PropertyType))
+        Next
+        Dim domId As Integer = AppConfig.DomListActive.Single(Function(d) d.DomainName = "SSPRTEST").ID
+        HttpContext.Current.User = New CustomPrincipal(New System.Security.Principal.GenericIdentity("SSPRTEST\nobody"), domId, Integer.MaxValue - 1, "")
+
+        Run(pg, "Page_Load", pg, EventArgs.Empty)
+        Assert.False(CType(GetMember(pg, "pnlError"), Panel).Visible)
     End Sub
 
 End Class
