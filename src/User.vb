@@ -2,7 +2,6 @@
 ''' Unlike the procedure results, only the two lockout times are nullable here.
 ''' </summary>
 Public Class User
-#Disable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
 
     Public Property ID As Integer
     Public Property DomainID As Integer
@@ -19,5 +18,4 @@ Public Class User
     Public Property LockoutTimeReset As Date?
     Public Property LockoutTimeSetup As Date?
 
-#Enable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
 End Class

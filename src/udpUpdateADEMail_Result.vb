@@ -2,10 +2,8 @@
 ''' RetEmailAddl may be Nothing as well as empty, so test both.
 ''' </summary>
 Public Class udpUpdateADEMail_Result
-#Disable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
     Public Property RetID As Integer?
     Public Property RetEmailAddl As String
     Public Property RetStsValue As Integer?
     Public Property RetStsValue2 As Integer?
-#Enable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
 End Class

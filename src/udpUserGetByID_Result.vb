@@ -2,7 +2,6 @@
 ''' Same fields as udpUserIDGet_Result, but the reset time is named RetLockoutTimeReset.
 ''' </summary>
 Public Class udpUserGetByID_Result
-#Disable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
     Public Property RetID As Integer?
     Public Property RetStsValue As Integer?
     Public Property RetEmailAddl As String
@@ -11,5 +10,4 @@ Public Class udpUserGetByID_Result
     Public Property RetDomID As Integer?
     Public Property RetLockoutTimeReset As Date?
     Public Property RetLockoutTimeSetup As Date?
-#Enable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
 End Class

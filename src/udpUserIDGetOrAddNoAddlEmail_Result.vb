@@ -2,7 +2,6 @@
 ''' Same fields and types as udpUserIDGetOrAdd_Result, so callers can map all three alike.
 ''' </summary>
 Public Class udpUserIDGetOrAddNoAddlEmail_Result
-#Disable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
     Public Property RetID As Integer?
     Public Property RetDomID As Integer?
     Public Property RetUserName As String
@@ -12,5 +11,4 @@ Public Class udpUserIDGetOrAddNoAddlEmail_Result
     Public Property RetNewFlag As Integer?
     Public Property RetLockoutTimeReset As Date?
     Public Property RetLockoutTimeSetup As Date?
-#Enable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
 End Class

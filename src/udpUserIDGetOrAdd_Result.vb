@@ -1,5 +1,4 @@
 Public Class udpUserIDGetOrAdd_Result
-#Disable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
     ''' <summary>
     ''' RetNewFlag is an Integer, not a Boolean; lockout times may be Nothing, so check HasValue
     ''' first.
@@ -13,5 +12,4 @@ Public Class udpUserIDGetOrAdd_Result
     Public Property RetNewFlag As Integer?
     Public Property RetLockoutTimeReset As Date?
     Public Property RetLockoutTimeSetup As Date?
-#Enable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
 End Class

@@ -1,5 +1,4 @@
 Public Class udpUserIDGet_Result
-#Disable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
     Public Property RetID As Integer?
     Public Property RetStsValue As Integer?
     Public Property RetEmailAddl As String
@@ -12,5 +11,4 @@ Public Class udpUserIDGet_Result
     ''' </summary>
     Public Property RetLockoutTimerReset As Date?
     Public Property RetLockoutTimeSetup As Date?
-#Enable Warning 'StyleCop.CSharp.DocumentationRules: Partial Elements Are Documentationed In Master Page
 End Class
