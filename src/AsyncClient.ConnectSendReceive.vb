@@ -216,22 +216,22 @@ Partial Public Class AsyncClient
                                 ' crypto bytes start at index 44. This check also keeps
                                 ' MessageSize - 44 below from wrapping, since MessageSize is
                                 ' unsigned.
-                                If Me.MessageSize < 44 Then
+                                If Me.MessageSize < MsgBodyEstabSessionResponse.Message_Header_Length Then
                                     ErrorText = "Message too short"
                                     GoTo MyExit
                                 End If
-                                Dim padding_status As UInt32 = BitConverter.ToUInt32(Me.iobuf, 20)
+                                Dim padding_status As UInt32 = BitConverter.ToUInt32(Me.iobuf, MsgBodyEstabSessionResponse.Padding_Status)
                                 If Not (padding_status = 0) Then
                                     ErrorText = "Invalid padding_status"
                                     GoTo MyExit
                                 End If
-                                Dim status As CommandStatus = BitConverter.ToUInt32(Me.iobuf, 24)
-                                Dim version As UInt32 = BitConverter.ToUInt32(Me.iobuf, 28)
-                                Dim flags As UInt32 = BitConverter.ToUInt32(Me.iobuf, 32)
-                                Dim error_length As UInt32 = BitConverter.ToUInt32(Me.iobuf, 36)
-                                Dim crpto_length As UInt32 = BitConverter.ToUInt32(Me.iobuf, 40)
-                                ReportProgress(String.Format("WsEstab response with padstat={0} status={1} version={2}{6}flags={3} errlen={4} cryptlen={5}", padding_status, status, version, flags, error_length, crpto_length, ControlChars.NewLine), L4Level.Debug)
-                                If error_length > 0 AndAlso crpto_length > 0 Then
+                                Dim status As CommandStatus = BitConverter.ToUInt32(Me.iobuf, MsgBodyEstabSessionResponse.Status)
+                                Dim version As UInt32 = BitConverter.ToUInt32(Me.iobuf, MsgBodyEstabSessionResponse.Version)
+                                Dim flags As UInt32 = BitConverter.ToUInt32(Me.iobuf, MsgBodyEstabSessionResponse.Flags)
+                                Dim error_length As UInt32 = BitConverter.ToUInt32(Me.iobuf, MsgBodyEstabSessionResponse.Error_Length)
+                                Dim crypto_length As UInt32 = BitConverter.ToUInt32(Me.iobuf, MsgBodyEstabSessionResponse.Crypto_Length)
+                                ReportProgress(String.Format("WsEstab response with padstat={0} status={1} version={2}{6}flags={3} errlen={4} cryptlen={5}", padding_status, status, version, flags, error_length, crypto_length, ControlChars.NewLine), L4Level.Debug)
+                                If error_length > 0 AndAlso crypto_length > 0 Then
                                     ErrorText = "Message inconsistency: error_length and crpyto_length both non-zero"
                                     GoTo MyExit
                                 End If
@@ -240,18 +240,18 @@ Partial Public Class AsyncClient
                                     GoTo MyExit
                                 End If
 
-                                If crpto_length > 0 AndAlso status = 0 Then
+                                If crypto_length > 0 AndAlso status = 0 Then
                                     ErrorText = "Message inconsistency: crypto_length but status is zero"
                                     GoTo MyExit
                                 End If
                                 ' Each length is tested on its own against the space after byte
                                 ' 44. This is enough because the first check above allows at most
                                 ' one of them to be non-zero.
-                                If error_length > Me.MessageSize - 44 OrElse crpto_length > Me.MessageSize - 44 Then
+                                If error_length > Me.MessageSize - MsgBodyEstabSessionResponse.Message_Header_Length OrElse crypto_length > Me.MessageSize - MsgBodyEstabSessionResponse.Message_Header_Length Then
                                     ErrorText = "Message inconsistency: length exceeds message size"
                                     GoTo MyExit
                                 End If
-                                Dim index As Integer = 44
+                                Dim index As Integer = MsgBodyEstabSessionResponse.Message_Header_Length
                                 If error_length > 0 Then
                                     ' The error text must end in a NUL, which is dropped when
                                     ' decoding. For example, error_length=6 means five text bytes
@@ -274,20 +274,20 @@ Partial Public Class AsyncClient
                                     ElseIf (flags And (CommandFlags.FLAG_AES_256_BREAKOUT Or CommandFlags.FLAG_TLS)) <> CommandFlags.None Then
                                         ErrorText = "FLAG_TLS not valid for website communications"
                                         GoTo MyExit
-                                    ElseIf crpto_length <> 50 Then
+                                    ElseIf crypto_length <> BFKey.Crypto_Length Then
                                         ErrorText = "Invalid crypto length"
                                         GoTo MyExit
                                     End If
                                 End If
 
-                                If crpto_length > 0 Then 'Same on both native and website connections
+                                If crypto_length > 0 Then 'Same on both native and website connections
                                     'need to copy session parameters to start working on hardware encryption break out session
                                     ' Only the count is logged: the bytes are the session's key material.
-                                    ReportProgress("Crypto bytes received: " & crpto_length.ToString, L4Level.Debug)
+                                    ReportProgress("Crypto bytes received: " & crypto_length.ToString, L4Level.Debug)
                                     ' The key material lands at offset 6 of Key, so Key must hold
                                     ' at least 56 bytes, and its first six bytes are left as they
                                     ' were.
-                                    Array.Copy(Me.iobuf, index, Me.Key, 6, crpto_length)
+                                    Array.Copy(Me.iobuf, index, Me.Key, BFKey.Crypto, crypto_length)
                                 End If
                                 ' Error text is only allowed with status zero, and crypto bytes
                                 ' only with a non-zero status. A zero status therefore always ends

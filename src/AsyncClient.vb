@@ -67,7 +67,7 @@ Partial Public Class AsyncClient
 
     ''' <summary>
     ''' Layout of Key: sequence number in bytes 0-1, packet length in 2-5, then 50 crypto bytes.
-    ''' That gives Size 56, which matches Key(55).
+    ''' That gives Size 56, the length of Key.
     ''' </summary>
     Public Enum BFKey
         SeqNum = 0
@@ -349,12 +349,9 @@ Partial Public Class AsyncClient
     Public IDString As String
     Public iobuf(PacketLength - 1) As Byte
     Public question As String
-    ''' <summary>
-    ''' 20 is PacketHeader.HeaderLength.
-    ''' </summary>
-    Public BytesExpected As UInteger = 20 ' Default is 20 until header is received
+    Public BytesExpected As UInteger = PacketHeader.HeaderLength ' Default is the header length until header is received
     Public BytesReceived As UInteger = 0
-    Public Bytes2Go As Integer = 20
+    Public Bytes2Go As Integer = PacketHeader.HeaderLength
     Public HeaderReceived As Boolean = False
     Public CurrentState As UInteger = 0
     Public MessageSize As UInteger
@@ -365,7 +362,7 @@ Partial Public Class AsyncClient
     Public Switching2SSL As Boolean
     Public ErrorText As String
 
-    Protected Friend Key(55) As Byte
+    Protected Friend Key(BFKey.Size - 1) As Byte
     Private SeqNumInteger As Integer = 0
     Private Property RemoteEndPoint As IPEndPoint
     Private Property localPort As Integer

@@ -100,7 +100,7 @@ Partial Public Class NewPassword
             mLog4.Log4.Info($"In NewPwd Page_Load pulling UID {thisUID.ToString} from SID {Session.SessionID}")
             ' Zero and negative values both throw here, and Page_Load does not catch it.
             If thisUID <= 0 Then Throw New ApplicationException("In NewPwd Page_Load UID was 0")
-            UID = CType(thisUIDO, Integer)
+            UID = thisUID
         Else
             mLog4.Log4.Error($"In NewPwd Page_Load no UID in SID {Session.SessionID}")
         End If
@@ -173,10 +173,9 @@ Partial Public Class NewPassword
         ' we must use Javascript method rather than the more general Page.SetFocus(mycontrol.ClientId) to set ctrl focus
         ' before load or after asynchronous postback so focus is set after a subsequent postback - as from the ShowPwd button
         ' ==> best to send ScriptManager.RegisterStartupScript since SetFocus does not survive postbacks at all (without UpdatePanel/SetFocusOnError)
-        Dim txtInput = tbPassword
         ' Runs on postbacks too, so focus is restored after the show/hide password button posts
         ' back.
-        Gbl.SetFocusAndPosition(Me, Request.Path, txtInput.ClientID, btnUpdatePwd.ClientID)
+        Gbl.SetFocusAndPosition(Me, Request.Path, tbPassword.ClientID, btnUpdatePwd.ClientID)
 
         mLog4.Log4.Debug("End of " & methodName)
 
@@ -240,30 +239,24 @@ Partial Public Class NewPassword
     ' server side validation of Repeat new password value (valPwdMatch)
     '
     Protected Sub ValPwd_ServerValidate(ByVal source As Object, ByVal args As System.Web.UI.WebControls.ServerValidateEventArgs) Handles valPwdMatch.ServerValidate
-        Dim tb As TextBox
-
         ' The check passes only when the validated value equals the first password box. On
         ' failure, focus goes back to tbPassword.
         args.IsValid = args.Value = tbPassword.Text
         Log4.Debug("At ValPwd_ServerValidate with args.IsValid=" & args.IsValid.ToString)
         If Not args.IsValid Then
-            tb = tbPassword
-            Gbl.upnlSetFocusAndPosition(upnlNewPwd, tb.ClientID, btnUpdatePwd.ClientID)
+            Gbl.upnlSetFocusAndPosition(upnlNewPwd, tbPassword.ClientID, btnUpdatePwd.ClientID)
         End If
     End Sub
     '
     ' Handle the old style UnLock Account and Change Password via Call-Center
     '
     Private Async Sub btnUpdatePwd_Click(sender As Object, e As EventArgs) Handles btnUpdatePwd.Click
-        Dim pwd As String
-
         ' All four flags are reset so PreRenderComplete acts only on this click's outcome.
         csError = Nothing : csUnlockFlag = False : csPwdStatus = False : csPwdRetry = False
         Log4.Debug("Start btnUpdatePwd_Click with UID=" & UID.ToString)
         ' The password validators also run on the server: no password they refuse goes to the service.
         If Not Page.IsValid Then Return
         Await ConverseWithCentServAsync()
-        pwd = tbPassword.Text
         ' Clearing the box keeps the entered password from being written back into the response.
         tbPassword.Text = ""
 
@@ -365,18 +358,18 @@ Partial Public Class NewPassword
                 ' lblErrorText4 and throws a new ApplicationException.
                 Throw ex6 ' caught and displayed/Response.Redirect in calling routine
             End If
-            asc.CurrentState = &H20002UI
+            asc.CurrentState = AsyncClient.CommandCodes.WsEstab
             Dim establish As AsyncClient.SessionFlags = AsyncClient.SessionFlags.FLAG_BASIC_SECURITY
 
-            Dim emsg As Integer = ComposeEstablishSessionMsg(asc, establish) ' NOTE asc is passed ByRef so is updated
+            Dim estabMsgLen As Integer = ComposeEstablishSessionMsg(asc, establish) ' NOTE asc is passed ByRef so is updated
 
             asc.MessageCode = asc.CurrentState
             mLog4.Log4.Debug($"{methodName}: doing await asc.SendAsync")
-            Await asc.SendAsync(emsg, ct)
+            Await asc.SendAsync(estabMsgLen, ct)
 
             mLog4.Log4.Debug($"{methodName}: completed await asc.SendAsync")
             asc.HeaderReceived = False : asc.BytesReceived = 0 ' prepare to get back EstabResp
-            asc.BytesExpected = 20 ' header only
+            asc.BytesExpected = AsyncClient.PacketHeader.HeaderLength ' header only
             ' Reads the 20-byte reply header first: Bytes2Go = 20 - 0 = 20.
             asc.Bytes2Go = CInt(asc.BytesExpected - asc.BytesReceived)
             mLog4.Log4.Debug($"{methodName}: doing await asc.ReceiveAsync for Estab")
@@ -418,7 +411,7 @@ Partial Public Class NewPassword
 
             ' Random.Next excludes its upper bound, and 24 + pwdLen must stay within the 53 bytes
             ' of temp64. The user-password branch replaces this array.
-            Dim pwdLen As Integer = CInt(Gbl.rand.Next(pwdMinBytes, pwdMaxBytes)) ' random length for password field
+            Dim pwdLen As Integer = Gbl.rand.Next(pwdMinBytes, pwdMaxBytes) ' random length for password field
             ' not sure why it should need to be random length - can be fixed length since still pad to alg multiple
             Dim PlainBytes(pwdLen - 1) As Byte
 
@@ -428,7 +421,7 @@ Partial Public Class NewPassword
                 PlainBytes = System.Text.Encoding.UTF8.GetBytes(tbPassword.Text.Trim()) ' with the BOM filtered out
             End If
 
-            Dim PlainLen As Integer = CInt(PlainBytes.Length) ' for 16 byte password this will be 16
+            Dim PlainLen As Integer = PlainBytes.Length ' for 16 byte password this will be 16
 
             Dim msglen As Integer
             ' iobuf is shared with asc and holds both send and reply. It must fit 89 + PlainLen
@@ -440,72 +433,68 @@ Partial Public Class NewPassword
 
             Try ' around the using of sha256, encr
 
-                Crypto.GetWebsiteKey(Wkey, asc.Key, 6, 50)
+                Crypto.GetWebsiteKey(Wkey, asc.Key, AsyncClient.BFKey.Crypto, AsyncClient.BFKey.Crypto_Length)
                 ' Record at offset 72: unlock flag (1 byte), random (73-76), UID (77-80), random
                 ' (81-84), PlainLen (85-88), password from 89; 17 + PlainLen bytes in all.
-                Array.Copy(BitConverter.GetBytes(csUnlockFlag), 0, iobuf, 72, 1)
-                Array.Copy(temp64, 0, iobuf, 73, 4)
-                Array.Copy(BitConverter.GetBytes(UID), 0, iobuf, 77, 4)
-                Array.Copy(temp64, 4, iobuf, 81, 4)
-                Array.Copy(BitConverter.GetBytes(PlainLen), 0, iobuf, 85, 4)
-                Array.Copy(PlainBytes, 0, iobuf, 89, PlainLen) ' copies over Reserved area as well
+                Array.Copy(BitConverter.GetBytes(csUnlockFlag), 0, iobuf, AsyncClient.WebsiteBData.ioUnlock_Flag, 1)
+                Array.Copy(temp64, 0, iobuf, AsyncClient.WebsiteBData.ioSalt1, 4)
+                Array.Copy(BitConverter.GetBytes(UID), 0, iobuf, AsyncClient.WebsiteBData.ioUserID, 4)
+                Array.Copy(temp64, 4, iobuf, AsyncClient.WebsiteBData.ioSalt2, 4)
+                Array.Copy(BitConverter.GetBytes(PlainLen), 0, iobuf, AsyncClient.WebsiteBData.ioPassword_Length, 4)
+                Array.Copy(PlainBytes, 0, iobuf, AsyncClient.WebsiteBData.ioPassword_BData, PlainLen) ' copies over Reserved area as well
 
                 Array.Copy(Wkey, HMkey, Wkey.Length)
-                Array.Copy(asc.Key, 6, HMkey, Wkey.Length, 32)
+                Array.Copy(asc.Key, AsyncClient.BFKey.Crypto, HMkey, Wkey.Length, 32)
 
                 Using sha256 As New HMACSHA256(HMkey) ' hash function
 
-                    Dim hmaclen As Integer = CInt(PlainLen + 17) ' msglen we pass is length of records to encrypt + 1 + 16
-                    Dim plain As Integer = 72
+                    Dim hmaclen As Integer = PlainLen + AsyncClient.WebsiteBData.ioMACdataHdrLen ' msglen we pass is length of records to encrypt + 1 + 16
                     ' The 32-byte MAC fills 40-71, just before the record, so MAC plus record is
                     ' PlainLen + 49 bytes. For example, PlainLen 16 gives 65 bytes to encrypt.
-                    HMbytes = sha256.ComputeHash(iobuf, plain, hmaclen)
-                    Array.Copy(HMbytes, 0, iobuf, 40, 32) ' Hash goes at beginning of his part - overwrites first char of password
+                    HMbytes = sha256.ComputeHash(iobuf, AsyncClient.WebsiteBData.ioMACdataStart, hmaclen)
+                    Array.Copy(HMbytes, 0, iobuf, AsyncClient.WebsiteBData.ioMAC, AsyncClient.WebsiteBData.MAC_Length) ' Hash goes at beginning of his part - overwrites first char of password
 
-                    Dim AESDesProv As AesCryptoServiceProvider = Nothing
+                    Dim aesProv As AesCryptoServiceProvider = Nothing
                     Try
 
                         ' DirectCast throws InvalidCastException if Aes.Create returns any other
                         ' Aes class.
-                        AESDesProv = DirectCast(Aes.Create(), AesCryptoServiceProvider)
+                        aesProv = DirectCast(Aes.Create(), AesCryptoServiceProvider)
 
-                        Dim sizes = AESDesProv.LegalKeySizes
+                        Dim sizes = aesProv.LegalKeySizes
                         Dim keymax = sizes(0).MaxSize ' size in bits
                         ' The largest legal AES key size is 256 bits, matching the 32-byte Wkey.
-                        AESDesProv.KeySize = keymax
+                        aesProv.KeySize = keymax
 
                         keymax \= 8 ' convert to bytes
-                        AESDesProv.Key = Wkey
+                        aesProv.Key = Wkey
 
-                        AESDesProv.IV = encIV
+                        aesProv.IV = encIV
 
-                        Crypto.doencryption(AESDesProv, False, iobuf, 40, PlainLen + 49, encdat)
+                        Crypto.doencryption(aesProv, False, iobuf, AsyncClient.MsgBodyWebsite.EncryptedDataBData, PlainLen + AsyncClient.WebsiteBData.Message_Header_Length, encdat)
 
                         Dim cipherLen As Integer = encdat.Length
 
-                        msglen = CInt(cipherLen + 40)
+                        msglen = cipherLen + AsyncClient.MsgBodyWebsite.EncryptedDataBData
 
-                        asc.MessageSize = CUInt(msglen) : asc.MessageCode = &H20000UI
+                        asc.MessageSize = CUInt(msglen) : asc.MessageCode = AsyncClient.CommandCodes.Website
                         asc.CurrentState = asc.MessageCode
 
                         ' Header: total length at 0-3 and message code at 12-15. The IV goes at
-                        ' offset pwdMinBytes, the cipher length at 36-39 and the ciphertext from
-                        ' 40, e.g. cipherLen 80 gives msglen 120.
-                        Array.Copy(BitConverter.GetBytes(msglen), 0, iobuf, 0, 4)
-                        Array.Copy(BitConverter.GetBytes(&H20000), 0, iobuf, 12, 4)
-
-                        ' pwdMinBytes also serves as the IV offset here and on receive; the IV
-                        ' must end before offset 36.
-                        Array.Copy(encIV, 0, iobuf, pwdMinBytes, 16)
-                        Array.Copy(BitConverter.GetBytes(cipherLen), 0, iobuf, 36, 4)
-                        Array.Copy(encdat, 0, iobuf, 40, cipherLen)
+                        ' 20-35, the cipher length at 36-39 and the ciphertext from 40, e.g.
+                        ' cipherLen 80 gives msglen 120.
+                        Array.Copy(BitConverter.GetBytes(msglen), 0, iobuf, AsyncClient.PacketHeader.Size, 4)
+                        Array.Copy(BitConverter.GetBytes(AsyncClient.CommandCodes.Website), 0, iobuf, AsyncClient.PacketHeader.Command, 4)
+                        Array.Copy(encIV, 0, iobuf, AsyncClient.MsgBodyWebsite.IV, AsyncClient.MsgBodyWebsite.IV_Length)
+                        Array.Copy(BitConverter.GetBytes(cipherLen), 0, iobuf, AsyncClient.MsgBodyWebsite.EncyptedData_Length, 4)
+                        Array.Copy(encdat, 0, iobuf, AsyncClient.MsgBodyWebsite.EncryptedDataBData, cipherLen)
 
                         mLog4.Log4.Debug($"{methodName}: doing await asc.SendAsync len={asc.MessageSize}")
                         Await asc.SendAsync(CInt(asc.MessageSize), ct).ConfigureAwait(True)
 
                         mLog4.Log4.Debug($"{methodName}: await done for asc.SendAsync len={asc.MessageSize}")
                         asc.HeaderReceived = False : asc.BytesReceived = 0 ' prepare to get back Status
-                        asc.BytesExpected = 20 ' header only
+                        asc.BytesExpected = AsyncClient.PacketHeader.HeaderLength ' header only
                         asc.Bytes2Go = CInt(asc.BytesExpected - asc.BytesReceived)
                         mLog4.Log4.Debug($"{methodName}: doing await asc.ReceiveAsync for Website MessageCode={asc.MessageCode.ToString("x")} CurrentState={asc.CurrentState.ToString("x")}")
                         Await asc.ReceiveAsync(ct).ConfigureAwait(True)
@@ -513,26 +502,26 @@ Partial Public Class NewPassword
                         isConnected = asc.tcpc.Client.Connected
                         mLog4.Log4.Debug($"{methodName}: completed await asc.ReceiveAsync for Website - connected={isConnected} BytesReceived={asc.BytesReceived}")
 
-                        Array.Copy(iobuf, pwdMinBytes, encIV, 0, 16) ' returned IV is put into 2nd 16 bytes
-                        AESDesProv.IV = encIV ' don't need to copy since body begins 2 blocks after preamble
+                        Array.Copy(iobuf, AsyncClient.MsgBodyWebsite.IV, encIV, 0, AsyncClient.MsgBodyWebsite.IV_Length) ' returned IV is put into 2nd 16 bytes
+                        aesProv.IV = encIV ' don't need to copy since body begins 2 blocks after preamble
 
                         ' get count of bytes in body - will be response + padding - ENCRYPTED
-                        Dim cipherLen2 As Integer = CInt(asc.MessageSize - 40)
+                        Dim cipherLen2 As Integer = CInt(asc.MessageSize - AsyncClient.MsgBodyWebsite.EncryptedDataBData)
                         ' cipherLen2 uses asc.MessageSize as it stands after ReceiveAsync.
-                        Crypto.doencryption(AESDesProv, True, iobuf, 40, cipherLen2, cipherBytes)
+                        Crypto.doencryption(aesProv, True, iobuf, AsyncClient.MsgBodyWebsite.EncryptedDataBData, cipherLen2, cipherBytes)
 
                         ' copy response overtop of current output
-                        Dim outlen As Integer = CInt(cipherBytes.Length)
+                        Dim outlen As Integer = cipherBytes.Length
 
-                        Array.Copy(cipherBytes, 0, iobuf, 40, outlen)
+                        Array.Copy(cipherBytes, 0, iobuf, AsyncClient.MsgBodyWebsite.EncryptedDataBData, outlen)
                         ' The decrypted reply has the same shape as the request: MAC at 40-71,
                         ' then the record from 72, which the MAC covers.
-                        HMbytes = sha256.ComputeHash(iobuf, 72, outlen - 32)
+                        HMbytes = sha256.ComputeHash(iobuf, AsyncClient.WebsiteBDataResponse.ioMACdataStart, outlen - AsyncClient.WebsiteBDataResponse.MAC_Length)
 
                         Dim pass As Boolean = True
                         ' No reply field is read until all 32 MAC bytes match.
-                        For ix As Integer = 0 To CInt(HMbytes.Length - 1)
-                            Dim jx As Integer = ix + 40
+                        For ix As Integer = 0 To HMbytes.Length - 1
+                            Dim jx As Integer = ix + AsyncClient.WebsiteBDataResponse.ioMAC
                             If HMbytes(ix) <> iobuf(jx) Then pass = False : Exit For
                         Next
 
@@ -540,20 +529,20 @@ Partial Public Class NewPassword
                             Dim ex17 As New ApplicationException("Crypto Error 12") : mLog4.Log4.Fatal(ex17) : Throw ex17
                         End If
 
-                        msglen = CInt(outlen + 40)
+                        msglen = outlen + AsyncClient.MsgBodyWebsite.EncryptedDataBData
 
-                        Dim respStatus As String = String.Empty
+                        Dim errText As String = String.Empty
                         ' Reply record: status at 72, retry at 77, error text length at 82-85 and
                         ' UTF-8 error text from 86. Any non-zero byte reads as True.
-                        Dim respStat As Boolean = BitConverter.ToBoolean(iobuf, 72)
-                        Dim Retry As Boolean = BitConverter.ToBoolean(iobuf, 77)
-                        Dim coff As UInteger = BitConverter.ToUInt32(iobuf, 82)
+                        Dim respStat As Boolean = BitConverter.ToBoolean(iobuf, AsyncClient.WebsiteBDataResponse.ioStatus)
+                        Dim Retry As Boolean = BitConverter.ToBoolean(iobuf, AsyncClient.WebsiteBDataResponse.ioRetry)
+                        Dim errLen As UInteger = BitConverter.ToUInt32(iobuf, AsyncClient.WebsiteBDataResponse.ioError_Length)
 
-                        mLog4.Log4.Debug($"{methodName}: received Website Response - sts={respStat} rtry={Retry} errlen={coff.ToString}")
+                        mLog4.Log4.Debug($"{methodName}: received Website Response - sts={respStat} rtry={Retry} errlen={errLen.ToString}")
 
                         ' trust these values now
-                        If (CLng(coff) > msglen) OrElse (CLng(coff) < 0) Then
-                            ' coff is unsigned, so only an error length larger than the whole
+                        If (CLng(errLen) > msglen) OrElse (CLng(errLen) < 0) Then
+                            ' errLen is unsigned, so only an error length larger than the whole
                             ' message is rejected before GetString reads it.
                             Dim ex11 As New ApplicationException("Crypto Error 13") : mLog4.Log4.Fatal(ex11) : Throw ex11
                         End If
@@ -564,13 +553,13 @@ Partial Public Class NewPassword
                             mLog4.Log4.Fatal("Website response inconsistency sts and rtry both true")
                         End If
 
-                        If respStat AndAlso coff > 0 Then
+                        If respStat AndAlso errLen > 0 Then
                             mLog4.Log4.Fatal("Website response inconsistency sts true but errlen non-zero")
                         End If
 
-                        If coff > 0 Then
-                            respStatus = System.Text.Encoding.UTF8.GetString(iobuf, 86, CInt(coff))
-                            mLog4.Log4.Error($"{methodName}: received Website Response - errtxt={respStatus}")
+                        If errLen > 0 Then
+                            errText = System.Text.Encoding.UTF8.GetString(iobuf, AsyncClient.WebsiteBDataResponse.ioErrorUTF8Text, CInt(errLen))
+                            mLog4.Log4.Error($"{methodName}: received Website Response - errtxt={errText}")
                         End If
 
                         ' On success csPwdRetry and csError are left as they were; on failure
@@ -580,9 +569,9 @@ Partial Public Class NewPassword
                             csPwdStatus = True
                         Else
                             csPwdRetry = Retry ' got from message not set above
-                            csError = respStatus
+                            csError = errText
                             ' The service's reason (e.g. a password the directory refuses) is shown with the form.
-                            lblNewPwdError.Text = respStatus
+                            lblNewPwdError.Text = errText
                             pnlNewPwdError.Style.Item("display") = "block"
                             mLog4.Log4.Debug($"{methodName}: Set Me.CSError")
                         End If
@@ -596,7 +585,7 @@ Partial Public Class NewPassword
                         ' no lower level CatchHandlers so the uppermost one must also have a Finally clause to do the needed cleanup
                     Finally
                         ' Clear releases the provider's key and IV.
-                        AESDesProv.Clear() : AESDesProv = Nothing
+                        aesProv.Clear() : aesProv = Nothing
                     End Try
 
                 End Using
@@ -644,24 +633,22 @@ Partial Public Class NewPassword
     End Function
 
     Friend Shared Function ComposeEstablishSessionMsg(ByRef asc As AsyncClient, ByVal flags As AsyncClient.SessionFlags) As Integer
-        ComposeHeader(asc, 131074UI, 5148)
+        ComposeHeader(asc, AsyncClient.CommandCodes.WsEstab, AsyncClient.PacketLength)
         ' The establish body follows the 20-byte header: bytes 20-27 a zero 64-bit value, 28-31
         ' the value 2, and 32-35 the session flags.
-        Array.Copy(BitConverter.GetBytes(CULng(0)), 0, asc.iobuf, 20, 8)
-        Array.Copy(BitConverter.GetBytes(2), 0, asc.iobuf, 28, 4)
-        Array.Copy(BitConverter.GetBytes(CUInt(flags)), 0, asc.iobuf, 32, 4)
+        Array.Copy(BitConverter.GetBytes(CULng(0)), 0, asc.iobuf, AsyncClient.MsgBodyEstabSession.Padding_1, 8)
+        Array.Copy(BitConverter.GetBytes(AsyncClient.NetworkMessageVersion), 0, asc.iobuf, AsyncClient.MsgBodyEstabSession.Version, 4)
+        Array.Copy(BitConverter.GetBytes(CUInt(flags)), 0, asc.iobuf, AsyncClient.MsgBodyEstabSession.Flags, 4)
         ' This return value matches the length written at offset 0 by ComposeHeader, so keep the
         ' two in step.
-        Return 5148
+        Return AsyncClient.PacketLength
     End Function
     Private Shared Sub ComposeHeader(ByRef asc As AsyncClient, ByVal cmdcd As UInt32, ByVal len As Integer)
-        Dim msg As String = TraceHelper.GetMemberName("ComposeHeader")
-
         ' BitConverter writes in host byte order, which is little-endian on x86/x64 servers.
         ' Header layout: bytes 0-3 message length, 4-7 a fixed marker, 8-11 zero, 12-15 command
         ' code, 16-19 zero.
         System.Array.Copy(BitConverter.GetBytes(len), 0, asc.iobuf, 0, 4)
-        Array.Copy(BitConverter.GetBytes(&H2A4D4553), 0, asc.iobuf, 4, 4)
+        Array.Copy(BitConverter.GetBytes(AsyncClient.PacketHeader.Magic_Value), 0, asc.iobuf, 4, 4)
         Array.Copy(BitConverter.GetBytes(0), 0, asc.iobuf, 8, 4)
         Array.Copy(BitConverter.GetBytes(cmdcd), 0, asc.iobuf, 12, 4)
         Array.Copy(BitConverter.GetBytes(0), 0, asc.iobuf, 16, 4)

@@ -26,8 +26,8 @@ Public Class QueueCSEmail
                                       ByVal mBod As String,
                                       ByVal mCc As String,
                                       ByVal mBcc As String,
-                                      ByVal timedOutToken As Threading.Cancellationtoken,
-                                      ByVal clientDisconnectedToken As Threading.Cancellationtoken) As Task
+                                      ByVal timedOutToken As Threading.CancellationToken,
+                                      ByVal clientDisconnectedToken As Threading.CancellationToken) As Task
 
         ' Outside a request nothing is queued; alerts from anonymous pages (the user has forgotten the password) are.
         If Web.HttpContext.Current Is Nothing Then Exit Function
@@ -82,27 +82,26 @@ Public Class QueueCSEmail
             ' The connection must leave CurrentState at 0; any other value aborts before anything
             ' is sent.
             If Not asc.CurrentState = 0 Then
-                Dim msg2 As String = "A protocol error has occurred - code 1"
-                Dim exp2 As New ApplicationException(msg2)
+                Dim exp2 As New ApplicationException("A protocol error has occurred - code 1")
                 Log4.Fatal(exp2)
                 Throw exp2
             End If
 
-            asc.CurrentState = 131074UI
+            asc.CurrentState = AsyncClient.CommandCodes.WsEstab
 
             Dim fct As AsyncClient.SessionFlags = AsyncClient.SessionFlags.FLAG_BASIC_SECURITY
-            Dim eblks As Integer = NewPassword.ComposeEstablishSessionMsg(asc, fct)
+            Dim estabMsgLen As Integer = NewPassword.ComposeEstablishSessionMsg(asc, fct)
             asc.MessageCode = asc.CurrentState
 
             Log4.Debug(String.Format("{0}: doing await asc.SendAsync", methodName))
-            Await asc.SendAsync(eblks, ct)
+            Await asc.SendAsync(estabMsgLen, ct)
             Log4.Debug(String.Format("{0}: completed await asc.SendAsync", methodName))
 
             ' Reset the receive counters so the next read starts on a fresh 20-byte header:
             ' Bytes2Go = 20 - 0 = 20.
             asc.HeaderReceived = False
             asc.BytesReceived = 0
-            asc.BytesExpected = 20 ' size of msg sovhd
+            asc.BytesExpected = AsyncClient.PacketHeader.HeaderLength ' size of msg sovhd
             asc.Bytes2Go = CInt(asc.BytesExpected - asc.BytesReceived)
 
             Log4.Debug(String.Format("{0}: doing await asc.ReceiveAsync for Estab", methodName))
@@ -115,8 +114,7 @@ Public Class QueueCSEmail
             ' A socket closed after the establish reply is treated as a lost connection, not a
             ' protocol error.
             If Not connected Then
-                Dim msg2 As String = "Lost network connection. Code 1"
-                Dim exp2 As New ApplicationException(msg2)
+                Dim exp2 As New ApplicationException("Lost network connection. Code 1")
                 Log4.Error(exp2)
                 Throw exp2
             End If
@@ -144,7 +142,7 @@ Public Class QueueCSEmail
             Dim csbuf() As Byte = Nothing
 
             Try
-                Crypto.GetWebsiteKey(Key, asc.Key, 6, 50)
+                Crypto.GetWebsiteKey(Key, asc.Key, AsyncClient.BFKey.Crypto, AsyncClient.BFKey.Crypto_Length)
 
                 ' CUShort throws on more than 65535 bytes, so a field over 32767 characters ends
                 ' the send with an exception.
@@ -163,36 +161,36 @@ Public Class QueueCSEmail
 
                 ' Payload header from 72 to 89 (18 bytes): 4 IV bytes, To and Subject lengths, 4
                 ' IV bytes, then Body, Cc and Bcc lengths.
-                Array.Copy(doneiv, 0, buf, 72, 4)
-                Array.Copy(BitConverter.GetBytes(toLen), 0, buf, 76, 2)
-                Array.Copy(BitConverter.GetBytes(subLen), 0, buf, 78, 2)
-                Array.Copy(doneiv, 4, buf, 80, 4)
-                Array.Copy(BitConverter.GetBytes(bodLen), 0, buf, 84, 2)
-                Array.Copy(BitConverter.GetBytes(ccLen), 0, buf, 86, 2)
-                Array.Copy(BitConverter.GetBytes(bccLen), 0, buf, 88, 2)
-                Array.Copy(toBytes, 0, buf, 90, toLen)
-                Array.Copy(subBytes, 0, buf, 90 + subOff, subLen)
-                Array.Copy(bodBytes, 0, buf, 90 + bodOff, bodLen)
-                Array.Copy(ccBytes, 0, buf, 90 + ccOff, ccLen)
-                Array.Copy(bccBytes, 0, buf, 90 + bccOff, bccLen)
+                Array.Copy(doneiv, 0, buf, AsyncClient.WsEmailBData.ioSalt1, 4)
+                Array.Copy(BitConverter.GetBytes(toLen), 0, buf, AsyncClient.WsEmailBData.ioemlTo_Len, 2)
+                Array.Copy(BitConverter.GetBytes(subLen), 0, buf, AsyncClient.WsEmailBData.iosubj_Len, 2)
+                Array.Copy(doneiv, 4, buf, AsyncClient.WsEmailBData.ioSalt2, 4)
+                Array.Copy(BitConverter.GetBytes(bodLen), 0, buf, AsyncClient.WsEmailBData.iomsg_Len, 2)
+                Array.Copy(BitConverter.GetBytes(ccLen), 0, buf, AsyncClient.WsEmailBData.ioemlCc_Len, 2)
+                Array.Copy(BitConverter.GetBytes(bccLen), 0, buf, AsyncClient.WsEmailBData.ioemlBcc_Len, 2)
+                Array.Copy(toBytes, 0, buf, AsyncClient.WsEmailBData.ioeml_BData, toLen)
+                Array.Copy(subBytes, 0, buf, AsyncClient.WsEmailBData.ioeml_BData + subOff, subLen)
+                Array.Copy(bodBytes, 0, buf, AsyncClient.WsEmailBData.ioeml_BData + bodOff, bodLen)
+                Array.Copy(ccBytes, 0, buf, AsyncClient.WsEmailBData.ioeml_BData + ccOff, ccLen)
+                Array.Copy(bccBytes, 0, buf, AsyncClient.WsEmailBData.ioeml_BData + bccOff, bccLen)
 
                 ' The MAC key is the 32-byte derived key followed by 32 bytes of asc.Key from
                 ' offset 6.
                 Array.Copy(Key, mkey, Key.Length)
-                Array.Copy(asc.Key, 6, mkey, Key.Length, 32)
+                Array.Copy(asc.Key, AsyncClient.BFKey.Crypto, mkey, Key.Length, 32)
 
                 Using msgAuthCode As New Security.Cryptography.HMACSHA256(mkey) ' Init a MAC for this data payload
                     ' The MAC covers the 18-byte header plus all text fields, i.e. payloadLen + 18
                     ' bytes from 72.
-                    Dim csLen As Integer = bccOff + bccLen + 18
-                    Dim csuboff As Integer = 72 ' start at end of sov hdr
+                    Dim csLen As Integer = bccOff + bccLen + AsyncClient.WsEmailBData.ioMACdataHdrLen
+                    Dim csuboff As Integer = AsyncClient.WsEmailBData.ioMACdataStart ' start at end of sov hdr
                     Log4.Debug(String.Format("{0} computing MAC strt={1} len={2}", methodName, csuboff, csLen))
                     csbuf = msgAuthCode.ComputeHash(buf, csuboff, csLen)
-                    csuboff = 40
+                    csuboff = AsyncClient.WsEmailBData.ioMAC
                     Log4.Debug(String.Format("{0} copying MAC to buf at strt={1}", methodName, csuboff))
                     ' The 32-byte SHA-256 MAC exactly fills 40..71, ending where the payload
                     ' header begins.
-                    Array.Copy(csbuf, 0, buf, 40, 32)
+                    Array.Copy(csbuf, 0, buf, AsyncClient.WsEmailBData.ioMAC, AsyncClient.WsEmailBData.MAC_Length)
 
                     Dim AesCSP As Security.Cryptography.AesCryptoServiceProvider = Nothing
                     Try
@@ -210,20 +208,20 @@ Public Class QueueCSEmail
 
                         ' Processes MAC, header and fields together: 32 + 18 + payloadLen bytes
                         ' from offset 40.
-                        Crypto.doencryption(AesCSP, False, buf, 40, payloadLen + 50, plainblock)
+                        Crypto.doencryption(AesCSP, False, buf, AsyncClient.MsgBodyWsEmail.EncryptedDataBData, payloadLen + AsyncClient.WsEmailBData.Message_Header_Length, plainblock)
                         Dim plainblockLen As Integer = plainblock.Length
-                        Dim msg As Integer = plainblockLen + 40
+                        Dim msg As Integer = plainblockLen + AsyncClient.MsgBodyWsEmail.EncryptedDataBData
                         asc.MessageSize = CUInt(msg)
-                        asc.MessageCode = 131073UI
+                        asc.MessageCode = AsyncClient.CommandCodes.WsEmail
                         asc.CurrentState = asc.MessageCode
 
                         ' Outer 40-byte header: total size at 0, message code at 12, IV at 20..35,
                         ' processed length at 36.
-                        Array.Copy(BitConverter.GetBytes(msg), 0, buf, 0, 4)
-                        Array.Copy(BitConverter.GetBytes(131073), 0, buf, 12, 4)
-                        Array.Copy(IVdata, 0, buf, 20, 16) ' IV Copy
-                        Array.Copy(BitConverter.GetBytes(plainblockLen), 0, buf, 36, 4)
-                        Array.Copy(plainblock, 0, buf, 40, plainblockLen)
+                        Array.Copy(BitConverter.GetBytes(msg), 0, buf, AsyncClient.PacketHeader.Size, 4)
+                        Array.Copy(BitConverter.GetBytes(AsyncClient.CommandCodes.WsEmail), 0, buf, AsyncClient.PacketHeader.Command, 4)
+                        Array.Copy(IVdata, 0, buf, AsyncClient.MsgBodyWsEmail.IV, AsyncClient.MsgBodyWsEmail.IV_Length) ' IV Copy
+                        Array.Copy(BitConverter.GetBytes(plainblockLen), 0, buf, AsyncClient.MsgBodyWsEmail.EncyptedData_Length, 4)
+                        Array.Copy(plainblock, 0, buf, AsyncClient.MsgBodyWsEmail.EncryptedDataBData, plainblockLen)
 
                         Log4.Debug(String.Format("{0}: doing await asc.SendAsync len={1}", methodName, asc.MessageSize))
                         Await asc.SendAsync(CInt(asc.MessageSize), ct).ConfigureAwait(True)
@@ -232,7 +230,7 @@ Public Class QueueCSEmail
 
                         asc.HeaderReceived = False
                         asc.BytesReceived = 0
-                        asc.BytesExpected = 20 ' size of msg sovhd
+                        asc.BytesExpected = AsyncClient.PacketHeader.HeaderLength ' size of msg sovhd
                         asc.Bytes2Go = CInt(asc.BytesExpected - asc.BytesReceived)
 
                         Log4.Debug(String.Format("{0}: doing await asc.ReceiveAsync for WsEmail MessageCode={1} CurrentState={2}", methodName, asc.MessageCode.ToString("x"), asc.CurrentState.ToString("x")))
@@ -243,26 +241,25 @@ Public Class QueueCSEmail
 
                         ' The reply carries its own IV at 20..35, and it replaces the outgoing one
                         ' before the body is processed.
-                        Array.Copy(buf, 20, IVdata, 0, 16)
-                        Dim xxx As String = BitConverter.ToString(IVdata, 0, 16)
-                        Log4.Debug("IV: " & xxx)
+                        Array.Copy(buf, AsyncClient.MsgBodyWsEmail.IV, IVdata, 0, AsyncClient.MsgBodyWsEmail.IV_Length)
+                        Log4.Debug("IV: " & BitConverter.ToString(IVdata, 0, 16))
 
                         AesCSP.IV = IVdata
 
-                        Dim dlen As Integer = CInt(asc.MessageSize - 40)
+                        Dim dlen As Integer = CInt(asc.MessageSize - AsyncClient.MsgBodyWsEmail.EncryptedDataBData)
                         Log4.Debug(String.Format("ilen={0} asc.MessageSize={1}", dlen.ToString(), asc.MessageSize.ToString()))
-                        Crypto.doencryption(AesCSP, True, buf, 40, dlen, encblock)
+                        Crypto.doencryption(AesCSP, True, buf, AsyncClient.MsgBodyWsEmail.EncryptedDataBData, dlen, encblock)
 
                         Dim encblocklen As Integer = encblock.Length
                         Log4.Debug(String.Format("dclen={0}", encblocklen.ToString()))
-                        Array.Copy(encblock, 0, buf, 40, encblocklen)
+                        Array.Copy(encblock, 0, buf, AsyncClient.MsgBodyWsEmail.EncryptedDataBData, encblocklen)
                         ' Recompute the MAC over the reply from 72, leaving out its own 32 bytes
                         ' at 40..71, then compare byte by byte.
-                        csbuf = msgAuthCode.ComputeHash(buf, 72, encblocklen - 32)
+                        csbuf = msgAuthCode.ComputeHash(buf, AsyncClient.WsEmailBDataResponse.ioMACdataStart, encblocklen - AsyncClient.WsEmailBDataResponse.MAC_Length)
                         Dim isgood As Boolean = True
 
                         For i As Integer = 0 To csbuf.Length - 1
-                            Dim ix As Integer = i + 40
+                            Dim ix As Integer = i + AsyncClient.WsEmailBDataResponse.ioMAC
                             If Not (csbuf(i) = buf(ix)) Then
                                 isgood = False
                                 Log4.Debug(String.Format("idx={0} idx2={3} mac={1} buf={2}", i.ToString(), csbuf(i).ToString(), buf(ix).ToString(), ix.ToString()))
@@ -275,14 +272,14 @@ Public Class QueueCSEmail
                             Throw exp2
                         End If
 
-                        msg = encblocklen + 40 ' new message size value.
+                        msg = encblocklen + AsyncClient.MsgBodyWsEmail.EncryptedDataBData ' new message size value.
 
                         Dim sbresult As String = String.Empty
                         ' Reply layout: status Int16 at 76, error-text length at 84, UTF-8 error
                         ' text from 88.
-                        Dim stsCode As Short = BitConverter.ToInt16(buf, 76)
+                        Dim stsCode As Short = BitConverter.ToInt16(buf, AsyncClient.WsEmailBDataResponse.ioStatus)
                         Dim sts As Email.SentAlertResult = CType(stsCode, Email.SentAlertResult)
-                        Dim errlen As UInt32 = BitConverter.ToUInt32(buf, 84)
+                        Dim errlen As UInt32 = BitConverter.ToUInt32(buf, AsyncClient.WsEmailBDataResponse.ioError_Length)
 
                         Log4.Debug(String.Format("{0}: received WsEmail Response - sts={1} errlen={2}", methodName, sts.ToString(), errlen.ToString()))
                         ' An error length larger than the reply is rejected before it is used to
@@ -297,7 +294,7 @@ Public Class QueueCSEmail
                             Log4.Fatal("WsEmail response inconsistency sts Success but errlen non-zero")
                         End If
                         If errlen > 0 Then
-                            sbresult = Text.Encoding.UTF8.GetString(buf, 88, CInt(errlen))
+                            sbresult = Text.Encoding.UTF8.GetString(buf, AsyncClient.WsEmailBDataResponse.ioErrorUTF8Text, CInt(errlen))
                             Log4.Error(String.Format("{0}: received WsEmail Response - errtxt={1}", methodName, sbresult))
                         End If
 
