@@ -78,13 +78,6 @@ Partial Public Class Email
     End Using
     Return r
   End Function
-  Public Enum SendMailOptions
-    None
-    Auto
-    SslOnConnect
-    StartTls
-    StartTlsWhenAvailable
-  End Enum
   Public Enum SentAlertResult
     Success
     No_Destination
@@ -99,11 +92,11 @@ Partial Public Class Email
     Return SendAlertEmailv3(subj, dName, uName, msgBody, emTo, emCc, emBcc, ct1, ct2)
   End Function
   Protected Friend Shared Function EmailStringsConcat(ParamArray emls() As String) As String
-    Dim sb1 As New List(Of String)
+    Dim emlList As New List(Of String)
     For Each eml As String In emls
-      AddEmails2List(sb1, eml)
+      AddEmails2List(emlList, eml)
     Next
-    Return EmailList2String(sb1)
+    Return EmailList2String(emlList)
   End Function
   ''' <summary>
   ''' Joins with commas and skips null or whitespace entries, so blanks never leave empty slots such
