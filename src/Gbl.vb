@@ -493,7 +493,7 @@ Partial Public Class Gbl
             End Using
 
         Else
-            RecordUserActivity(UID, 100, refnum, ipAddr)
+            RecordUserActivity(UID, ActCode.ActUserFetched, refnum, ipAddr)
         End If
 
         If rtn IsNot Nothing Then
@@ -612,7 +612,7 @@ Partial Public Class Gbl
                 End If
             End Using
         Else
-            RecordUserActivity(UID, 100, refnum, ipAddr)
+            RecordUserActivity(UID, ActCode.ActUserFetched, refnum, ipAddr)
         End If
 
         If rtn IsNot Nothing Then
@@ -1079,25 +1079,25 @@ Partial Public Class Gbl
             Dim bdatastr As Byte() = Encoding.Unicode.GetBytes(txtq)
             Dim hintstr As Byte() = Encoding.Unicode.GetBytes(txth)
             Dim qlen As Integer = bdatastr.Length
-            Dim alen As Integer = hintstr.Length
+            Dim hlen As Integer = hintstr.Length
             Dim ad5len As Integer = aMd5.Length
-            Dim nBArr(qlen + alen + ad5len + 7 - 1) As Byte    ' 7 header bytes, then question, answer hash and hint
+            Dim nBArr(qlen + hlen + ad5len + dlQ.Q - 1) As Byte    ' 7 header bytes, then question, answer hash and hint
             Dim ndx As Integer
             SyncLock CryptoKeysLock
                 Try
                     ' then set it up for the SP call
                     Crypto.GetMasterKeys(Crypto.k1, Crypto.k2, ConfigIDs.InstanceName)
 
-                    Array.Copy(BitConverter.GetBytes(cqid), 0, nBArr, 0, 4)
-                    nBArr(5) = CByte(ad5len)
-                    nBArr(6) = CByte(alen)
-                    nBArr(4) = CByte(qlen)
-                    ndx = 7   '   start question here
+                    Array.Copy(BitConverter.GetBytes(cqid), 0, nBArr, dlQ.CQID, 4)
+                    nBArr(dlQ.LenA) = CByte(ad5len)
+                    nBArr(dlQ.LenH) = CByte(hlen)
+                    nBArr(dlQ.LenQ) = CByte(qlen)
+                    ndx = dlQ.Q   '   start question here
                     Array.Copy(bdatastr, 0, nBArr, ndx, qlen)
                     ndx += qlen
                     Array.Copy(aMd5, 0, nBArr, ndx, ad5len)
                     ndx += ad5len
-                    Array.Copy(hintstr, 0, nBArr, ndx, alen)
+                    Array.Copy(hintstr, 0, nBArr, ndx, hlen)
                     Crypto.EncryptRecord(qid, nBArr, Crypto.k1, Crypto.k2, qBArr)
                     Try
                         Log4.Debug("Doing DB udpQUpsert to update BData")
@@ -1152,7 +1152,7 @@ Partial Public Class Gbl
             Try
                 Log4.Debug("Doing DB udpCQUsageUpdate")
                 Dim rowsaff As New Objects.ObjectParameter("rowsAfftd", GetType(Integer))
-                Dim rval As Integer = DB1Ents.udpCQUsageUpdate(cqid, 1, rowsaff)
+                DB1Ents.udpCQUsageUpdate(cqid, 1, rowsaff)
                 Dim rv As Integer = CInt(rowsaff.Value)
                 If rv <> 1 Then
                     Log4.Error(String.Format("RowsAffected was {0} when updating usage for canned question ID {1}", rv, cqid))
@@ -1227,11 +1227,11 @@ Partial Public Class Gbl
                         If usrQ.Bdata IsNot Nothing Then
                             Dim qid As Integer = usrQ.QID
                             Crypto.DecryptRecord(qid, usrQ.Bdata, Crypto.k1, Crypto.k2, OnePlainText)
-                            usrQ.QCQID = BitConverter.ToInt32(OnePlainText, 0)
-                            Dim qlen As Integer = OnePlainText(4)
-                            Dim alen As Integer = OnePlainText(5)
-                            Dim hlen As Integer = OnePlainText(6)
-                            Dim curp As Integer = 7
+                            usrQ.QCQID = BitConverter.ToInt32(OnePlainText, dlQ.CQID)
+                            Dim qlen As Integer = OnePlainText(dlQ.LenQ)
+                            Dim alen As Integer = OnePlainText(dlQ.LenA)
+                            Dim hlen As Integer = OnePlainText(dlQ.LenH)
+                            Dim curp As Integer = dlQ.Q
                             usrQ.QText = Encoding.Unicode.GetString(OnePlainText, curp, qlen)
                             curp += qlen
                             ReDim usrQ.QAnsMd5(alen - 1)
@@ -1375,7 +1375,7 @@ Partial Public Class Gbl
         End If
         '    we have the domain name now go ahead and authenticate
 
-        Dim co As ContextOptions = dm.ContextOptions And &H3F
+        Dim co As ContextOptions = dm.ContextOptions And ssprContextOptions.COMask
 
         '   this block is just used to dispose of the context variables no matter what happens in the evaluations
 
@@ -1500,7 +1500,7 @@ Partial Public Class Gbl
         End If
         '    we have the domain name now go ahead and authenticate
 
-        Dim co As ContextOptions = dm.ContextOptions And &H3F
+        Dim co As ContextOptions = dm.ContextOptions And ssprContextOptions.COMask
 
         '   this block is just used to dispose of the context variables no matter what happens in the evaluations
 
@@ -1560,7 +1560,7 @@ Partial Public Class Gbl
             End Select
             Log4.Debug("At Gbl AuthenticateUser with uservalid |" & uservalid & "|")
             If Not String.IsNullOrWhiteSpace(uservalid) Then
-                Dim vco As ContextOptions = CType(dm.ContextOptions >> 6, ContextOptions)
+                Dim vco As ContextOptions = CType(dm.ContextOptions >> ssprContextOptions.VCShift, ContextOptions)
                 If vco <> 0 Then
                     rtn = pc.ValidateCredentials(UNam, Pwd, vco)
                 Else
@@ -1571,10 +1571,10 @@ Partial Public Class Gbl
                 End If
             End If
         Catch ex As PrincipalServerDownException
-            Log4.Error(String.Format("Exception getting {0} PrincipalContext for domain ID {1} options {2}", CType(dm.ContextType, ContextType).ToString, domId, CType(co, ContextOptions).ToString), ex)
+            Log4.Error(String.Format("Exception getting {0} PrincipalContext for domain ID {1} options {2}", CType(dm.ContextType, ContextType).ToString, domId, co.ToString), ex)
             emailMain = ServerDown
         Catch ex As Exception
-            Log4.Error(String.Format("Exception getting {0} PrincipalContext for domain ID {1} options {2}", CType(dm.ContextType, ContextType).ToString, domId, CType(co, ContextOptions).ToString), ex)
+            Log4.Error(String.Format("Exception getting {0} PrincipalContext for domain ID {1} options {2}", CType(dm.ContextType, ContextType).ToString, domId, co.ToString), ex)
         Finally
             Log4.Debug("At Finally for Gbl AuthenticateUser")
             If pc IsNot Nothing Then
@@ -1817,15 +1817,11 @@ Partial Public Class Gbl
 
     Private Shared Function To64Str(ByVal lng As Long) As String
         Dim rtn As New StringBuilder(200)
-        Dim i As Integer
-        i = 0
         While (lng > 0)
             Dim ltmp As Integer = CType((lng And &H3F), Integer)
             Dim cTmp As Char = str64(ltmp)
             rtn.Append(cTmp)
             lng = lng >> 6
-
-            i = i + 1
         End While
         Return rtn.ToString
     End Function

@@ -24,9 +24,9 @@ Partial Public Class ImproperSequence
         '
         Session("SessionState") = Gbl.SessionStates.ImproperSequence
         tmpFilename = "Message_Improper-Sequence_secured.html"
-        Dim wasMtd = AppConfig.MotdIS
+        Dim motdSetting = AppConfig.MotdIS
         ' Same base name, with the extension taken from the configured message file.
-        If Not String.IsNullOrWhiteSpace(wasMtd) Then tmpFilename = System.IO.Path.ChangeExtension(tmpFilename, System.IO.Path.GetExtension(wasMtd))
+        If Not String.IsNullOrWhiteSpace(motdSetting) Then tmpFilename = System.IO.Path.ChangeExtension(tmpFilename, System.IO.Path.GetExtension(motdSetting))
         Await Gbl.GetMotdAsync(Server.MapPath("~/" & tmpFilename), pnlMotd, AppConfig.MotdISMd5, AppConfig.MotdISHeight, AppConfig.MotdISScroll, ifrmMotd, tmpFilename, Request)
 
         ' The header and footer controls are looked up in the outer master, two levels up from

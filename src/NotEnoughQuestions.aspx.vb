@@ -5,7 +5,7 @@ Partial Public Class NotEnoughQuestions
 
     Private Async Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim motd As String
-        Dim lClnt As String
+        Dim motdSetting As String
 
         mLog4.Log4.Debug("Doing FormsAuthentication.SignOut")
         ' Signing out removes the forms-authentication ticket, so the user must log in again
@@ -18,10 +18,10 @@ Partial Public Class NotEnoughQuestions
 
         'MOTD
         motd = "Message_Too-Few-Qs_secured.html"
-        lClnt = AppConfig.MotdTFQ
-        If Not String.IsNullOrWhiteSpace(lClnt) Then
+        motdSetting = AppConfig.MotdTFQ
+        If Not String.IsNullOrWhiteSpace(motdSetting) Then
             ' The base name is kept and only the extension comes from MotdTFQ.
-            motd = Path.ChangeExtension(motd, Path.GetExtension(lClnt))
+            motd = Path.ChangeExtension(motd, Path.GetExtension(motdSetting))
         End If
         Await Gbl.GetMotdAsync(Server.MapPath("~/" & motd), Me.pnlMotd,
             AppConfig.MotdTFQMd5, AppConfig.MotdTFQHeight, AppConfig.MotdTFQScroll, Me.ifrmMotd, motd, Request)

@@ -51,7 +51,6 @@ Partial Public Class ResetPassword
     ''' makes FindControl or GetLocalResourceObject return Nothing, and the next line throws.
     ''' </summary>
     Private Sub SetupLocalResources()
-        Dim pnlControl As Panel = CType(UpdatePanel1.FindControl(""), Panel)
 
         Dim lblControl = CType(UpdatePanel1.FindControl("ssllblWelcome1"), Label)
         lblControl.Text = GetLocalResourceObject("ssllblWelcome1Resource1.Text").ToString

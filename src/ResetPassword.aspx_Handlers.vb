@@ -212,7 +212,6 @@ Partial Public Class ResetPassword
     Dim thisFuncName As String = TraceHelper.GetMemberName("ResetButton_Click")
     ' The validators run on the server too: a name they refuse goes no further, and they show why.
     If Not Page.IsValid Then Return
-    Dim rblDomains As RadioButtonList = Me.rblDomains
     ' This relies on an item being selected. Page_Load always selects one when the list is built.
     Dim domainID As Integer = CInt(rblDomains.SelectedItem.Value)
     Dim userName As String = Me.tbUserName.Text

@@ -168,7 +168,7 @@ Partial Public Class SecurityQuestion
         Integer.TryParse(Session("SessionState"), sState)
         Log4.Debug($"In SQ SetupContext SessionState is {sState}")
 
-        If sState <> 1 AndAlso sState <> 2 Then
+        If sState <> Gbl.SessionStates.Reset AndAlso sState <> Gbl.SessionStates.SecurityQuestion Then
             Log4.Error(ImpropSeq(sState, Request))
             Dim url As String = MakeUrlSecure("ImproperSequence.aspx", Request.Url)
             Response.Redirect(url, False)

@@ -24,7 +24,7 @@ Partial Public Class SecurityQuestion
             End If
         End If
         Dim ipAddr As String = Gbl.GetIPAddr(Request)
-        Gbl.RecordUserActivity(UID, 200, curQ.QID, ipAddr)
+        Gbl.RecordUserActivity(UID, ActCode.ActSQShown, curQ.QID, ipAddr)
         If Not AppConfig.SuppressQAccAlert Then
             Dim accessedBy As String = Gbl.AccessedBy(Request)
             Dim emBody As String = String.Format(Resources._Global.Gbl010f, vbCrLf, curQ.QID, accessedBy)
@@ -61,7 +61,7 @@ Partial Public Class SecurityQuestion
             cv.Text = GetLocalResourceObject("ValSQAnsResource1.Text").ToString()
             SessFailedLoginCount += 1
             'Log entry made for failed answer is not dependant on whether there have been too many fails.  It records each event'
-            Gbl.RecordUserActivity(UID, 202, uq.QID, ipAddr)
+            Gbl.RecordUserActivity(UID, ActCode.ActSQResetAttempt, uq.QID, ipAddr)
             If Not AppConfig.SuppressQFailAlert Then
                 Dim accessedBy As String = Gbl.AccessedBy(Request)
                 Dim emBody As String = String.Format(Resources._Global.Gbl029f, vbCrLf, uq.QID, accessedBy)
@@ -117,7 +117,7 @@ Partial Public Class SecurityQuestion
                 Gbl.upnlSetFocusAndPosition(upnlAddQOwn, tbAnswer.ClientID, btnAnotherQ.ClientID)
             End If
         Else
-            Gbl.RecordUserActivity(UID, 201, uq.QID, ipAddr)
+            Gbl.RecordUserActivity(UID, ActCode.ActSQPass, uq.QID, ipAddr)
             If Not AppConfig.SuppressQPassAlert Then
                 Dim accessedBy As String = Gbl.AccessedBy(Request)
                 Dim emBody As String = String.Format(Resources._Global.Gbl031f, vbCrLf, uq.QID, accessedBy)

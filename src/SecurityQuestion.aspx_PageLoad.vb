@@ -10,7 +10,7 @@ Partial Public Class SecurityQuestion
         SetupLocalResources()
         Gbl.NoBrowserCaching(Request, Response)
         Integer.TryParse(CStr(Session("SessionState")), sState)
-        If sState <> 1 AndAlso sState <> 2 Then
+        If sState <> Gbl.SessionStates.Reset AndAlso sState <> Gbl.SessionStates.SecurityQuestion Then
             mLog4.Log4.Error(Gbl.ImpropSeq(sState, Request))
             Dim seqUrl As String = Gbl.MakeURLSecure("ImproperSequence.aspx", Request.Url)
             Response.Redirect(seqUrl, False)
@@ -18,7 +18,7 @@ Partial Public Class SecurityQuestion
             HttpContext.Current.ApplicationInstance.CompleteRequest()
             Exit Sub
         End If
-        sState = 2
+        sState = Gbl.SessionStates.SecurityQuestion
         Session("SessionState") = sState
 
         Dim lsrTim As String = CStr(Session("LSRTim"))
@@ -97,7 +97,7 @@ Partial Public Class SecurityQuestion
             If uidVal <= 0 Then
                 Throw New ApplicationException("In SQ Page_Load UID not valid")
             End If
-            UID = CInt(uidObj)
+            UID = uidVal
         Else
             mLog4.Log4.Debug(String.Format("In SQ Page_Load no UID in SID {0}", Session.SessionID))
         End If

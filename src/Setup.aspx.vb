@@ -20,9 +20,9 @@ Partial Public Class SecuredPages_Setup
         Dim SessState As Integer
         Dim session_uid As Object
         Dim ue As Gbl.SSPR_Instr2_Flags
-        Dim lClnt As String
-        Dim ControlText_TW1 As String
-        Dim ControlToolText_TW1 As String
+        Dim motdSetting As String
+        Dim ctrlText As String
+        Dim ctrlToolTip As String
         Dim DomText As String
 
         Gbl.NoBrowserCaching(Request, Response)
@@ -32,7 +32,7 @@ Partial Public Class SecuredPages_Setup
         Session("SessionState") = Gbl.SessionStates.Setup
         ' Only the two states shown may enter Setup. Any other goes to ImproperSequence, even
         ' though the state was already overwritten with Setup above.
-        If SessState <> 1000 AndAlso SessState <> 1003 Then
+        If SessState <> Gbl.SessionStates.SetupLogin AndAlso SessState <> Gbl.SessionStates.Setup Then
             mLog4.Log4.Error(Gbl.ImpropSeq(SessState, Request))
             Dim targetURL As String = Gbl.MakeURLSecure("ImproperSequence.aspx", Request.Url)
             ' Redirect with False does not end the thread. CompleteRequest skips the remaining
@@ -78,11 +78,11 @@ Partial Public Class SecuredPages_Setup
 
             'MOTD
             motd = "Message_Setup_secured.html"
-            lClnt = AppConfig.MotdEnrol
-            If Not String.IsNullOrWhiteSpace(lClnt) Then
+            motdSetting = AppConfig.MotdEnrol
+            If Not String.IsNullOrWhiteSpace(motdSetting) Then
                 ' The base name is kept and only the extension comes from the setting, e.g. a
                 ' setting of "x.md" gives "Message_Setup_secured.md".
-                motd = Path.ChangeExtension(motd, Path.GetExtension(lClnt))
+                motd = Path.ChangeExtension(motd, Path.GetExtension(motdSetting))
             End If
             Await Gbl.GetMotdAsync(Server.MapPath("~/" & motd), Me.pnlMotd,
                 AppConfig.MotdEnrolMd5, AppConfig.MotdEnrolHeight, AppConfig.MotdEnrolScroll, Me.ifrmMotd, motd, Request)
@@ -163,16 +163,16 @@ Partial Public Class SecuredPages_Setup
 
         If String.IsNullOrWhiteSpace(ub.ADEmail) Then
             Me.pnlADEmail.Visible = False
-            ControlText_TW1 = Me.GetLocalResourceObject("lblEmailInstructionsResource1.Text").ToString
-            ControlToolText_TW1 = Me.GetLocalResourceObject("lblEmailInstructionsResource1.ToolTip").ToString
+            ctrlText = Me.GetLocalResourceObject("lblEmailInstructionsResource1.Text").ToString
+            ctrlToolTip = Me.GetLocalResourceObject("lblEmailInstructionsResource1.ToolTip").ToString
         Else
             Me.pnlADEmail.Visible = True
             Me.lblEmailMain.Text = ub.ADEmail
-            ControlText_TW1 = Me.GetLocalResourceObject("lblEmailInstructionsResource2.Text").ToString
-            ControlToolText_TW1 = Me.GetLocalResourceObject("lblEmailInstructionsResource2.ToolTip").ToString
+            ctrlText = Me.GetLocalResourceObject("lblEmailInstructionsResource2.Text").ToString
+            ctrlToolTip = Me.GetLocalResourceObject("lblEmailInstructionsResource2.ToolTip").ToString
         End If
-        Me.lblEmailInstructions.Text = ControlText_TW1
-        Me.lblEmailInstructions.ToolTip = ControlToolText_TW1
+        Me.lblEmailInstructions.Text = ctrlText
+        Me.lblEmailInstructions.ToolTip = ctrlToolTip
 
         ' A non-breaking space keeps the empty label's height.
         Me.lblEmailResult.Text = "&nbsp;"
@@ -181,10 +181,10 @@ Partial Public Class SecuredPages_Setup
         Dim sExp As String = CStr(Session("SUExpTim"))
         ' The expiry line is shown only when SUExpTim was stored in the session.
         If Not String.IsNullOrWhiteSpace(sExp) Then
-            ControlText_TW1 = Me.GetLocalResourceObject("lblSessionExpiresResource1.Text").ToString
-            ControlToolText_TW1 = Me.GetLocalResourceObject("lblSessionExpiresResource1.ToolTip").ToString
-            Me.lblSessionExpires.Text = String.Format(ControlText_TW1, sExp, AppConfig.SessionTimeoutMins)
-            Me.lblSessionExpires.ToolTip = ControlToolText_TW1
+            ctrlText = Me.GetLocalResourceObject("lblSessionExpiresResource1.Text").ToString
+            ctrlToolTip = Me.GetLocalResourceObject("lblSessionExpiresResource1.ToolTip").ToString
+            Me.lblSessionExpires.Text = String.Format(ctrlText, sExp, AppConfig.SessionTimeoutMins)
+            Me.lblSessionExpires.ToolTip = ctrlToolTip
         End If
         If ipost = False Then
             'first time in this level of Setup

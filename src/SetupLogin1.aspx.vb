@@ -68,9 +68,9 @@ Partial Public Class SetupLogin1
 
         'This clears any possibly active session information from earlier, in case the user earlier refused to close their browser and started over
         Gbl.SessionClear(Session)
-        Dim intaryLetters As Integer
+        Dim intPrevState As Integer
         '2104210 Change from assuming Session("SessionState") will be the proper Type
-        Integer.TryParse(Session("SessionState"), intaryLetters)
+        Integer.TryParse(Session("SessionState"), intPrevState)
 
         ' The state is set after SessionClear, so it survives the clear.
         Session("SessionState") = Gbl.SessionStates.SetupLogin1
@@ -114,8 +114,7 @@ Partial Public Class SetupLogin1
         End If
 
 
-        Dim regexUserVal As RegularExpressionValidator = Me.UserRegexVal
-        regexUserVal.ValidationExpression = AppConfig.UsernameValidationRegex
+        Me.UserRegexVal.ValidationExpression = AppConfig.UsernameValidationRegex
 
 
         'not typical to delay visibility of MOTD's for now
@@ -132,8 +131,6 @@ Partial Public Class SetupLogin1
         Await GetStdHdrFtrImgs(Master.Master, Server, Request)
 
 
-        Dim btnLogin As Button = Me.btnLogin
-        Dim tbUserName As TextBox = Me.tbUserName
         ' Runs on postbacks too, before the early exit below.
         SetFocusAndPosition(Me, Request.Path, tbUserName.ClientID, btnLogin.ClientID)
 
@@ -161,14 +158,12 @@ Partial Public Class SetupLogin1
             HttpContext.Current.ApplicationInstance.CompleteRequest()
             Exit Sub
         ElseIf intNumAttemptsRemaing <= AppConfig.LkoutSetupShowRemainThreshold Then
-            Dim lblFailure As Label = FailureText
             Dim strShowAttemptsRemain As String = GetLocalResourceObject("WPSetupLogin1001").ToString()
-            lblFailure.Text = String.Format(strShowAttemptsRemain, intNumAttemptsRemaing.ToString())
-            lblFailure.Visible = True
+            FailureText.Text = String.Format(strShowAttemptsRemain, intNumAttemptsRemaing.ToString())
+            FailureText.Visible = True
         End If
 
 
-        Dim rblDomains As RadioButtonList = Me.rblDomains
         rblDomains.Items.Clear()
         For Each domItem As Domain In AppConfig.DomListActive
             ' The item value is the domain ID that LoginButton_Click reads back with CInt.
@@ -200,7 +195,6 @@ Partial Public Class SetupLogin1
         ' The validators run on the server too: a name they refuse goes no further, and they show why.
         If Not Page.IsValid Then Exit Sub
 
-        Dim rblDomains As RadioButtonList = Me.rblDomains
         ' Assumes a domain is selected. Page_Load always preselects one.
         Dim intDomainId As Integer = CInt(rblDomains.SelectedItem.Value)
 
@@ -226,12 +220,12 @@ Partial Public Class SetupLogin1
         Session("DomId") = intDomainId
 
         Dim strValidatedUserName As String = String.Empty
-        Dim myUserADPrincipal As String = Nothing
-        Dim myUserDBPrincipal As String = Nothing
+        Dim strADEmail As String = Nothing
+        Dim strEmailAddl As String = Nothing
         Dim myADUserRecord As UserRec = Nothing
 
         Dim blnUserIDExists As Boolean
-        blnUserIDExists = CheckUserExists(intDomainId, strUserName, strValidatedUserName, myUserADPrincipal)
+        blnUserIDExists = CheckUserExists(intDomainId, strUserName, strValidatedUserName, strADEmail)
 
         Dim strIPAddr As String
         strIPAddr = GetIPAddr(Request)
@@ -249,12 +243,12 @@ Partial Public Class SetupLogin1
             'moved updateADEmail to avoid DB-update issues from non-existent users
             If myADUserRecord IsNot Nothing Then
                 ' Only users with an existing record get the e-mail update.
-                myUserDBPrincipal = updateADEmail(intDomainId, strUserName, myUserADPrincipal, myADUserRecord.EmailMain, Session.SessionID, strIPAddr)
+                strEmailAddl = updateADEmail(intDomainId, strUserName, strADEmail, myADUserRecord.EmailMain, Session.SessionID, strIPAddr)
             End If
         Else    'This session user was not found by a HTTP login
             'Increment the failed-login-attempt counter
             strErrMsg = GetLocalResourceObject("WPSetupLogin1002").ToString()
-            ' This message is set first so the attempts-remaining text at 278 is appended to it.
+            ' This message is set first so the attempts-remaining text below is appended to it.
             Me.FailureText.Text = String.Format(strErrMsg, strUserName, strDomainName)
             Dim sb As New Text.StringBuilder(400)
             sb.Append("Nonexistent-user Setup-login attempted:{0}User: ""{1}""{0}Domain: ""{2}""{0}")
@@ -315,8 +309,6 @@ Partial Public Class SetupLogin1
                 End With
             End If
 
-            Dim btnLogin As Button = Me.btnLogin
-            Dim tbUserName As TextBox = Me.tbUserName
             ' The click is a partial postback, so focus is restored through the UpdatePanel rather
             ' than the page.
             upnlSetFocusAndPosition(UpdatePanel1, tbUserName.ClientID, btnLogin.ClientID)

@@ -25,12 +25,11 @@ Partial Public Class SetupLogin2
     Private Async Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim motd As String
         Dim ub As CustomPrincipal
-        Dim e2 = Me.User
         Dim sb As System.Text.StringBuilder
         Dim domUser As String
         Dim ipost As Boolean = Me.IsPostBack AndAlso
             String.Equals(Me.Request.HttpMethod, "POST", StringComparison.OrdinalIgnoreCase)
-        Dim lClnt As String
+        Dim motdSetting As String
 
         ' Any exception on this page is logged and then handed to Gbl.ErrorPage.
         Try
@@ -69,9 +68,9 @@ Partial Public Class SetupLogin2
 
             'MOTD
             motd = "Message_Setup-Login1_secured.html"
-            lClnt = AppConfig.MotdLogin1
-            If Not String.IsNullOrWhiteSpace(lClnt) Then
-                motd = Path.ChangeExtension(motd, Path.GetExtension(lClnt))
+            motdSetting = AppConfig.MotdLogin1
+            If Not String.IsNullOrWhiteSpace(motdSetting) Then
+                motd = Path.ChangeExtension(motd, Path.GetExtension(motdSetting))
             End If
             ' Both steps of the setup login use the same MOTD file and settings.
             Await Gbl.GetMotdAsync(Server.MapPath("~/" & motd), Me.pnlMotd, AppConfig.MotdLogin1Md5,
@@ -90,7 +89,7 @@ Partial Public Class SetupLogin2
                 ' lblDomSecurity as the markup defines it.
                 If TypeOf Me.User Is CustomPrincipal Then
                     ub = CType(Me.Context.User, CustomPrincipal)
-                    domUser = CStr(Resources._Global.FieldsAre.Replace("{0}", ub.Username).Replace("{1}", ub.DomainName))
+                    domUser = Resources._Global.FieldsAre.Replace("{0}", ub.Username).Replace("{1}", ub.DomainName)
                 Else
                     Return 'logout
                 End If

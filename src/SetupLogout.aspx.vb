@@ -30,7 +30,6 @@ Partial Public Class _SetupLogout : Inherits System.Web.UI.Page
 
         Await GetStdHdrFtrImgs(Master.Master, Server, Request)
 
-        Dim objuser As System.Security.Principal.IPrincipal = User
         ' Postbacks leave the labels as they were and skip the warning rebuild.
         If IsPostBack AndAlso String.Equals(Request.HttpMethod, "POST", StringComparison.OrdinalIgnoreCase) Then
             Return

@@ -12,7 +12,7 @@ Public Class UserDisabled
     ''' <summary>
     ''' The Handles clause, not the method name, binds this to this page's event.
     ''' </summary>
-    Private Sub NotEnoughQuestions_PreRenderComplete(sender As Object, e As System.EventArgs) Handles Me.PreRenderComplete
+    Private Sub UserDisabled_PreRenderComplete(sender As Object, e As System.EventArgs) Handles Me.PreRenderComplete
         Log4.Debug(Title & " PreRenderComplete")
 
     End Sub
