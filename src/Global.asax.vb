@@ -54,8 +54,8 @@ Public Class Global_asax
     ''' </summary>
     Sub Application_Error(sender As Object, e As EventArgs)
         Dim ex As Exception = Server.GetLastError
-        Dim hex As HttpException = TryCast(ex, HttpException)
-        If hex IsNot Nothing AndAlso hex.GetHttpCode = 404 Then Return
+        Dim httpEx As HttpException = TryCast(ex, HttpException)
+        If httpEx IsNot Nothing AndAlso httpEx.GetHttpCode = 404 Then Return
         Log4.Error("Unhandled exception for " & Request.Path, ex)
         Server.ClearError()
         Response.Redirect("~/ErrorPage.aspx", False)

@@ -26,9 +26,9 @@ Public Class IPNetworking
 
         Dim stHostName As String = Dns.GetHostName()
 
-        For Each ipheal As IPAddress In Dns.GetHostAddresses(stHostName)
-            If String.Equals(ipheal.AddressFamily.ToString(), "InterNetwork", StringComparison.OrdinalIgnoreCase) Then
-                strIP4Address = ipheal.ToString()
+        For Each hostAddress As IPAddress In Dns.GetHostAddresses(stHostName)
+            If String.Equals(hostAddress.AddressFamily.ToString(), "InterNetwork", StringComparison.OrdinalIgnoreCase) Then
+                strIP4Address = hostAddress.ToString()
                 Exit For
             End If
         Next

@@ -46,7 +46,7 @@ Namespace My.Resources
         End Property
 
         '''<summary>
-        '''  Looks up the localized HTML announcement text Gbl018s.
+        '''  Looks up the Base64 GIF data Gbl018s, the master page's header image.
         '''</summary>
         Friend ReadOnly Property Gbl018s() As String
             Get
@@ -55,7 +55,7 @@ Namespace My.Resources
         End Property
 
         '''<summary>
-        '''  Looks up the localized HTML announcement text Gbl019s.
+        '''  Looks up the Base64 GIF data Gbl019s, the master page's footer image.
         '''</summary>
         Friend ReadOnly Property Gbl019s() As String
             Get
